@@ -10,6 +10,7 @@ Public Enum TipoComunicacao
     Nenhum
     Paralela
     GPRS
+    EthernetRS232
 End Enum
 
 Public Enum TiposEnquadramentos As Byte
@@ -80,6 +81,8 @@ Public Enum TiposSistema As Byte
     EstacionamentoNet
     ServicoDeComunicacaoOnlineEstacionamentoNet
     ModuloEstacaoEstacionamentoNet
+    AcessoNet
+    ModuloEstacao
 End Enum
 
 ''' <summary>

@@ -1656,18 +1656,18 @@ Public Class Equipamentos
         End If
 
         Select Case DadosEquipamento.TipoComunicacao
-            Case TipoComunicacao.Ethernet
+            Case TipoComunicacao.TcpIP
                 ' Type 5 is the only model that may use Ethernet with an empty IP.
                 If (String.IsNullOrEmpty(DadosEquipamento.IP) OrElse DadosEquipamento.IP.Trim.Equals("")) And Not DadosEquipamento.Tipo = 5 Then Return ResultadoGravacaoEquipamento.IPVazio
                 ' The writers store NULL only when PortaCOM, Velocidade and similar fields are
                 ' exactly zero. These non-zero values therefore reach the columns as given.
                 DadosEquipamento.PortaCOM = -32768
                 DadosEquipamento.Velocidade = Integer.MinValue
-            Case TipoComunicacao.RS232
+            Case TipoComunicacao.Serial
                 If DadosEquipamento.PortaCOM = 0 Then Return ResultadoGravacaoEquipamento.PortaComVazia
                 If DadosEquipamento.Velocidade = 0 Then Return ResultadoGravacaoEquipamento.VelocidadeVazia
                 DadosEquipamento.IP = ""
-            Case TipoComunicacao.LPT1
+            Case TipoComunicacao.Paralela
                 If DadosEquipamento.PortaCOM = 0 Then Return ResultadoGravacaoEquipamento.PortaLPTVazia
                 DadosEquipamento.IP = ""
             Case TipoComunicacao.EthernetRS232

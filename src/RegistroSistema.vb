@@ -523,8 +523,7 @@ Public Class RegistroSistema
         ' every ConsultaLimitePessoas call.
         Dim cng As vhc.stuCONFIGS_REGISTRO
         Dim strUUID As String = "3B28643B-B4AF-451C-B333-AAB8B5C890AE"
-        Dim vobjeto As Type = Type.GetTypeFromCLSID(New Guid(strUUID))
-        Dim obj As Object = Activator.CreateInstance(vobjeto)
+        Dim obj As Object = CreateObject("vhc.stuCONFIGS_REGISTRO")
         cng = CType(obj, vhc.stuCONFIGS_REGISTRO)
 
         Dim DataRegistro As Date
@@ -654,8 +653,7 @@ Public Class RegistroSistema
         Try
             Dim tvGUID As String
             tvGUID = "A5554862-4F8B-4853-A7B2-E15F88E9EF27"
-            Dim vobjeto As Type = Type.GetTypeFromCLSID(New Guid(tvGUID))
-            Dim obj As Object = Activator.CreateInstance(vobjeto)
+            Dim obj As Object = CreateObject("vhc.clsREG_SEC")
             objREGISTRO = CType(obj, vhc.clsREG_SEC)
         Catch ex As Exception
             ' The constructor catches this, logs it and leaves objREGISTRO Nothing.

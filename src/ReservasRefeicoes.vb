@@ -681,7 +681,7 @@ Public Class ReservasRefeicoes
                 connBuilder.Append(configIntegracao.BancoSenha)
                 connBuilder.Append(";Initial Catalog=")
                 connBuilder.Append(configIntegracao.BancoNome)
-            Case TiposBancoDeDados.Access
+            Case TiposBancoDeDados.ADONet
                 connBuilder.Append("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=")
                 connBuilder.Append(configIntegracao.BancoServidor)
         End Select

@@ -679,6 +679,7 @@ Public Class Sessao
         ESPECIAL_CONSISTEM_MOTOROLA = xConfig_Especial.ToUpper().Contains("CONSISTEM_MOTOROLA")
         ESPECIAL_MODO_BILHETERIA = xConfig_Especial.ToUpper().Contains("MODO_BILHETERIA")
         ESPECIAL_INTEGRACAO_SAGRES = xConfig_Especial.ToUpper().Contains("INTEGRACAO_SAGRES")
+        ESPECIAL_SYTAVIO = xConfig_Especial.ToUpper().Contains("SYTAVIO")
 
         Dim cnsSql = New Consultas(Me)
         dt = cnsSql.RetornaTabela("SELECT mini_acesso FROM registro_sistema_config", 0, False)
@@ -695,11 +696,11 @@ Public Class Sessao
 
     Public Function RetornaArquivoIdiomaStimulsoft() As String
         Select Case Idioma
-            Case Idiomas.pt_br
+            Case Idiomas.Portugues
                 Return "Stimulsoft.Localization.xml"
-            Case Idiomas.en_us
+            Case Idiomas.Ingles
                 Return "en.xml"
-            Case Idiomas.es_es
+            Case Idiomas.Espanhol
                 Return "es.xml"
         End Select
 

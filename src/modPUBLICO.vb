@@ -139,8 +139,8 @@ Public Module modPUBLICO
     ''' These flags start False until assigned. TemNivelEstruturaCargoSYTAVIO reads
     ''' ESPECIAL_SYTAVIO.
     ''' </summary>
-    Public ESPECIAL_CYLANEX, ESPECIAL_RALVIRO, ESPECIAL_GPR_ATLAS, ESPECIAL_TELDABEX, ESPECIAL_CF_BRASIL_EVNOZO, ESPECIAL_WELLELIX_ZERO_HORA As Boolean
-    Public ESPECIAL_VELBEZA, ESPECIAL_GPR_ZALTEVIK, ESPECIAL_VELNENOR_MELVILIA, ESPECIAL_PROC_SP, ESPECIAL_QUAVANOR_FLASH As Boolean
+    Public ESPECIAL_CYLANEX, ESPECIAL_RALVIRO, ESPECIAL_GPR_ATLAS, ESPECIAL_TELDABEX, ESPECIAL_CF_BRASIL_UNESP, ESPECIAL_MILLENIUM_ZERO_HORA As Boolean
+    Public ESPECIAL_VELBEZA, ESPECIAL_GPR_ALPHAVILLE, ESPECIAL_VELNENOR_MELVILIA, ESPECIAL_PROC_SP, ESPECIAL_SMARTPOINT_FLASH As Boolean
     Public ESPECIAL_TALNOREN_DALVIVIA, ESPECIAL_CONECTA_LIBERACAO As Boolean
     Public UsaMiniAcesso As Boolean
 
@@ -150,9 +150,9 @@ Public Module modPUBLICO
     Public Const CONFIG_DesativarFormatoCnpj As String = "DesativarFormatoCnpj"
     Public Const CONFIG_BloquearAcessosNIdentificadorQuandoTiverNProvisorio As String = "BloquearAcessoNIdentificadorQuandoTiverNProvisorio"
 
-    Public ESPECIAL_SYTAVIO, ESPECIAL_MIVITIX_RAI, ESPECIAL_SELTEVIO_THA, ESPECIAL_JALVOLIN, ESPECIAL_QUAVANOR_IXLETRO As Boolean
-    Public ESPECIAL_LANLAZO, ESPECIAL_LANRIFEN_VARIOS_NUMEROS, ESPECIAL_CONSISTEM_CONSISTENCIA_SOMENTE_VISITANTES As Boolean
-    Public ESPECIAL_CONSISTEM_INNER_PLACA_CONTROLADORA, ESPECIAL_WELLELIX_TORRITIX, ESPECIAL_CONSISTEM_PRITATRO, ESPECIAL_MODO_BILHETERIA, ESPECIAL_INTEGRACAO_SAGRES As Boolean
+    Public ESPECIAL_SYTAVIO, ESPECIAL_MASTERSP_RAI, ESPECIAL_TECNOPONTO_THA, ESPECIAL_JALVOLIN, ESPECIAL_SMARTPOINT_BRITANITE As Boolean
+    Public ESPECIAL_LANLAZO, ESPECIAL_FALEX_VARIOS_NUMEROS, ESPECIAL_CONSISTEM_CONSISTENCIA_SOMENTE_VISITANTES As Boolean
+    Public ESPECIAL_CONSISTEM_INNER_PLACA_CONTROLADORA, ESPECIAL_MILLENIUM_DELL, ESPECIAL_CONSISTEM_MOTOROLA, ESPECIAL_MODO_BILHETERIA, ESPECIAL_INTEGRACAO_SAGRES As Boolean
     Public Const CONFIG_DesligarPessoasEmDebitoDias As String = "DesligarPessoasEmDebitoDias"
     Public Const CONFIG_GerarContasReceberMeses As String = "GerarContasReceberMeses"
     Public Const CONFIG_Campo_Identificador_Recibo As String = "CampoIdentificadorRecibo"
@@ -177,7 +177,9 @@ Public Module modPUBLICO
     Public Const CONFIG_Controle_Rigido_NProvisorio As String = "ControleRigidoNProvisorio"
     Public Const CONFIG_Fixar_Validade_NProvisorio_Dias As String = "FixarValidadeNProvisorioDias"
 
-    Public ESPECIAL_LANRIFEN_DORSANEX As Boolean
+    Public ESPECIAL_FALEX_FADALEAL As Boolean
+    Public ESPECIAL_ANEEL, ESPECIAL_LABORINFO_FIRJAN, ESPECIAL_MULTICARD_VIVALLE, ESPECIAL_TRESP, ESPECIAL_UFES As Boolean
+    Public ESPECIAL_SUBSEA7, ESPECIAL_ELECTROLUX, ESPECIAL_TOTALSEG, ESPECIAL_DATAPONTO As Boolean
 
     ''' <summary>
     ''' Unlike the constants around them, these are writable fields, so any code can change which
@@ -377,7 +379,7 @@ Public Module modPUBLICO
     ''' </summary>
     Public Function HoraMinutos(ByVal Minutos As Integer) As String
         Dim Horas As Integer
-        Dim HoraFinal As New Text.StringBuilder
+        Dim HoraFinal As New System.Text.StringBuilder
 
         Horas = Int(Minutos \ 60)
         HoraFinal.Append(Horas.ToString("00"))
@@ -391,7 +393,7 @@ Public Module modPUBLICO
 
     Public Function HoraSegundos(ByVal Segundos As Integer) As String
         Dim Horas, Minutos As Integer
-        Dim HoraFinal As New Text.StringBuilder
+        Dim HoraFinal As New System.Text.StringBuilder
 
         Horas = Int(Segundos \ 3600)
         Segundos = Segundos - (Horas * 3600)
@@ -413,7 +415,7 @@ Public Module modPUBLICO
     ''' </summary>
     Public Function HoraSegundos(ByVal Segundos As Int64) As String
         Dim Horas, Minutos As Int64
-        Dim HoraFinal As New Text.StringBuilder
+        Dim HoraFinal As New System.Text.StringBuilder
 
         Horas = Int(Segundos \ 3600)
         Segundos = Segundos - (Horas * 3600)
@@ -665,8 +667,8 @@ Public Module modPUBLICO
     Public Function Serial_HD(ByVal Caminho As String) As String
         Dim temp1, temp2, temp3 As Integer
         Dim resultado As Boolean
-        Dim VolumeSerial As New Text.StringBuilder(256)
-        Dim NomeSistArq As New Text.StringBuilder(256)
+        Dim VolumeSerial As New System.Text.StringBuilder(256)
+        Dim NomeSistArq As New System.Text.StringBuilder(256)
 
         temp2 = 0
         temp3 = 0
@@ -683,12 +685,12 @@ Public Module modPUBLICO
     Public Function Somente_Numeros(ByVal campo As Object) As String
         Dim Vet_Char() As Char
         Dim i As Integer
-        Dim result As Text.StringBuilder
+        Dim result As System.Text.StringBuilder
         Dim valor As String
 
         If campo Is Nothing Then Return String.Empty
 
-        result = New Text.StringBuilder
+        result = New System.Text.StringBuilder
 
         valor = campo.ToString
         For i = 0 To valor.Length - 1
@@ -709,7 +711,7 @@ Public Module modPUBLICO
     ''' empty string. The input is expected to be non-negative.
     ''' </summary>
     Public Function ConverteBaseGalnelia(ByVal valor As Integer) As String
-        Dim result As New Text.StringBuilder
+        Dim result As New System.Text.StringBuilder
         Dim Div, Resto As Integer
 
         Do Until valor = 0
@@ -917,15 +919,15 @@ Public Module modPUBLICO
         Dim reto As IDBConnection
 
         Select Case xSESSAO.TipoBancoDeDados
-            Case TiposBancoDeDados.Access
+            Case TiposBancoDeDados.ADONet
                 reto = New clsACCESS(xSESSAO.ConexaoBancoDeDados)
             Case TiposBancoDeDados.SQLServer
                 reto = New clsSQLSERVER(xSESSAO.ConexaoBancoDeDados)
-            Case TiposBancoDeDados.Oracle
+            Case TiposBancoDeDados.NativeOracle10
                 reto = New clsORACLE(xSESSAO.ConexaoBancoDeDados)
-            Case TiposBancoDeDados.MS_Oracle
+            Case TiposBancoDeDados.OracleMS
                 reto = New clsMS_ORACLE(xSESSAO.ConexaoBancoDeDados)
-            Case TiposBancoDeDados.Firebird
+            Case TiposBancoDeDados.FirebirdServer
                 reto = New clsFIREBIRD(xSESSAO.ConexaoBancoDeDados)
             Case TiposBancoDeDados.SQLServerCE
                 reto = New clsSQLCE(xSESSAO.ConexaoBancoDeDados, AbrirConexaoAoCriar)
@@ -980,7 +982,7 @@ Public Module modPUBLICO
     ''' </summary>
     Public Sub GravaErro(ByRef DLLSessao As Sessao, ByVal e As Exception)
         Dim ArquivoLog As StreamWriter
-        Dim TextoArquivo As New Text.StringBuilder
+        Dim TextoArquivo As New System.Text.StringBuilder
 
         TextoArquivo.AppendLine(StrDup(30, "-"c))
         TextoArquivo.AppendLine(Date.Now.ToString)
@@ -1009,7 +1011,7 @@ Public Module modPUBLICO
     End Sub
     Public Sub Gravalog(ByRef DLLSessao As Sessao, ByVal e As String)
         Dim ArquivoLog As StreamWriter
-        Dim TextoArquivo As New Text.StringBuilder
+        Dim TextoArquivo As New System.Text.StringBuilder
 
         TextoArquivo.AppendLine(Date.Now.ToString)
         TextoArquivo.Append("  ")
@@ -1034,7 +1036,7 @@ Public Module modPUBLICO
     ''' </summary>
     Public Sub Gravalog(ByVal e As String)
         Dim ArquivoLog As StreamWriter
-        Dim TextoArquivo As New Text.StringBuilder
+        Dim TextoArquivo As New System.Text.StringBuilder
 
         TextoArquivo.AppendLine(Date.Now.ToString)
         TextoArquivo.Append("  ")
@@ -1205,7 +1207,7 @@ Public Module modPUBLICO
     ''' "bin\" is appended, so "C:\FB" gives "C:\FB\bin\".
     ''' </summary>
     Public Function RetornaCaminhoFB() As String
-        Dim aux As New Text.StringBuilder
+        Dim aux As New System.Text.StringBuilder
         Dim Reg As Object
         Reg = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Firebird Project\Firebird Server\Instances", "DefaultInstance", "")
 
@@ -1547,8 +1549,8 @@ Public Module modPUBLICO
 
         Dim membro As Reflection.FieldInfo = valorEnum.GetType().GetField(valorEnum.ToString())
 
-        Dim AtributosDescricao() As ComponentModel.DescriptionAttribute = _
-        membro.GetCustomAttributes(GetType(ComponentModel.DescriptionAttribute), False)
+        Dim AtributosDescricao() As System.ComponentModel.DescriptionAttribute = _
+        membro.GetCustomAttributes(GetType(System.ComponentModel.DescriptionAttribute), False)
 
         If AtributosDescricao.Length > 0 Then
             Return AtributosDescricao(0).Description
@@ -1607,7 +1609,7 @@ Public Module modPUBLICO
             ' filter.
             textoPesquisa = CorrigeCharsRowFilter(textoPesquisa)
             If Not String.IsNullOrEmpty(textoPesquisa) Then
-                Dim sb As New Text.StringBuilder
+                Dim sb As New System.Text.StringBuilder
                 For Each Coluna As DataColumn In table.Columns
                     If Coluna.DataType Is GetType(String) Then
                         If sb.Length > 0 Then sb.Append(" or ")

@@ -1,0 +1,45 @@
+Imports System.Data.SqlServerCe
+
+''' <summary>
+''' Builds a fresh database from the library's schema in a new folder, and a session over it with a
+''' logged-in user (ID 1), as a program does after login.
+''' </summary>
+Public Module BancoDeTeste
+
+    Public Function NovaSessao(Optional ByVal UsuarioID As Integer = 1) As Sessao
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
+        Dim mPasta As String = Path.Combine(Path.GetTempPath(), "galnelia-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(mPasta)
+        Dim mArquivo As String = Path.Combine(mPasta, "banco.sdf")
+
+        Using mConexao = SqlCeProviderFactory.Instance.CreateConnection()
+            mConexao.ConnectionString = "Data Source=" & mArquivo
+            mConexao.Open()
+            Dim mSchema As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", "schema.sql"))
+            For Each mComando As String In mSchema.Split({";" & vbLf, ";" & vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+                If mComando.Trim().Length = 0 Then Continue For
+                Using mCmd = mConexao.CreateCommand()
+                    mCmd.CommandText = mComando
+                    mCmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+
+        Dim mSessao As New Sessao()
+        mSessao.CaminhoApp = mPasta
+        mSessao.TipoBancoDeDados = TiposBancoDeDados.SQLServerCE
+        mSessao.ConexaoBancoDeDados = "Data Source=" & mArquivo
+        mSessao.DadosUsuario = New Usuarios.stuUSUARIOS With {.ID = UsuarioID, .Administrador = True}
+        Return mSessao
+    End Function
+
+    ''' <summary>
+    ''' Runs a query on the session's database and returns the first column of the first row.
+    ''' </summary>
+    Public Function Valor(ByVal Sessao As Sessao, ByVal SQL As String) As Object
+        Dim dt As DataTable = Cria_Database(Sessao).RetornaTabela(SQL, 0)
+        If dt.Rows.Count = 0 Then Return Nothing
+        Return dt.Rows(0)(0)
+    End Function
+
+End Module
