@@ -212,7 +212,7 @@ Public Class ContasReceber
             SQL.Append(" where")
         End If
         SQL.Append(" estado <> ")
-        SQL.Append(CByte(Bloqueado))
+        SQL.Append(CByte(TipoEstadoPessoa.Bloqueado))
         If PessoaID > 0 Then
             SQL.Append(" and id = ")
             SQL.Append(PessoaID)

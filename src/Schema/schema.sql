@@ -51,7 +51,11 @@ CREATE TABLE arquivo_fotos (
 );
 
 CREATE TABLE boletos (
-  id INTEGER
+  id INTEGER PRIMARY KEY AUTOINCREMENT,
+  data DATETIME,
+  valor DOUBLE,
+  conta_corrente_id INTEGER,
+  status INTEGER
 );
 
 CREATE TABLE boletos_layouts (
@@ -93,6 +97,10 @@ CREATE TABLE boletos_retornos_layouts (
 CREATE TABLE cameras (
   id INTEGER,
   configs TEXT COLLATE NOCASE
+);
+
+CREATE TABLE cheques (
+  id INTEGER PRIMARY KEY AUTOINCREMENT
 );
 
 CREATE TABLE classificacao_historico (
@@ -147,11 +155,13 @@ CREATE TABLE contas_receber (
 );
 
 CREATE TABLE contas_receber_pagtos (
-  id INTEGER,
+  id INTEGER PRIMARY KEY AUTOINCREMENT,
   conta_receber_id INTEGER,
   cheque_id INTEGER,
   pagto_valor DOUBLE,
-  conta_corrente_id INTEGER
+  conta_corrente_id INTEGER,
+  pagto_data DATETIME,
+  pagto_tipo INTEGER
 );
 
 CREATE TABLE empresas (
@@ -512,7 +522,19 @@ CREATE TABLE servicos (
   id INTEGER,
   bloquear_acesso BOOLEAN,
   bloquear_tolerancia INTEGER,
-  geracao INTEGER
+  geracao INTEGER,
+  valor DOUBLE,
+  dia_vencimento INTEGER,
+  intervalo INTEGER,
+  ignorar_antes BOOLEAN,
+  ignorar_seg BOOLEAN,
+  ignorar_ter BOOLEAN,
+  ignorar_qua BOOLEAN,
+  ignorar_qui BOOLEAN,
+  ignorar_sex BOOLEAN,
+  ignorar_sab BOOLEAN,
+  ignorar_dom BOOLEAN,
+  ignorar_fer BOOLEAN
 );
 
 CREATE TABLE telas_pessoas (
