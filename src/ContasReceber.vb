@@ -316,7 +316,7 @@ Public Class ContasReceber
                    "where ")
 
         ' GerarAoIncluirNaPessoa True selects both Periodica and AoIncluirNaPessoa services; False
-        ' selects only AoIncluirNaPessoa.
+        ' selects only Periodica.
         If GerarAoIncluirNaPessoa Then
             SQL.Append("s.geracao in (")
             SQL.Append(CByte(Servicos.TipoGeracao.Periodica).ToString)
@@ -325,7 +325,7 @@ Public Class ContasReceber
             SQL.Append(")")
         Else
             SQL.Append("s.geracao = ")
-            SQL.Append(CByte(Servicos.TipoGeracao.AoIncluirNaPessoa).ToString)
+            SQL.Append(CByte(Servicos.TipoGeracao.Periodica).ToString)
         End If
 
         SQL.Append(" and ps.pessoa_id = ")
@@ -449,6 +449,7 @@ Public Class ContasReceber
                     ' Jan, due day 5, interval 3 gives 5 Feb (0), 5 May (3), 5 Aug (6) and skips
                     ' the months between. A count of 0 always generates.
                     If DadosServico.Intervalo > 1 Then
+                        If DiaVencimentoMes = 0 Then DiaVencimentoMes = CByte(DataInicial.AddMonths(iMES).Day)
                         Dim meses As Integer = NumeroMeses(dadosPessoaServico.DataInicio.Date, New Date(DataInicial.AddMonths(iMES).Year, DataInicial.AddMonths(iMES).Month, DiaVencimentoMes))
                         If DiaVencimentoMes < dadosPessoaServico.DataInicio.Date.Day Then
                             'Faz a verificação se já gerou o boleto de acordo com o intervalo
