@@ -153,7 +153,6 @@ Public Class FinanceiroTestes
 
         AddHandler cr.Progresso, Sub(t, p) cr.CancelaGeracaoContas()
         Executa(s, "insert into pessoas (id, nome, estado, classificacao_id) values (11, 'Bia', 0, 2)")
-        Executa(s, "insert into pessoas (id, nome, estado, classificacao_id) values (12, 'Caio', 1, 2)")
         cr.GerarContas()
         Assert.Equal("", s.LerConfig("Data_Ult_Geracao_Contas_Receber"))
     End Sub
@@ -347,9 +346,8 @@ Public Class FinanceiroTestes
 
     <Fact>
     Public Sub Aviso_de_vencimento_dentro_da_tolerancia_e_antes_do_vencimento()
-        Dim s = SessaoComServico(DiaVenc:=0, Tol:=5)
+        Dim s = SessaoComServico(DiaVenc:=0, Tol:=5, Geracao:=1)
         Dim av As New AvisosVencimento(s)
-        Executa(s, "update servicos set geracao = 1")
         av.SalvarConfigAvisosVencimento(New AvisosVencimento.stuCONFIG_AVISOS With {.ExibirDiasAntesVencimento = 5, .MsgAntesVencimento = "Vence <data:dd/mm/yyyy> em <dias> dias", .ExibirDentroTolerancia = True})
         Dim cfg = av.RetornaConfigAvisosVencimento()
         Assert.Equal(5, cfg.ExibirDiasAntesVencimento)
