@@ -39,6 +39,14 @@ Public Class Equipamentos
         Acesso = 2
     End Enum
 
+    ''' <summary>
+    ''' Model numbers (equipamentos.tipo) the drivers test by name.
+    ''' </summary>
+    Public Enum TipoEquipamento As Byte
+        Card_V = 3
+        ControlID = 26
+    End Enum
+
 #End Region
 
 #Region "Constantes Para Config do Equipamento"

@@ -1,5 +1,5 @@
 Imports Galnelia.Comum.Equipamentos
-Imports Galnelia.Comum.Biometria.ScannersDigitais
+Imports Galnelia.Comum.ScannersDigitais
 
 Partial Public Class Henry7x
     Implements IEquipamentoOffline, IDisposable
@@ -151,7 +151,7 @@ Partial Public Class Henry7x
     ''' Downloads every template in the list from the clock and stores it in pessoas_digitais.
     ''' Existing records are replaced per person or per template code.
     ''' </summary>
-    Public Function RecebeDigitais(ByRef DadosEquip As Equipamentos.stuEQUIPAMENTO, ByRef Lista As Biometria.ScannersDigitais.DataTableListaDigitais) As stuRESPOSTA_OFFLINE
+    Public Function RecebeDigitais(ByRef DadosEquip As Equipamentos.stuEQUIPAMENTO, ByRef Lista As ScannersDigitais.DataTableListaDigitais) As stuRESPOSTA_OFFLINE
         Dim Resposta As New stuRESPOSTA_OFFLINE
         Dim Digitais As New PessoasDigitais(minhaSESSAO)
         Dim Consulta As New Consultas(minhaSESSAO)
@@ -303,7 +303,7 @@ Partial Public Class Henry7x
     ''' Uploads the templates of every listed row to the clock, replacing what the clock holds
     ''' for each identifier.
     ''' </summary>
-    Public Function EnviaDigitais(ByRef DadosEquip As Equipamentos.stuEQUIPAMENTO, ByRef Lista As Biometria.ScannersDigitais.DataTableListaDigitais) As stuRESPOSTA_OFFLINE
+    Public Function EnviaDigitais(ByRef DadosEquip As Equipamentos.stuEQUIPAMENTO, ByRef Lista As ScannersDigitais.DataTableListaDigitais) As stuRESPOSTA_OFFLINE
         Dim Resposta As New stuRESPOSTA_OFFLINE
         Dim k As Integer
         Dim templateCod As String

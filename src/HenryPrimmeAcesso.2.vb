@@ -183,7 +183,7 @@ Partial Public Class HenryPrimmeAcesso
 
                             sLeituraEquip = Lista.DefaultView(i)("n_identificador").ToString
 
-                            If Consultas.TemRegistros("select id from pessoas_digitais where matricula_digital = '" & sLeituraEquip.Replace("'", "''") & "' and tipo_biometria = " & CInt(PessoasDigitais.TiposBiometrias.PrimmeArgos), 1) Then
+                            If Consultas.TemRegistros("select id from pessoas_digitais where matricula_digital = '" & sLeituraEquip.Replace("'", "''") & "' and tipo_biometria = " & CInt(ScannersDigitais.TiposBiometrias.PrimmeArgos), 1) Then
                                 TemDigital = True
                             Else
                                 TemDigital = False
@@ -194,7 +194,7 @@ Partial Public Class HenryPrimmeAcesso
                             If TemDigital Then
 
                                 'Se a digital já for do Argos, exclui pra poder trocar caso a master tenha sido reconfigurada
-                                Using dtDigital As DataTable = Consultas.RetornaTabela("select id from pessoas_digitais where matricula_digital = '" & sLeituraEquip.Replace("'", "''") & "' and tipo_biometria in (" & CInt(PessoasDigitais.TiposBiometrias.PrimmeArgos) & ", " & CInt(PessoasDigitais.TiposBiometrias.WmdAcesso) & ")", 0, False)
+                                Using dtDigital As DataTable = Consultas.RetornaTabela("select id from pessoas_digitais where matricula_digital = '" & sLeituraEquip.Replace("'", "''") & "' and tipo_biometria in (" & CInt(ScannersDigitais.TiposBiometrias.PrimmeArgos) & ", " & CInt(ScannersDigitais.TiposBiometrias.WmdAcesso) & ")", 0, False)
                                     For Each Linha As DataRow In dtDigital.Rows
                                         Consultor.ExcluirDigital(CInt(Linha("id")))
                                     Next
@@ -483,7 +483,7 @@ Partial Public Class HenryPrimmeAcesso
 
                             ' Templates with no type are sent along with Argos and WMD ones.
                             ' They are ordered by dedo, so positions follow finger order.
-                            e = Consultas.RetornaTabela("select template, dedo from pessoas_digitais where matricula_digital = '" & CStr(.Item(i)("n_identificador")).Replace("'", "''") & "' and (tipo_biometria is null or tipo_biometria in(" & CInt(PessoasDigitais.TiposBiometrias.PrimmeArgos) & ", " & CInt(PessoasDigitais.TiposBiometrias.WmdAcesso) & ")) order by dedo", 0, False)
+                            e = Consultas.RetornaTabela("select template, dedo from pessoas_digitais where matricula_digital = '" & CStr(.Item(i)("n_identificador")).Replace("'", "''") & "' and (tipo_biometria is null or tipo_biometria in(" & CInt(ScannersDigitais.TiposBiometrias.PrimmeArgos) & ", " & CInt(ScannersDigitais.TiposBiometrias.WmdAcesso) & ")) order by dedo", 0, False)
 
                             sBufferEnvio.Length = 0
                             sBufferEnvio.Append("D]")

@@ -425,14 +425,16 @@ CREATE TABLE pessoas_dependentes (
 );
 
 CREATE TABLE pessoas_digitais (
-  id INTEGER,
+  id INTEGER PRIMARY KEY AUTOINCREMENT,
   pessoa_id INTEGER,
   template BLOB,
   template_qualidade INTEGER,
   tipo_biometria INTEGER,
   matricula_digital VARCHAR(20) COLLATE NOCASE,
   template_codigo VARCHAR(50) COLLATE NOCASE,
-  dedo INTEGER
+  dedo INTEGER,
+  master BOOLEAN,
+  panico BOOLEAN
 );
 
 CREATE TABLE pessoas_digitais_envios (
