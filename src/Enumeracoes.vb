@@ -83,6 +83,9 @@ Public Enum TiposSistema As Byte
     ModuloEstacaoEstacionamentoNet
     AcessoNet
     ModuloEstacao
+    CentralBancoHoras
+    ConsultORH
+    ImportadorPlenoPro
 End Enum
 
 ''' <summary>

@@ -84,7 +84,6 @@ Public Class EnviarDadosSoftware
 
         _dadosEmpresa = New DadosEmpresa
         _dadosEquipamento = New List(Of DadosEquipamentos)
-        _dadosPesquisa = New DadosPesquisaSatisfacao
         _versaoSistema = versaoSistema
     End Sub
 
@@ -274,6 +273,7 @@ Public Class EnviarDadosSoftware
             Return
         End If
 
+        _dadosPesquisa = New DadosPesquisaSatisfacao
         _dadosPesquisa.Software = RetornarCodigoSistema(_sessao)
         _dadosPesquisa.PaisEmpresaPrincipal = empresaPrincipal.Pais
         _dadosPesquisa.DocumentoEmpresaPrincipal = empresaPrincipal.Documento
@@ -380,7 +380,9 @@ Public Class EnviarDadosSoftware
             conteudo = New FormUrlEncodedContent(valores)
             ' This blocks on Result until the post and its response complete, so the caller waits
             ' on the network for each record.
-            resultado = client.PostAsync("https://www.coleta-dados.example/ws_so/GravaDC.aspx?encoding=utf8", conteudo).Result
+            Dim endereco As String = _sessao.LerConfig("EnviarDadosEndereco")
+            If endereco = "" Then endereco = "https://www.coleta-dados.example/ws_so/GravaDC.aspx?encoding=utf8"
+            resultado = client.PostAsync(endereco, conteudo).Result
 
             If resultado.IsSuccessStatusCode Then
                 Dim conteudoRetorno As String = resultado.Content.ReadAsStringAsync.Result

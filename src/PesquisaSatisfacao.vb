@@ -16,7 +16,7 @@ Public Class PesquisaSatisfacao
                                                  ' Blocks this worker thread. The date is saved only
                                                  ' when online, so an offline check retries on the
                                                  ' next call.
-                                                 Dim temInternet As Boolean = TestarConexaoInternet().Result
+                                                 Dim temInternet As Boolean = TestarConexaoInternet(sessao.LerConfig("EnderecoTesteInternet")).Result
                                                  If temInternet Then
                                                      sessao.SalvarConfig("DataPesquisaSatisfacao", DateTime.Now.ToString("dd/MM/yyyy"))
                                                  End If

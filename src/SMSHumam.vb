@@ -45,7 +45,10 @@ Public Class SMSHumam
 
         sms.NCelular = "55" & sms.NCelular
 
-        strRETORNO = GetPage(PROTOCOLO & URL_SMS,
+        Dim strENDERECO As String = SessaoAtual.LerConfig("HumamSMSEndereco")
+        If strENDERECO = "" Then strENDERECO = PROTOCOLO & URL_SMS
+
+        strRETORNO = GetPage(strENDERECO,
                              "dispatch=send" & "&account=" & strCONTA &
                              "&code=" & strSENHA & "&msg=" &
                              Tira_Acentos(sms.Mensagem) & "&from=" & sms.Remetente & "&to=" &
@@ -71,7 +74,10 @@ Public Class SMSHumam
         Dim strCONTA As String = SessaoAtual.LerConfig("HumamSMSConta")
         Dim strSENHA As String = SessaoAtual.LerConfig("HumamSMSSenha")
 
-        strRETORNO = GetPage("http://api.zenvia360.com.br/GatewayIntegration/msgSms.do",
+        Dim strENDERECO As String = SessaoAtual.LerConfig("HumamSMSEndereco")
+        If strENDERECO = "" Then strENDERECO = "http://api.zenvia360.com.br/GatewayIntegration/msgSms.do"
+
+        strRETORNO = GetPage(strENDERECO,
                              "dispatch=listReceived" &
                              "&account=" & strCONTA &
                              "&code=" & strSENHA)
@@ -157,7 +163,7 @@ Public Class SMSHumam
 
             Return strCONTEUDO
         Catch ex As Exception
-            MsgBox("Erro: " & ex.Message)
+            Return "Erro: " & ex.Message
         Finally
             ' Close everything.
             If Not IsNothing(request_stream) Then request_stream.Close()

@@ -1735,13 +1735,14 @@ Public Module modPUBLICO
     ''' exception or non-success status gives False. With HttpClient's default timeout, a result can
     ''' take up to 100 seconds.
     ''' </summary>
-    Public Function TestarConexaoInternet() As Threading.Tasks.Task(Of Boolean)
+    Public Function TestarConexaoInternet(Optional ByVal Endereco As String = "") As Threading.Tasks.Task(Of Boolean)
+        If Endereco = "" Then Endereco = "http://www.google.com.br"
         Return Threading.Tasks.Task.Factory.StartNew(Function()
                                                          Dim httpClient As Net.Http.HttpClient
                                                          httpClient = New Net.Http.HttpClient
                                                          Try
                                                              Dim response As Net.Http.HttpResponseMessage
-                                                             response = httpClient.GetAsync("http://www.google.com.br").Result
+                                                             response = httpClient.GetAsync(Endereco).Result
 
                                                              If response.IsSuccessStatusCode Then
                                                                  Return True
