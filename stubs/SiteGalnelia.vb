@@ -1,6 +1,6 @@
 ' STAND-IN for the vendor's web sites, which can't be reached here: the usage-statistics collector
 ' (ws_so/GravaDC.aspx, answers "0" to a record whose tipo is 0, 1 or 2 and whose software is set,
-' "1" otherwise) and any other page (support page, internet test), which answers a short page.
+' "1" otherwise) and any other page (as the internet test asks for one), which answers a short page.
 ' It keeps every record posted and every page asked for.
 Public Class SiteGalnelia
     Inherits ServidorHttpLocal
