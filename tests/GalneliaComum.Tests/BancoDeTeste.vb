@@ -1,5 +1,8 @@
 Imports System.Data.SqlServerCe
 
+' The ESPECIAL_* flags and the report viewer settings are shared by the whole library: tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Builds a fresh database from the library's schema in a new folder, and a session over it with a
 ''' logged-in user (ID 1), as a program does after login.
@@ -8,6 +11,7 @@ Public Module BancoDeTeste
 
     Public Function NovaSessao(Optional ByVal UsuarioID As Integer = 1) As Sessao
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
+        Threading.Thread.CurrentThread.CurrentUICulture = Threading.Thread.CurrentThread.CurrentCulture
         Dim mPasta As String = Path.Combine(Path.GetTempPath(), "galnelia-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(mPasta)
         Dim mArquivo As String = Path.Combine(mPasta, "banco.sdf")

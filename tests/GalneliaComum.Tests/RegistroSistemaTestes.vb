@@ -19,15 +19,19 @@ Public Class RegistroSistemaTestes
     End Sub
 
     <Fact>
-    Public Sub Verificacao_online_apaga_chaves_e_contador_sem_espaco_vira_100()
+    Public Sub Verificacao_online_a_cada_sete_dias_apaga_chaves_e_contador_sem_espaco_vira_100()
         Dim s = NovaSessao()
         Executa(s, "INSERT INTO empresas (id, cnpj, nome) VALUES (1, '11222333000181', 'Empresa')")
         Executa(s, "INSERT INTO registro_sistema (codigo_produto, chave, empresa_id) VALUES (1891, 'ABC', 1)")
         Executa(s, "UPDATE registro_sistema_config SET acessos = '7'")
+        s.SalvarConfig("TDR_Config", Today.AddDays(-6).ToString("ddMMyy"))
 
         Assert.False(s.TestaRegistroSistema())
-        Assert.Equal(0L, CLng(Valor(s, "SELECT count(*) FROM registro_sistema")))
+        Assert.Equal(1L, CLng(Valor(s, "SELECT count(*) FROM registro_sistema")))
         Assert.Equal("100 ", Valor(s, "SELECT acessos FROM registro_sistema_config"))
+        s.SalvarConfig("TDR_Config", Today.AddDays(-7).ToString("ddMMyy"))
+        Assert.False(s.TestaRegistroSistema())
+        Assert.Equal(0L, CLng(Valor(s, "SELECT count(*) FROM registro_sistema")))
     End Sub
 
     <Fact>

@@ -118,7 +118,7 @@ Public Class SessaoTestes
     End Sub
 
     <Fact>
-    Public Sub Backup_SQLCE_compacta_e_copia_e_recusa_destino_existente()
+    Public Sub Backup_SQLCE_compacta_e_copia_e_recusa_destino_existente_Firebird_sem_nbackup()
         Dim s = NovaSessao()
         File.WriteAllText(Path.Combine(s.CaminhoApp, "conexao_db.ini"), "NomeServidor=banco.sdf" & vbLf)
         s.SalvarConfig("Nome_Filtro1", "Área")
@@ -129,6 +129,8 @@ Public Class SessaoTestes
         Assert.Equal("Área", copia.LerConfig("Nome_Filtro1"))
         Assert.Equal("Já existe um arquivo com este nome nesta pasta", s.ExecutaBackup(destino))
         Assert.Equal("Diretório informado para o arquivo de backup não existe", s.ExecutaBackup(s.CaminhoApp & "nao\existe\x.sdf"))
+        s.TipoBancoDeDados = TiposBancoDeDados.FirebirdServer
+        Assert.Equal("Arquivo nbackup.exe não foi encontrado", s.ExecutaBackup(s.CaminhoApp & "x.fdb"))
     End Sub
 
 End Class
