@@ -267,10 +267,10 @@ Public Module modPUBLICO
             ' The fallback is only used when no logo is passed. The "JCM.LGT" file is preferred
             ' over the image in the "imagens" folder.
             If IO.File.Exists(DiretorioPersona & "JCM.LGT") Then
-                Report.Dictionary.Variables("LogoAcessoNet").ValueObject = New Bitmap(DiretorioPersona & "JCM.LGT")
+                Report.Dictionary.Variables("LogoAcessoNet").ValueObject = AbrirImagem(DiretorioPersona & "JCM.LGT")
             Else
                 If IO.File.Exists(DiretorioPersona & "imagens\imgICONE_especial.jpg") Then
-                    Report.Dictionary.Variables("LogoAcessoNet").ValueObject = New Bitmap(DiretorioPersona & "imagens\imgICONE_especial.jpg")
+                    Report.Dictionary.Variables("LogoAcessoNet").ValueObject = AbrirImagem(DiretorioPersona & "imagens\imgICONE_especial.jpg")
                 End If
             End If
         End If

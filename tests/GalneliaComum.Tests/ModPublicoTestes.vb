@@ -103,18 +103,25 @@ Public Class ModPublicoTestes
     End Sub
 
     <Fact>
-    Public Sub Relatorio_recebe_logo_reduzido_autor_e_bloqueio()
+    Public Sub Relatorio_recebe_logo_reduzido_ou_o_da_pasta_autor_e_bloqueio()
+        Dim pasta As String = NovaSessao().CaminhoApp.TrimEnd("\"c)
+        Using b As New Bitmap(3, 2)
+            b.Save(pasta & "/JCM.LGT", Imaging.ImageFormat.Png)
+        End Using
         Dim relatorio As New Stimulsoft.Report.StiReport
         relatorio.Dictionary.Variables.Add(New Stimulsoft.Report.Dictionary.StiVariable With {.Name = "LogoEmpresa"})
-
-        ConfiguraRelatorio(relatorio, New Bitmap(1000, 300), Path.GetTempPath(), "Autor", True)
-
-        Dim logo As Image = relatorio.Dictionary.Variables("LogoEmpresa").ValueObject
-        Assert.Equal(250, logo.Width)
-        Assert.Equal(75, logo.Height)
-        Assert.Equal("Autor", relatorio.ReportAuthor)
+        relatorio.Dictionary.Variables.Add(New Stimulsoft.Report.Dictionary.StiVariable With {.Name = "LogoAcessoNet"})
         Dim visor = CType(Stimulsoft.Report.StiConfig.Services.GetService(GetType(Stimulsoft.Report.Viewer.StiViewerConfigService)), Stimulsoft.Report.Viewer.StiViewerConfigService)
+
+        ConfiguraRelatorio(relatorio, New Bitmap(1000, 300), pasta, "Autor", True)
+        Dim logo As Image = relatorio.Dictionary.Variables("LogoEmpresa").ValueObject
+        Assert.Equal(New Size(250, 75), logo.Size)
+        Assert.Null(relatorio.Dictionary.Variables("LogoAcessoNet").ValueObject)
+        Assert.Equal("Autor", relatorio.ReportAuthor)
         Assert.False(visor.PrintEnabled)
+        ConfiguraRelatorio(relatorio, Nothing, pasta, "Outro")
+        Assert.Equal(3, CType(relatorio.Dictionary.Variables("LogoAcessoNet").ValueObject, Image).Width)
+        Assert.True(visor.PrintEnabled)
         Assert.False(visor.OpenEnabled)
     End Sub
 
