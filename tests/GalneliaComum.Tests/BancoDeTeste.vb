@@ -46,4 +46,13 @@ Public Module BancoDeTeste
         Return dt.Rows(0)(0)
     End Function
 
+    ''' <summary>
+    ''' Runs a statement (the test's own data) on the session's database.
+    ''' </summary>
+    Public Sub Executa(ByVal Sessao As Sessao, ByVal SQL As String)
+        Dim db = Cria_Database(Sessao)
+        db.PreparaSelectComando(SQL)
+        db.RetornaSelectComando()
+    End Sub
+
 End Module

@@ -1,11 +1,5 @@
 Public Class LogsTestes
 
-    Private Shared Sub Executa(ByVal s As Sessao, ByVal SQL As String)
-        Dim db = Cria_Database(s)
-        db.PreparaSelectComando(SQL)
-        db.RetornaSelectComando()
-    End Sub
-
     <Fact>
     Public Sub Logs_listados_traduzidos_e_excluidos_ate_a_data()
         Dim s = NovaSessao()

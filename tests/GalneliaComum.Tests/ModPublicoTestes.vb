@@ -2,12 +2,6 @@ Imports System.Drawing
 
 Public Class ModPublicoTestes
 
-    Private Shared Sub Executa(ByVal s As Sessao, ByVal SQL As String)
-        Dim db = Cria_Database(s)
-        db.PreparaSelectComando(SQL)
-        db.RetornaSelectComando()
-    End Sub
-
     <Fact>
     Public Sub Banco_por_tipo_e_logs_no_banco_e_em_arquivo()
         Dim s = NovaSessao()
@@ -98,8 +92,6 @@ Public Class ModPublicoTestes
         Assert.True(TemNivelEstruturaCargoSYTAVIO(s, 5, ""))
         Assert.True(TemNivelEstruturaCargoSYTAVIO(s, 0, "porteiro"))
         Assert.False(TemNivelEstruturaCargoSYTAVIO(s, 6, "Gerente"))
-        s.SalvarConfig("Config_Especial", "")
-        s.IniciaEspeciais()
     End Sub
 
     <Fact>

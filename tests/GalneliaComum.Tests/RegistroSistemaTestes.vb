@@ -1,11 +1,5 @@
 Public Class RegistroSistemaTestes
 
-    Private Shared Sub Executa(ByVal s As Sessao, ByVal SQL As String)
-        Dim db = Cria_Database(s)
-        db.PreparaSelectComando(SQL)
-        db.RetornaSelectComando()
-    End Sub
-
     <Fact>
     Public Sub Sistema_sem_chave_nao_registrado_e_contador_de_acessos_gravado()
         Dim s = NovaSessao()

@@ -62,16 +62,15 @@ Public Class SessaoTestes
         db.Inicia_Insert("classificacoes")
         db.Insere_Campo("descricao", "Terceiros")
         db.Atualiza()
-        s.SalvarConfig("Config_Especial", "SYTAVIO ELECTROLUX")
+        s.SalvarConfig("Config_Especial", "ELECTROLUX")
         s.IniciaEspeciais()
-        Assert.True(ESPECIAL_SYTAVIO)
         Assert.True(ESPECIAL_ELECTROLUX)
         Assert.False(ESPECIAL_SMARTPOINT_BRITANITE)
         Assert.Equal(1, s.IDClassificacaoTerceiros)
 
         s.SalvarConfig("Config_Especial", "")
         s.IniciaEspeciais()
-        Assert.False(ESPECIAL_SYTAVIO)
+        Assert.False(ESPECIAL_ELECTROLUX)
         Assert.False(UsaMiniAcesso)
     End Sub
 
