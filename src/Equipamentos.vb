@@ -1137,14 +1137,15 @@ Public Class Equipamentos
 
     ''' <summary>
     ''' The inner join drops rows whose related device no longer exists. The label joins code and
-    ''' description with the + operator.
+    ''' description with the + operator, or || on the SQL Server Compact backend (run over SQLite).
     ''' </summary>
     Public Function RetornaTabelaTempoEntreAcesso(EquipamentoID As Integer) As DataTable
         Dim DAconsultas As New Consultas(minhaSESSAO)
         Dim dtTempoEntreAcesso As DataTable
         Dim sbSQL As New StringBuilder
+        Dim mais As String = If(minhaSESSAO.TipoBancoDeDados = TiposBancoDeDados.SQLServerCE, "||", "+")
 
-        sbSQL.Append("select tea.equip_relacionado_id, e.codigo + ' - ' + e.descricao as equip_relacionado, tea.tempo ")
+        sbSQL.Append("select tea.equip_relacionado_id, e.codigo " & mais & " ' - ' " & mais & " e.descricao as equip_relacionado, tea.tempo ")
         sbSQL.Append("from tempo_entre_acessos tea ")
         sbSQL.Append("inner join equipamentos e on tea.equip_relacionado_id = e.id ")
         sbSQL.Append("where tea.equipamento_id = ")
@@ -1191,7 +1192,7 @@ Public Class Equipamentos
 
         With DT
             If Not .Rows.Count = 0 Then
-                Retorno = RequerDesconectar(CType(.Rows(0)(0), Integer), CType(.Rows(0)(1), Integer), CType(.Rows(0)(2), Integer))
+                Retorno = RequerDesconectar(CType(.Rows(0)(0), Integer), If(IsDBNull(.Rows(0)(1)), 0, CType(.Rows(0)(1), Integer)), CType(.Rows(0)(2), Integer))
             End If
         End With
 
