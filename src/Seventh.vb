@@ -192,6 +192,7 @@ Public Class Seventh
         requisicao.Method = "GET"
         requisicao.KeepAlive = True
         requisicao.Headers.Add("Authorization", "Basic " & strBASE64)
+        requisicao.CookieContainer = New CookieContainer
 
         If Not cokSESSAO Is Nothing Then
             requisicao.CookieContainer.Add(cokSESSAO) 'Quando ocorrer o login, adicionar o cookie no request
