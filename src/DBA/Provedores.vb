@@ -52,10 +52,6 @@ Namespace Global.Galnelia.DBA
             End Get
         End Property
 
-        Public Overrides Function BooleanSQL(ByVal Valor As Boolean) As String
-            Return If(Valor, "1", "0")
-        End Function
-
         Public Overrides Function DataSQL(ByVal Data As Date) As String
             Return FormataData(Data, "\'yyyyMMdd HH:mm:ss\'")
         End Function
@@ -100,10 +96,6 @@ Namespace Global.Galnelia.DBA
             End Get
         End Property
 
-        Public Overrides Function BooleanSQL(ByVal Valor As Boolean) As String
-            Return If(Valor, "1", "0")
-        End Function
-
         Public Overrides Function DataSQL(ByVal Data As Date) As String
             Return "TO_DATE('" & FormataData(Data, "yyyy-MM-dd HH:mm:ss") & "', 'YYYY-MM-DD HH24:MI:SS')"
         End Function
@@ -145,14 +137,6 @@ Namespace Global.Galnelia.DBA
                 Return FirebirdSql.Data.FirebirdClient.FirebirdClientFactory.Instance
             End Get
         End Property
-
-        Public Overrides Function BooleanSQL(ByVal Valor As Boolean) As String
-            Return If(Valor, "1", "0")
-        End Function
-
-        Public Overrides Function DataSQL(ByVal Data As Date) As String
-            Return FormataData(Data, "\'yyyy-MM-dd HH:mm:ss\'")
-        End Function
 
     End Class
 

@@ -61,9 +61,19 @@ Namespace Global.Galnelia.DBA
         ''' </summary>
         Protected MustOverride ReadOnly Property Fabrica As DbProviderFactory
 
-        Public MustOverride Function BooleanSQL(ByVal Valor As Boolean) As String Implements IDBConnection.BooleanSQL
+        ''' <summary>
+        ''' 1/0, unless the engine says otherwise.
+        ''' </summary>
+        Public Overridable Function BooleanSQL(ByVal Valor As Boolean) As String Implements IDBConnection.BooleanSQL
+            Return If(Valor, "1", "0")
+        End Function
 
-        Public MustOverride Function DataSQL(ByVal Data As Date) As String Implements IDBConnection.DataSQL
+        ''' <summary>
+        ''' 'yyyy-MM-dd HH:mm:ss', unless the engine says otherwise.
+        ''' </summary>
+        Public Overridable Function DataSQL(ByVal Data As Date) As String Implements IDBConnection.DataSQL
+            Return FormataData(Data, "\'yyyy-MM-dd HH:mm:ss\'")
+        End Function
 
         ''' <summary>
         ''' The connection string handed to the provider. As given, by default.

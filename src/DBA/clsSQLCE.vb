@@ -43,14 +43,6 @@ Namespace Global.Galnelia.DBA
             Return construtor.ConnectionString
         End Function
 
-        Public Overrides Function BooleanSQL(ByVal Valor As Boolean) As String
-            Return If(Valor, "1", "0")
-        End Function
-
-        Public Overrides Function DataSQL(ByVal Data As Date) As String
-            Return FormataData(Data, "\'yyyy-MM-dd HH:mm:ss\'")
-        End Function
-
     End Class
 
 End Namespace
