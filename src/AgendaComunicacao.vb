@@ -360,11 +360,11 @@ Public Class AgendaComunicacao
         ' Any other task type keeps the tolerance left from the previous row, or 0 on the first
         ' row, because the variable is declared outside the loop.
         Select Case CType(drTarefa("tarefa"), TipoAgendamentoCom)
-          Case TipoAgendamentoCom.Diaria
+          Case TipoAgendamentoCom.Diariamente
             diasToleranciaTarefa = 1
-          Case TipoAgendamentoCom.Semanal
+          Case TipoAgendamentoCom.Semanalmente
             diasToleranciaTarefa = 7
-          Case TipoAgendamentoCom.Mensal
+          Case TipoAgendamentoCom.Mensalmente
             ' A monthly task's tolerance is the length of the month that starts at the base
             ' date. For example, a base date of 31 Jan in a non-leap year gives AddMonths(1) =
             ' 28 Feb, so 28 days. A base date of 15 Jan 10:30 gives 31 days, because .Days drops
@@ -461,6 +461,7 @@ Public Class AgendaComunicacao
       Data.EnviarDigitaisLiberados = .Rows(0).Item("digitais_liberados")
       Data.ReceberDigitais = .Rows(0).Item("receber_digitais")
       Data.ReceberSomenteDigitaisNovas = .Rows(0).Item("somente_digitais_novas")
+      Data.Lido = .Rows(0).Item("lido")
 
       If Not IsDBNull(.Rows(0).Item("ultima_execucao")) Then
         Data.UltimaExecucao = .Rows(0).Item("ultima_execucao")

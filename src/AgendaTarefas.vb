@@ -441,6 +441,7 @@ Public Class AgendaTarefas
             If Not (IsDBNull(.Rows(0).Item("obs"))) Then Data.Obs = .Rows(0).Item("obs")
             If Not (IsDBNull(.Rows(0).Item("ultima_execucao"))) Then Data.UltimaExecucao = .Rows(0).Item("ultima_execucao")
             Data.BackupRemoto = .Rows(0).Item("backup_remoto")
+            Data.Lido = .Rows(0).Item("lido")
             If Not (IsDBNull(.Rows(0).Item("resultado_execucao"))) Then Data.Resultado = .Rows(0).Item("resultado_execucao").ToString
         End With
     End Sub

@@ -86,12 +86,14 @@ Public Class AvisoTarefa
                     Dim newRow As DataRow = _dataTableAvisos.NewRow()
                     newRow("id") = CInt(linha("id"))
 
+                    Dim momento As [Enum] = CType(CByte(linha("momento")), AgendaTarefas.TipoMomento)
                     If tipoTarefaAviso = AvisoTarefa.TipoTarefa.Tarefa Then
                         newRow("tarefa") = _sessao.TraduzPalavra(modPUBLICO.RetornaDescricaoValorEnum(CType(CByte(linha("tarefa")), Galnelia.Comum.AgendaTarefas.TipoTarefa)), False, False)
                     Else
                         newRow("tarefa") = _sessao.TraduzPalavra("Comunicação", False, False)
+                        momento = CType(CInt(linha("momento")), TipoAgendamentoCom)
                     End If
-                    newRow("momento") = RetornarDescricaoDataAgendada(CType(CByte(linha("momento")), AgendaTarefas.TipoMomento), linha("data").ToString, linha("hora").ToString)
+                    newRow("momento") = RetornarDescricaoDataAgendada(momento, linha("data").ToString, linha("hora").ToString)
                     newRow("ultimaExecucao") = linha("ultima_execucao")
                     newRow("resultado") = linha("resultado_execucao")
                     ' The column is a String, so this stores "1" or "2".
@@ -106,7 +108,7 @@ Public Class AvisoTarefa
         End Try
     End Sub
 
-    Public Function RetornarDescricaoDataAgendada(momento As AgendaTarefas.TipoMomento, data As String, hora As String) As String
+    Public Function RetornarDescricaoDataAgendada(momento As [Enum], data As String, hora As String) As String
 
         Try
             Dim sql As New StringBuilder

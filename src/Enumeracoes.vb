@@ -173,11 +173,11 @@ Public Enum TipoCampoIntegracao As Byte
 End Enum
 
 Public Enum TipoAgendamentoCom
-    Diariamente
-    Semanalmente
-    Mensalmente
-    AoIniciar
-    AoFinalizar
+    <System.ComponentModel.Description("Diariamente")> Diariamente
+    <System.ComponentModel.Description("Semanalmente")> Semanalmente
+    <System.ComponentModel.Description("Mensalmente")> Mensalmente
+    <System.ComponentModel.Description("Ao Iniciar")> AoIniciar
+    <System.ComponentModel.Description("Ao Finalizar")> AoFinalizar
 End Enum
 
 ''' <summary>

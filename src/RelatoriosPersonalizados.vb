@@ -10,7 +10,7 @@ Imports Stimulsoft.Report.Dictionary
 Public Class RelatoriosPersonalizados
 
     Private _sessao As Sessao
-    Private _conexao As IDBConnection
+    Private _conexao As DBA.IDBConnection
 
     Private Enum TipoLogAcao As Byte
         Adicionar
@@ -166,7 +166,7 @@ Public Class RelatoriosPersonalizados
 
                 Using memoryStream = New MemoryStream()
                     report.Save(memoryStream)
-                    ReDim dados.ArquivoMrt(CInt(memoryStream.Length))
+                    ReDim dados.ArquivoMrt(CInt(memoryStream.Length) - 1)
                     memoryStream.Position = 0
                     memoryStream.Read(dados.ArquivoMrt, 0, CInt(memoryStream.Length))
                 End Using
@@ -229,13 +229,13 @@ Public Class RelatoriosPersonalizados
         Dim logTipo As Integer = 0
 
         Select Case _sessao.TipoSistema
-            Case TiposSistema.Ponto
+            Case TiposSistema.SistemaPrincipal
                 logTipo = 176 + tipolog
-            Case TiposSistema.Academia
+            Case TiposSistema.AcademiaNet
                 logTipo = 204 + tipolog
-            Case TiposSistema.Inner
+            Case TiposSistema.ClubeNet
                 logTipo = 192 + tipolog
-            Case TiposSistema.Frota
+            Case TiposSistema.EstacionamentoNet
                 logTipo = 207 + tipolog
         End Select
 
@@ -362,7 +362,7 @@ Public Class RelatoriosPersonalizados
             End If
 
             Try
-                Dim db As IDBConnection = modPUBLICO.Cria_Database(Me._sessao)
+                Dim db As DBA.IDBConnection = modPUBLICO.Cria_Database(Me._sessao)
 
                 db.PreparaSelectComando(Me._comandoSql, 1)
                 Me._colunas = New List(Of Coluna)
@@ -406,7 +406,7 @@ Public Class RelatoriosPersonalizados
                 'se o comando não começar com SELECT então é inválido
                 'se o comando conter ponto-e-vírgula então é inválido
 
-                If Not look.Matches(linha).Count > 0 AndAlso linha.Trim().ToLower().StartsWith("select") AndAlso Not linha.Contains(";") Then
+                If Not look.Matches(linha).Count > 0 AndAlso comandoSql.Trim().ToLower().StartsWith("select") AndAlso Not linha.Contains(";") Then
                     'comando aceito
                     Continue For
                 End If

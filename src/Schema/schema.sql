@@ -528,11 +528,35 @@ CREATE TABLE tempo_entre_acessos (
 CREATE TABLE usuarios (
   id INTEGER,
   nome VARCHAR(100) COLLATE NOCASE,
-  grupo_id INTEGER
+  grupo_id INTEGER,
+  administrador BOOLEAN,
+  bloquear_estado_pessoas BOOLEAN,
+  bloquear_principal BOOLEAN
+);
+
+CREATE TABLE usuarios_restricoes_classif (
+  usuario_id INTEGER,
+  classificacao_id INTEGER
+);
+
+CREATE TABLE usuarios_restricoes_empresa (
+  usuario_id INTEGER,
+  empresa_id INTEGER
 );
 
 CREATE TABLE usuarios_restricoes_equips (
-  equipamento_id INTEGER
+  equipamento_id INTEGER,
+  usuario_id INTEGER
+);
+
+CREATE TABLE usuarios_restricoes_hor (
+  usuario_id INTEGER,
+  horario_id INTEGER
+);
+
+CREATE TABLE usuarios_restricoes_niveis (
+  usuario_id INTEGER,
+  nivel_id INTEGER
 );
 
 CREATE TABLE feriados (
