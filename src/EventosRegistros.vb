@@ -353,10 +353,8 @@ Public Class EventosRegistros
     End Sub
 
     ''' <summary>
-    ''' Takes the record ByRef and replaces Descricao with the CorrigeAspasSQL result, so
-    ''' callers write the returned description. The public methods receive the structure ByVal,
-    ''' so their own callers' copies keep the original text. Date and time are checked before
-    ''' the session user, so an empty date reports DataVazia even with no user.
+    ''' Date and time are checked before the session user, so an empty date reports DataVazia
+    ''' even with no user.
     ''' </summary>
     Private Function Checa_Dados(ByRef DadosRegistro As stuREGISTRO, _
                                  ByRef xDB As IDBConnection) As ResultadoGravacaoRegistro
@@ -364,8 +362,6 @@ Public Class EventosRegistros
         If DadosRegistro.Data = Date.MinValue Then Return ResultadoGravacaoRegistro.DataVazia
         ' Zero is accepted, so only negative values count as an empty time.
         If DadosRegistro.Hora < 0 Then Return ResultadoGravacaoRegistro.HoraVazia
-
-        DadosRegistro.Descricao = xDB.CorrigeAspasSQL(DadosRegistro.Descricao)
 
         Dim xUsuario As Usuarios.stuUSUARIOS = minhaSESSAO.DadosUsuario
         If xUsuario.ID = 0 Then Return ResultadoGravacaoRegistro.UsuarioNaoEncontrado

@@ -39,7 +39,7 @@ Public Class RelatoriosPersonalizados
             End If
 
             _conexao.Insere_Campo("nome", dadosRelatorio.Nome.Trim(), TiposCampos.Varchar)
-            _conexao.Insere_Campo("sql", dadosRelatorio.DadosSql.ComandoSql.Replace("'", "''"), TiposCampos.Varchar)
+            _conexao.Insere_Campo("sql", dadosRelatorio.DadosSql.ComandoSql, TiposCampos.Varchar)
             _conexao.Insere_Campo("arquivo_mrt", dadosRelatorio.ArquivoMrt, TiposCampos.Binario)
             _conexao.Atualiza()
 
