@@ -269,6 +269,7 @@ Public Class RegistrosTestes
         dados.DadosSql.DefinirTipoParametro("minimo", TiposCampos.Int)
 
         Assert.Equal("", rel.EditarMrt(dados))
+        Assert.Equal("", rel.EditarMrt(dados))
         Assert.Equal("FonteDeDados:nome=System.String;administrador=System.Boolean;" & vbLf, Text.Encoding.UTF8.GetString(dados.ArquivoMrt))
         Assert.Equal(RelatoriosPersonalizados.ResultadoGravacaoRelatorioPersonalizado.OK, rel.Salvar(dados))
 
