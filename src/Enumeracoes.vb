@@ -86,6 +86,10 @@ Public Enum TiposSistema As Byte
     CentralBancoHoras
     ConsultORH
     ImportadorPlenoPro
+    Ponto
+    Academia
+    Inner
+    Frota
 End Enum
 
 ''' <summary>
@@ -176,11 +180,11 @@ Public Enum TipoCampoIntegracao As Byte
 End Enum
 
 Public Enum TipoAgendamentoCom
-    Diariamente
-    Semanalmente
-    Mensalmente
-    AoIniciar
-    AoFinalizar
+    <System.ComponentModel.Description("Diariamente")> Diariamente
+    <System.ComponentModel.Description("Semanalmente")> Semanalmente
+    <System.ComponentModel.Description("Mensalmente")> Mensalmente
+    <System.ComponentModel.Description("Ao Iniciar")> AoIniciar
+    <System.ComponentModel.Description("Ao Finalizar")> AoFinalizar
 End Enum
 
 ''' <summary>

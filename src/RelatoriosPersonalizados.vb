@@ -10,7 +10,7 @@ Imports Stimulsoft.Report.Dictionary
 Public Class RelatoriosPersonalizados
 
     Private _sessao As Sessao
-    Private _conexao As IDBConnection
+    Private _conexao As DBA.IDBConnection
 
     Private Enum TipoLogAcao As Byte
         Adicionar
@@ -39,7 +39,7 @@ Public Class RelatoriosPersonalizados
             End If
 
             _conexao.Insere_Campo("nome", dadosRelatorio.Nome.Trim(), TiposCampos.Varchar)
-            _conexao.Insere_Campo("sql", dadosRelatorio.DadosSql.ComandoSql.Replace("'", "''"), TiposCampos.Varchar)
+            _conexao.Insere_Campo("sql", dadosRelatorio.DadosSql.ComandoSql, TiposCampos.Varchar)
             _conexao.Insere_Campo("arquivo_mrt", dadosRelatorio.ArquivoMrt, TiposCampos.Binario)
             _conexao.Atualiza()
 
@@ -166,7 +166,7 @@ Public Class RelatoriosPersonalizados
 
                 Using memoryStream = New MemoryStream()
                     report.Save(memoryStream)
-                    ReDim dados.ArquivoMrt(CInt(memoryStream.Length))
+                    ReDim dados.ArquivoMrt(CInt(memoryStream.Length) - 1)
                     memoryStream.Position = 0
                     memoryStream.Read(dados.ArquivoMrt, 0, CInt(memoryStream.Length))
                 End Using
@@ -362,7 +362,7 @@ Public Class RelatoriosPersonalizados
             End If
 
             Try
-                Dim db As IDBConnection = modPUBLICO.Cria_Database(Me._sessao)
+                Dim db As DBA.IDBConnection = modPUBLICO.Cria_Database(Me._sessao)
 
                 db.PreparaSelectComando(Me._comandoSql, 1)
                 Me._colunas = New List(Of Coluna)
@@ -406,7 +406,7 @@ Public Class RelatoriosPersonalizados
                 'se o comando não começar com SELECT então é inválido
                 'se o comando conter ponto-e-vírgula então é inválido
 
-                If Not look.Matches(linha).Count > 0 AndAlso linha.Trim().ToLower().StartsWith("select") AndAlso Not linha.Contains(";") Then
+                If Not look.Matches(linha).Count > 0 AndAlso comandoSql.Trim().ToLower().StartsWith("select") AndAlso Not linha.Contains(";") Then
                     'comando aceito
                     Continue For
                 End If

@@ -113,7 +113,7 @@ Public Class EquipamentosTestes
             Tuple.Create("update equipamentos set controlador_id = {0} where id = " & dois, x.RegistrosEmControladorID),
             Tuple.Create("insert into equipamentos_consistencia values (" & dois & ", {0})", x.RegistrosEmEquipamentosConsistencia),
             Tuple.Create("insert into niveis_itens (equipamento_id) values ({0})", x.RegistrosEmNiveis),
-            Tuple.Create("insert into usuarios_restricoes_equips values ({0})", x.RegistrosEmRestricoesUsuarios),
+            Tuple.Create("insert into usuarios_restricoes_equips (equipamento_id) values ({0})", x.RegistrosEmRestricoesUsuarios),
             Tuple.Create("insert into tempo_entre_acessos values (" & dois & ", {0}, 5)", x.RegistrosEmTempoEntreAcessos)}
         For Each b In bloqueios
             Exec(s, String.Format(b.Item1, um))
