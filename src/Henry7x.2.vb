@@ -96,7 +96,7 @@ Partial Public Class Henry7x
 
                     ' Lets the form process events between packets so progress messages can
                     ' show.
-                    Application.DoEvents()
+                    System.Windows.Forms.Application.DoEvents()
 
                     Recebidos = 0
 
@@ -195,7 +195,7 @@ Partial Public Class Henry7x
                                     TipoPeriferico = TiposPerifericos.Biometria
                                 Case Kernel7x.SFonteEntrada.cfeDigital1N
                                     TipoPeriferico = TiposPerifericos.Biometria
-                                Case Kernel7x.SFonteEntrada.cfeTecladoDedo
+                                Case Kernel7x.SFonteEntrada.cfeTeclado
                                     TipoPeriferico = TiposPerifericos.Teclado
                                 Case Else
                                     TipoPeriferico = TiposPerifericos.Outros

@@ -123,9 +123,9 @@ Partial Public Class Henry7x
             configuracao.CtrlAcessoEx.CatracaDupla = stuC7X.CatracaDuploAc
             Select Case stuC7X.ModoGravacao
                 Case ModoGravacao7x.NaoGravar : configuracao.CtrlAcessoEx.Gravacao = Kernel7x.SGravacao.cgNaoGravar
-                Case ModoGravacao7x.Todos : configuracao.CtrlAcessoEx.Gravacao = Kernel7x.SGravacao.cgTodos
-                Case ModoGravacao7x.Bloqueados : configuracao.CtrlAcessoEx.Gravacao = Kernel7x.SGravacao.cgBloqueados
-                Case ModoGravacao7x.Liberados : configuracao.CtrlAcessoEx.Gravacao = Kernel7x.SGravacao.cgLiberados
+                Case ModoGravacao7x.GravarTodos : configuracao.CtrlAcessoEx.Gravacao = Kernel7x.SGravacao.cgTodos
+                Case ModoGravacao7x.GravarBloqueados : configuracao.CtrlAcessoEx.Gravacao = Kernel7x.SGravacao.cgBloqueados
+                Case ModoGravacao7x.GravarLiberados : configuracao.CtrlAcessoEx.Gravacao = Kernel7x.SGravacao.cgLiberados
             End Select
             ' A password that is Nothing, or that TiraZerosEsquerda reduces to an empty
             ' string, counts as no password. For example, "000" disables it.

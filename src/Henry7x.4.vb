@@ -6,23 +6,6 @@ Imports Galnelia.Comum.Acesso.Sistema
 Partial Public Class Henry7x
     Implements IEquipamentoOffline
 
-    ''' <summary>
-    ''' This is passed as the first argument to every mKernel call in this class.
-    ''' </summary>
-    Public H7xThread As Integer
-    ''' <summary>
-    ''' This is kept between calls. Each Recebe method overwrites only the fields it reads, and the
-    ''' rest keep earlier values.
-    ''' </summary>
-    Dim stuC7X As ConfigHenry7x
-    Dim stuEQUIP As Equipamentos.stuEQUIPAMENTO
-
-    Dim versao_incorreta As Boolean
-
-    Dim minhaSESSAO As Sessao
-
-    Dim _cancelar_op As Boolean
-
 #Region "Configuração"
 
     ''' <summary>
@@ -110,11 +93,11 @@ Partial Public Class Henry7x
             ' A Select Case with no matching value leaves the field in stuC7X unchanged. The same
             ' applies to the mappings below.
             Select Case config.Controles.AutoOn
-                Case SAutoOn.cazAutoOn
+                Case SAutoOn.caoDesativado
                     stuC7X.AutoOn = 0
-                Case SAutoOn.cazCRACHA
+                Case SAutoOn.caoOffboard
                     stuC7X.AutoOn = 1
-                Case SAutoOn.cazDIGITAL
+                Case SAutoOn.caoOnboard
                     stuC7X.AutoOn = 2
             End Select
 
@@ -123,11 +106,11 @@ Partial Public Class Henry7x
             stuC7X.CatracaInvertida = CBool(config.CtrlAcessoEx.CatracaInvertida)
 
             Select Case config.CtrlAcesso
-                Case SCtrlAcesso.csaLivreparaTodos
+                Case SCtrlAcesso.ccaLivreTodos
                     stuC7X.ControleAcesso = ControleAcesso7x.LivreparaTodos
-                Case SCtrlAcesso.csaLivreparanãocadastrados
+                Case SCtrlAcesso.ccaLivreNaoCadastrados
                     stuC7X.ControleAcesso = ControleAcesso7x.Livreparanãocadastrados
-                Case SCtrlAcesso.csaBloquearnãocadastrados
+                Case SCtrlAcesso.ccaBloqNaoCadastrados
                     stuC7X.ControleAcesso = ControleAcesso7x.Bloquearnãocadastrados
             End Select
 
@@ -159,13 +142,13 @@ Partial Public Class Henry7x
 
 
             Select Case config.CtrlAcessoEx.Gravacao
-                Case SGravacao.cbrGravarBloqueados
+                Case SGravacao.cgBloqueados
                     stuC7X.ModoGravacao = ModoGravacao7x.GravarBloqueados
-                Case SGravacao.cbrGravarLiberados
+                Case SGravacao.cgLiberados
                     stuC7X.ModoGravacao = ModoGravacao7x.GravarLiberados
-                Case SGravacao.cbrNãoGravar
+                Case SGravacao.cgNaoGravar
                     stuC7X.ModoGravacao = ModoGravacao7x.NaoGravar
-                Case SGravacao.cbrGravarTodos
+                Case SGravacao.cgTodos
                     stuC7X.ModoGravacao = ModoGravacao7x.GravarTodos
             End Select
 

@@ -1,5 +1,5 @@
 Imports System.Text
-Imports Galnelia.Comum.Kernel7x
+Imports Kernel7x
 
 Partial Public Class Henry7x
     Implements IEquipamentoOffline, IDisposable
@@ -263,7 +263,7 @@ Partial Public Class Henry7x
 
                 n5pin = 0
 
-                If CType(tbl.Rows(i).Item("estado"), Byte) = CType(TipoEstadoPessoa.HorarioLivre, Byte) Then
+                If CType(tbl.Rows(i).Item("estado"), Byte) = CType(TipoEstadoPessoa.Ativo, Byte) Then
                     Autorizado = Kernel7x.SAcessoOffline.cafHorario
                     If CType(tbl.Rows(i)("horario_id"), Integer) = 1 Then
                         pessoa_nivel_id = RetornaNivelIDPorPessoaEquipamento(CType(tbl.Rows(i)("id"), Integer), DadosEquip.ID, Me.minhaSESSAO)
@@ -288,7 +288,7 @@ Partial Public Class Henry7x
                             End If
                         Next
                     End If
-                ElseIf CType(tbl.Rows(i).Item("estado"), Byte) = CType(TipoEstadoPessoa.Liberado, Byte) Then
+                ElseIf CType(tbl.Rows(i).Item("estado"), Byte) = CType(TipoEstadoPessoa.Livre, Byte) Then
                     Autorizado = Kernel7x.SAcessoOffline.cafLiberado
                 Else
                     Autorizado = Kernel7x.SAcessoOffline.cafNegado

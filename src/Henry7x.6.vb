@@ -324,7 +324,7 @@ Partial Public Class Henry7x
         Dim Master As Boolean
         Dim ref_CID As String
         ' This COM object is used only to build the upload command string.
-        ObjKernel = Activator.CreateInstance(Type.GetTypeFromCLSID(ObjKernelCLSID))
+        ObjKernel = CreateObject("Kernel7x.Hamster")
 
         ref_CID = ""
         Master = False
@@ -470,15 +470,6 @@ Partial Public Class Henry7x
                     'o conversor do CID convertido recupera o CID original a partir do CID convertido. do jeito que estava estava guardando o CID convertido na 
                     'tabela de identificador, por isso dava erro, dizendo que o CID ja existia no banco
 
-                    For k = 1 To 5
-                    Next
-
-                    If k = 6 Then
-                        Resposta.ErroComunicacao = True
-                        Resposta.MensagemErro = "Houve um erro ao adicionar CID " & " '" & dv.Item(b)("n_identificador").ToString & "'. " & minhaSESSAO.TraduzPalavra("O envio foi cancelado")
-                        Resposta.MensagemErro &= vbCrLf & minhaSESSAO.TraduzPalavra("Mensagem") & " Kernel: " & Me.RetornaErro
-                        Exit While
-                    End If
                 End If
 
                 'Envia do vetor da vez
@@ -621,5 +612,42 @@ Partial Public Class Henry7x
 
         Return False
     End Function
+
+    ''' <summary>
+    ''' The capture thread: takes the first scanner and, until CancelaCapturaContinua, raises
+    ''' TemplateInserida for every finger read, with its template and quality (Falha when no
+    ''' template could be extracted). The scanner manager is uninitialised when it ends.
+    ''' </summary>
+    Private Sub ProcessaCapturaContinuoSuprema()
+        Dim gerenciador As Suprema.UFScannerManager = manSuprema
+        Dim tamanho, qualidade As Integer
+
+        Try
+            mHamSuprema = gerenciador.Scanners(0)
+            Do Until mCancelar_Leitura_Continua
+                If mHamSuprema.CaptureSingleImage() <> Suprema.UFS_STATUS.UFS_OK Then Continue Do
+
+                Dim dados As New ScannersDigitais.TemplateScanner
+                Dim template(UF_TEMPLATE_SIZE - 1) As Byte
+                If mHamSuprema.Extract(template, tamanho, qualidade) = Suprema.UFS_STATUS.UFS_OK Then
+                    ReDim Preserve template(tamanho - 1)
+                    dados.Template = template
+                    dados.Qualidade = qualidade
+                Else
+                    dados.Falha = True
+                    dados.MensagemFalha = minhaSESSAO.TraduzPalavra("Houve um erro ao capturar a digital")
+                End If
+                RaiseEvent TemplateInserida(dados)
+            Loop
+        Catch ex As Exception
+            GravaErro(minhaSESSAO, ex)
+        End Try
+
+        Try
+            gerenciador.Uninit()
+        Catch ex As Exception
+
+        End Try
+    End Sub
 #End Region
 End Class

@@ -15,7 +15,6 @@ Partial Public Class Henry7x
 #End Region
 
 #Region "Propriedades"
-    Public Property ComunicandoServidor As Boolean
 #End Region
 
 #Region "Métodos Públicos"
@@ -196,11 +195,11 @@ Partial Public Class Henry7x
                             End If
 
                             ' The first 16 characters fill the first display line and the rest
-                            ' fill the second, so a message needs at least 16 characters. The
+                            ' fill the second; a shorter message is padded with spaces. The
                             ' identifier is zero-padded to 20 characters, so "1234" becomes
                             ' sixteen zeros followed by "1234".
-                            mKernel.Add_MsgEspec(Me.H7xThread, Kernel7x.SMsgEstilo.cmePersonalizada, 5, dr("mensagem").ToString.Substring(0, 16), _
-                                dr("mensagem").ToString.Substring(16), n_identificador.PadLeft(20, "0"c), datahora, exclusiva)
+                            mKernel.Add_MsgEspec(Me.H7xThread, Kernel7x.SMsgEstilo.cmePersonalizada, 5, dr("mensagem").ToString.PadRight(16).Substring(0, 16), _
+                                dr("mensagem").ToString.PadRight(16).Substring(16), n_identificador.PadLeft(20, "0"c), datahora, exclusiva)
 
                         End If
                     End If
@@ -323,7 +322,7 @@ Partial Public Class Henry7x
 
                 Case TipoComunicacao.Usb : H7xThread = mKernel.AdicionaCardUsb(.Catraca)
                 Case TipoComunicacao.Modem : H7xThread = mKernel.AdicionaCardModem("COM" & .PortaCOM, .IP, .Catraca)
-                Case TipoComunicacao.GPRS : H7xThread = mKernel(.Catraca, stuC7X.PortaTCPIP, Kernel7x.SModoComunicacao.cmcOffline)
+                Case TipoComunicacao.GPRS : H7xThread = mKernel.AdicionaCardGprs(.Catraca, stuC7X.PortaTCPIP, Kernel7x.SModoComunicacao.cmcOffline)
             End Select
         End With
 

@@ -1,4 +1,4 @@
-Imports DLL_Henry.Kernel7x
+Imports Kernel7x
 Imports System.Drawing
 Imports System.Threading
 Imports System.Windows.Forms
@@ -447,7 +447,7 @@ Partial Public Class Henry7x
             If mKernel Is Nothing Then
                 ' The component is activated by its COM class ID. If that class is not registered,
                 ' CreateInstance throws and the catch returns False.
-                mKernel = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(New Guid(CLSID_KERNEL))), Kernel7x.Alternativo)
+                mKernel = CType(CreateObject("Kernel7x.Alternativo"), Kernel7x.Alternativo)
             End If
             Return True
 

@@ -166,11 +166,11 @@ Public Class HenryCatmec3
             strResposta.Append(CodigoEventoOnline.Negado)
         Else
             Select Case resposta.Liberacao
-                Case TiposRespostaOnline.LiberadoSimples
+                Case TiposRespostaOnline.AmbosOsLados
                     strResposta.Append(CodigoEventoOnline.LiberadoSimples)
-                Case TiposRespostaOnline.LiberadoEntrada
+                Case TiposRespostaOnline.Entrada
                     strResposta.Append(CodigoEventoOnline.LiberaEntrada)
-                Case TiposRespostaOnline.LiberadoSaida
+                Case TiposRespostaOnline.Saida
                     strResposta.Append(CodigoEventoOnline.LiberaSaida)
             End Select
         End If
