@@ -199,11 +199,11 @@ Public Class CqsTca
         Select Case respostaOnline.Liberacao
             Case TiposRespostaOnline.Negado
                 tipoAciona = 0
-            Case TiposRespostaOnline.LiberadoMotor1
+            Case TiposRespostaOnline.Entrada
                 tipoAciona = 1
-            Case TiposRespostaOnline.LiberadoMotor2
+            Case TiposRespostaOnline.Saida
                 tipoAciona = 2
-            Case TiposRespostaOnline.LiberadoAmbosMotores
+            Case TiposRespostaOnline.AmbosOsLados
                 tipoAciona = 3
         End Select
 

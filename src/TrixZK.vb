@@ -1263,7 +1263,7 @@ falhaConfig:
     Private Function IdentificarTemplateCodigo(tipoEquip As Byte) As String
         ' This prefix becomes the first part of template codes built in RecebeListaDigitais.
         Select Case tipoEquip
-            Case TipoEquipamento.ControlID
+            Case Equipamentos.TipoEquipamento.ControlID
                 Return "ControlID"
             Case Else
                 Return "TrixZK"

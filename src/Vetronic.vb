@@ -705,7 +705,7 @@ Public Class Vetronic
         stringSql.Append("from pessoas ")
         stringSql.Append("where n_identificador is not null")
         stringSql.Append(" AND estado <> ")
-        stringSql.Append(TiposEstadoPessoa.Inativo)
+        stringSql.Append(TipoEstadoPessoa.Desligado)
         ' n_identificador is text, and the cast makes the ordering numeric.
         stringSql.Append(" order by cast(n_identificador as float)")
 
