@@ -504,8 +504,10 @@ Public Class CqsTca
     Private Function ConsistirDadosAcesso(ByVal dadosAcesso As DadosAcesso) As Boolean
         Dim matricula As Long
 
-        ' Timeout packets and packets whose Matricula is not numeric raise no event.
+        ' Timeout packets and packets whose Matricula is not numeric raise no event. Arm-turn
+        ' packets carry no Matricula and always pass.
         If dadosAcesso.TipoInfo = TipoInformacao.TimeoutDeAcionamento Then Return False
+        If dadosAcesso.TipoInfo = TipoInformacao.GiroDeBraco Then Return True
         If Not Long.TryParse(dadosAcesso.Matricula, matricula) Then Return False
 
         Return True
