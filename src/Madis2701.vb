@@ -225,7 +225,7 @@ Public Class Madis2701
             Case TiposRespostaOnline.Saida
                 tipoRegistroResposta = TipoRegistro.saida
 
-            Case TiposRespostaOnline.Ambos
+            Case TiposRespostaOnline.AmbosOsLados
                 tipoRegistroResposta = TipoRegistro.Ambos
 
         End Select
@@ -302,6 +302,7 @@ Public Class Madis2701
                 Return CriarRespostaOfflineErro("Falha ao conectar com o equipamento")
             End If
 
+            m_eventoConfiguracoes.Reset()
             m_comunicacao.Configuracao(m_codigoEquipamento)
 
             AguardarRetornoAsync(m_eventoConfiguracoes)
@@ -339,6 +340,7 @@ Public Class Madis2701
                 Return CriarRespostaOfflineErro("Falha ao conectar com o equipamento")
             End If
 
+            m_eventoDataHora.Reset()
             m_comunicacao.DataHora(m_codigoEquipamento, Now, Now)
 
             AguardarRetornoAsync(m_eventoDataHora)
@@ -502,7 +504,7 @@ Public Class Madis2701
 
         For Each pessoa As DataRow In tabelaDePessoas.Rows
 
-            Select Case DirectCast(pessoa("estado"), TipoEstadoPessoa)
+            Select Case CType(pessoa("estado"), TipoEstadoPessoa)
 
                 Case TipoEstadoPessoa.Ativo
                     tabelaResultado.ImportRow(pessoa)
@@ -591,6 +593,7 @@ Public Class Madis2701
                                                             CType(m_configuracoesEquipamento.SentidoGiro, COMUNIC_IP_RealTime.SentidoGiro),
                                                             TipoAck.Ack1, False)
 
+        m_eventoConexao.Reset()
         m_comunicacao.ConectarRelogio(m_codigoEquipamento)
         AguardarRetornoAsync(m_eventoConexao)
 
@@ -609,9 +612,8 @@ Public Class Madis2701
 
     Private Sub AguardarRetornoAsync(evento As Threading.ManualResetEvent)
 
-        ' The reset marks a wait as pending, and the completion handlers report only while
-        ' their event is reset.
-        evento.Reset()
+        ' The caller resets the event before issuing the command, which marks a wait as
+        ' pending; the completion handlers report only while their event is reset.
         ' Waits in 10 ms slices with no overall limit, calling DoEvents between slices so the
         ' component's events can reach the handlers. It returns only once a completion handler
         ' or the Error handler sets the event.
@@ -630,6 +632,7 @@ Public Class Madis2701
                 Return CriarRespostaOfflineErro("Falha ao conectar com o equipamento")
             End If
 
+            m_eventoLimparLista.Reset()
             m_comunicacao.AnulaLista(m_codigoEquipamento)
             AguardarRetornoAsync(m_eventoLimparLista)
             If Me.m_retornoAsync = False Then
@@ -666,6 +669,7 @@ Public Class Madis2701
 
             m_comunicacao.AdicionaCrachasLista("lista")
             ' The list name must match the one given to AdicionaCrachasLista.
+            m_eventoEnviarLista.Reset()
             m_comunicacao.EnviarListaNova(m_codigoEquipamento, "lista")
             AguardarRetornoAsync(m_eventoEnviarLista)
 
@@ -825,6 +829,21 @@ Public Class Madis2701
             .EhSaida = tipoDoRegistro = COMUNIC_IP_RealTime.TipoRegistro.saida
         End With
         RaiseEvent GirouBraco(m_dadosEquipamento, registroGirou)
+
+    End Sub
+
+    ''' <summary>
+    ''' Punches the clock sends after connecting are kept only while RecebeRegistrosOffline
+    ''' collects, and each one restarts its collection window.
+    ''' </summary>
+    Private Sub m_comunicacao_RegistroOffline(numeroRelogio As Short, numeroCracha As String, tipoDoRegistro As TipoRegistro, funcao As Byte, dataHora As Date) _
+        Handles m_comunicacao.RegistroOffline
+
+        If Not m_recebendoOffline Then Exit Sub
+        m_registrosOffline.Add(New stuDADOSOFFLINE With {.Matricula = TiraZerosEsquerda(numeroCracha), .Data = dataHora.Date, .Hora = dataHora.ToString("HH:mm:ss"),
+                               .EquipamentoID = m_dadosEquipamento.ID, .EquipamentoCodigo = m_dadosEquipamento.Codigo, .Funcao = funcao, .Confirmado = True,
+                               .TipoRegistro = If(tipoDoRegistro = COMUNIC_IP_RealTime.TipoRegistro.saida, TiposRegistroAcesso.Saida, TiposRegistroAcesso.Entrada)})
+        m_dataUltimoRegistroOffline = Now
 
     End Sub
 
