@@ -49,6 +49,8 @@ Public Class Dimep
             Return False
         End If
 
+        ' Cleared here, so the monitor of a reconnect runs until the next Desconectar.
+        _finalizar = False
         MonitorarConexaoEquipamento()
 
         Return True
