@@ -655,14 +655,14 @@ Public Class Vetronic
     ''' <summary>
     ''' Blocks the calling thread, checking every 50 ms, until the process exits, with no time
     ''' limit. The working directory is CaminhoApp, and relative paths in the arguments depend on
-    ''' it.
+    ''' it. It is given with the system's separator: Mono does not map a backslash there.
     ''' </summary>
     Private Sub ExecutarPrograma(programa As String, parametros As String)
         Dim meuMegaComm = New Process()
 
         With meuMegaComm
             .StartInfo = New ProcessStartInfo(programa, parametros) With {
-                .WorkingDirectory = _sessao.CaminhoApp
+                .WorkingDirectory = _sessao.CaminhoApp.Replace("\", Path.DirectorySeparatorChar)
             }
 
             .Start()
@@ -858,7 +858,7 @@ Public Class Vetronic
         Else
             ' A successful megacomm run that creates no Registros.txt means nothing was stored,
             ' and that is not treated as an error.
-            If File.Exists(_sessao.CaminhoApp & "vetronic\Registros.txt") = False Then
+            If File.Exists(_sessao.CaminhoApp & "Vetronic\Registros.txt") = False Then
                 RaiseEvent Mensagem(_sessao.TraduzPalavra("Não há registros a receber"))
                 Return resposta
             End If
@@ -899,6 +899,9 @@ Public Class Vetronic
             End If
 
             Dim arquivoBatidas = New ArquivoDeBatidas(_sessao)
+            ' When the reader types could not be read, channels 1 to 3 are left NaoInformado and
+            ' the read is tried again on the next download.
+            Dim leitores = If(_configuracoesLeitor, New ConfiguracoesLeitores())
 
             Using sR = New StreamReader(_sessao.CaminhoApp & "\Vetronic\Registros.txt")
                 Dim linha As String
@@ -925,11 +928,11 @@ Public Class Vetronic
                         Case 0
                             informacao.TipoPeriferico = TiposPerifericos.Teclado
                         Case 1
-                            informacao.TipoPeriferico = _configuracoesLeitor.Leitor1
+                            informacao.TipoPeriferico = leitores.Leitor1
                         Case 2
-                            informacao.TipoPeriferico = _configuracoesLeitor.Leitor2
+                            informacao.TipoPeriferico = leitores.Leitor2
                         Case 3
-                            informacao.TipoPeriferico = _configuracoesLeitor.Leitor3
+                            informacao.TipoPeriferico = leitores.Leitor3
                     End Select
 
                     Select Case informacoes(5)

@@ -44,7 +44,7 @@ Namespace Global.Galnelia.DBA
         Private ReadOnly mParametros As New List(Of ValorComando)
 
         Private Shared ReadOnly mPadroesInjecao As New Regex(
-            "--|/\*|\*/|;|\bxp_|\bsp_executesql\b|\bexec(ute)?\s*\(|" &
+            "--|/\*|\*/|;\s*(select|insert|update|delete|drop|alter|create|exec|truncate)\b|\bxp_|\bsp_executesql\b|\bexec(ute)?\s*\(|" &
             "'\s*(or|and)\s+'?[\w ]*'?\s*(=|<|>|like\b)|" &
             "\b(drop|alter|create|truncate)\s+(table|database|view|procedure|index)\b|" &
             "\bdelete\s+from\b|\binsert\s+into\b|\bupdate\s+\w+\s+set\b|\bunion(\s+all)?\s+select\b",

@@ -17,7 +17,6 @@ Public Class CqsTcaTestes
     Private Shared Function NovoCqs(ByRef s As Sessao) As CqsTca
         s = NovaSessao()
         Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("pt-BR")
-        s.CaminhoApp &= Path.DirectorySeparatorChar
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "libTCA.so"), s.CaminhoApp & "TCA.dll")
         Return New CqsTca(s)
     End Function
