@@ -199,11 +199,11 @@ Public Class CqsTca
         Select Case respostaOnline.Liberacao
             Case TiposRespostaOnline.Negado
                 tipoAciona = 0
-            Case TiposRespostaOnline.LiberadoMotor1
+            Case TiposRespostaOnline.Entrada
                 tipoAciona = 1
-            Case TiposRespostaOnline.LiberadoMotor2
+            Case TiposRespostaOnline.Saida
                 tipoAciona = 2
-            Case TiposRespostaOnline.LiberadoAmbosMotores
+            Case TiposRespostaOnline.AmbosOsLados
                 tipoAciona = 3
         End Select
 
@@ -504,8 +504,10 @@ Public Class CqsTca
     Private Function ConsistirDadosAcesso(ByVal dadosAcesso As DadosAcesso) As Boolean
         Dim matricula As Long
 
-        ' Timeout packets and packets whose Matricula is not numeric raise no event.
+        ' Timeout packets and packets whose Matricula is not numeric raise no event. Arm-turn
+        ' packets carry no Matricula and always pass.
         If dadosAcesso.TipoInfo = TipoInformacao.TimeoutDeAcionamento Then Return False
+        If dadosAcesso.TipoInfo = TipoInformacao.GiroDeBraco Then Return True
         If Not Long.TryParse(dadosAcesso.Matricula, matricula) Then Return False
 
         Return True
