@@ -4,8 +4,6 @@ Imports Galnelia.Comum.DependenciaOnline
 Imports Galnelia.Comum.Equipamentos
 Imports Galnelia.Comum.Tipagens
 Imports System.Text
-Imports Galnelia.AcessoDados
-Imports Galnelia.Comum.DigiconMcaNet.BloquearDesbloquearHorario
 
 Partial Public Class DigiconMcaNet
     Implements IEquipamentoOffline
@@ -46,7 +44,7 @@ Partial Public Class DigiconMcaNet
 
             ' Direct indexing needs the entry made by AdicionarEquipamentoOffline. The pendency is
             ' registered before the command is sent.
-            _pendenciasComunicacaoOffline(codigoEquipamento).Add(Pendencia.StatusLista)
+            _pendenciasComunicacaoOffline(codigoEquipamento).Add(Pendencia.ReceberStatusLista)
             System.Threading.Thread.Sleep(1000)
 
             If Not EnviarComandoRecebeStatusLista(codigoEquipamento) Then

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Math
 Imports System.IO
-Imports Equipamentos
+Imports Galnelia.Comum.Equipamentos
 Imports NiTgen.SDK.NBioBSP
 Imports NiTgen.SDK.NBioBSP.NBioAPI
 Imports DigiconFrameworkServer.Objects.CommandObjects

@@ -66,6 +66,7 @@ Partial Public Class DigiconMcaNet
         IsAlive = 11
         ReceberStatusEntradasDigitais = 12
         ReceberStatusSaidasDigitais = 13
+        EnviandoBiometriasPessoa = 14
     End Enum
 
     Public Enum TipoAcesso
@@ -305,6 +306,7 @@ Partial Public Class DigiconMcaNet
         Public Property CatracaInvertida As Boolean
         Public Property Urna As Boolean
         Public Property TempoAcionamentoCatraca As Integer
+        Public Property GravarFiltroPessoa As Boolean
 
         Public ReadOnly Property AcionamentosLiberado As IEnumerable(Of Acionamento)
             Get
@@ -402,6 +404,8 @@ Partial Public Class DigiconMcaNet
             Teclado = 4
             BiometriaHandkey = 5
             MRA = 6
+            Cpf = 7
+            Ldap = 8
         End Enum
 
     End Class

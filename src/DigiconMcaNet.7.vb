@@ -26,6 +26,13 @@ Partial Public Class DigiconMcaNet
         ExcluirRegistro = 2
     End Enum
 
+    ''' <summary>
+    ''' Card technology (CardTec) of the cards sent with a person.
+    ''' </summary>
+    Public Enum TiposCartoes As Byte
+        ASK = 0
+    End Enum
+
     Public Enum TipoComando As Byte
         Bloquear = 0
         Desbloquear = 1

@@ -5,9 +5,9 @@ Partial Public Class DigiconMcaNet
 
     Partial Public Class DadosConfiguracoes
 
-        Private _leitoras As List(Of LeitoraDigicon)
+        Private _leitoras As New List(Of LeitoraDigicon)
 
-        Private _entradasDigitais As List(Of EntradaDigital)
+        Private _entradasDigitais As New List(Of EntradaDigital)
 
         Public Property NumeroEquipamento As Integer
 
@@ -297,9 +297,9 @@ Partial Public Class DigiconMcaNet
 
     Private Function RetornaQuantidadeMaximaDigitaisConfigurada(quantidadeMaxima As DadosConfiguracoes.QuantidadeMaximaBiometrias) As Integer
         Select Case quantidadeMaxima
-            Case DadosConfiguracoes.QuantidadeMaximaBiometrias.Quinhentos
+            Case DadosConfiguracoes.QuantidadeMaximaBiometrias.Quantidade500
                 Return 500
-            Case DadosConfiguracoes.QuantidadeMaximaBiometrias.TresMil
+            Case DadosConfiguracoes.QuantidadeMaximaBiometrias.Quantidade3000
                 Return 3000
             Case Else
                 Return TIME_OUT_IS_ALIVE

@@ -62,6 +62,8 @@ Public Enum TiposPerifericos As Byte
     Mifare
     Biometria
     Outros
+    Biometria_synpress_facial_touch
+    Biometria_facial_longo_alcance
     Todos = Byte.MaxValue
 End Enum
 

@@ -45,6 +45,8 @@ Public Class Equipamentos
     Public Enum TipoEquipamento As Byte
         Card_V = 3
         ControlID = 26
+        McaNet = 22
+        Mca = 24
     End Enum
 
 #End Region
