@@ -2136,6 +2136,51 @@ Limpa:              'Limpa buffer de entrada
     End Function
 
     ''' <summary>
+    ''' Receives one packet of stored records into the punch file and the offline list. The payload
+    ''' is the record count, then each record as in an online frame (171): the identifier as ASCII
+    ''' text ended by a zero byte, day, month, year minus 2000, hour, minute, second, direction (1 =
+    ''' exit) and peripheral.
+    ''' </summary>
+    Private Function RecebePacoteRegistros(ByVal arqBATIDAS As ArquivoDeBatidas) As stuRESPOSTA_OFFLINE
+        Dim bytDADOS() As Byte
+        Dim intPOS, intREG As Integer
+        Dim stuREG As stuDADOSOFFLINE
+        Dim sbMATRICULA As New StringBuilder
+        Dim stuRESP As New stuRESPOSTA_OFFLINE
+
+        bytDADOS = EnviaRecebePacote(McaNetComandos.ReceberPacoteRegs, Nothing, stuRESP)
+        If stuRESP.ErroComunicacao = True Then Return stuRESP
+
+        intPOS = 1
+        For intREG = 1 To bytDADOS(0)
+            sbMATRICULA.Length = 0
+            Do While bytDADOS(intPOS) <> 0
+                sbMATRICULA.Append(Chr(bytDADOS(intPOS)))
+                intPOS += 1
+            Loop
+            intPOS += 1
+
+            stuREG = New stuDADOSOFFLINE
+            stuREG.Matricula = sbMATRICULA.ToString
+            stuREG.Data = New Date(2000 + bytDADOS(intPOS + 2), bytDADOS(intPOS + 1), bytDADOS(intPOS))
+            stuREG.Hora = New TimeSpan(bytDADOS(intPOS + 3), bytDADOS(intPOS + 4), bytDADOS(intPOS + 5)).ToString
+            stuREG.TipoRegistro = If(bytDADOS(intPOS + 6) = 1, TiposRegistroAcesso.Saida, TiposRegistroAcesso.Entrada)
+            ' McaNetTipoPeriferico numbers Teclado to Biometria from 0, TiposPerifericos from 1.
+            stuREG.TipoPeriferico = CType(bytDADOS(intPOS + 7) + 1, TiposPerifericos)
+            stuREG.EquipamentoID = stuEQUIP.ID
+            stuREG.EquipamentoCodigo = stuEQUIP.Codigo
+            stuREG.Confirmado = True
+            intPOS += 8
+
+            arqBATIDAS.InsereRegistro(stuREG.Matricula, stuREG.Data, stuREG.Hora, stuREG.TipoRegistro = TiposRegistroAcesso.Saida,
+                                      stuREG.EquipamentoID, 0, False, False, True, stuREG.TipoPeriferico)
+            lstDADOS_OFF.Add(stuREG)
+        Next intREG
+
+        Return stuRESP
+    End Function
+
+    ''' <summary>
     ''' Big-endian 16-bit value: 1 and 44 give 300. The range is 0-65535.
     ''' </summary>
     Private Function RetornaTamanhoPacote(ByVal Byte1 As Byte, ByVal Byte0 As Byte) As Integer
@@ -2312,7 +2357,7 @@ Limpa:              'Limpa buffer de entrada
         sbConsulta = New StringBuilder
         sbConsulta.Append("select id, n_identificador, nome, horario_id, estado, sem_digital, classificacao_id ")
         sbConsulta.Append("from pessoas where n_identificador is not null and estado <> ")
-        sbConsulta.Append(CByte(TipoEstadoPessoa.Demitido).ToString())
+        sbConsulta.Append(CByte(TipoEstadoPessoa.Desligado).ToString())
 
         If SomenteSemDigital = True Then
             sbConsulta.Append(" and sem_digital = ")
@@ -2332,7 +2377,7 @@ Limpa:              'Limpa buffer de entrada
         Try
             For Each drPES As DataRow In dtPES.Rows
                 Select Case CByte(drPES("estado"))
-                    Case CByte(TipoEstadoPessoa.Normal)
+                    Case CByte(TipoEstadoPessoa.Ativo)
                         ' A horario_id of 1 means the schedule is taken from the person's access
                         ' level on this terminal.
                         If CInt(drPES("horario_id")) = 1 Then 'normal
@@ -2360,11 +2405,11 @@ Limpa:              'Limpa buffer de entrada
                                 shtHOR = 998
                             End If
                         End If
-                    Case CByte(TipoEstadoPessoa.Visitante)
+                    Case CByte(TipoEstadoPessoa.Livre)
                         shtHOR = 999
                     Case CByte(TipoEstadoPessoa.Bloqueado)
                         shtHOR = 998
-                    Case CByte(TipoEstadoPessoa.Demitido)
+                    Case CByte(TipoEstadoPessoa.Desligado)
                         shtHOR = 998
                 End Select
 

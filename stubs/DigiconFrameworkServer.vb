@@ -285,7 +285,6 @@ End Namespace
 Namespace Global.DigiconFrameworkServer.Objects.App
 
     Public Enum ApplicationRunStatus
-        [Stop]
         Run
     End Enum
 
