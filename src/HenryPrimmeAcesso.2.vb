@@ -49,7 +49,7 @@ Partial Public Class HenryPrimmeAcesso
             If IsConnected = False Then
 
                 Resultado.ErroComunicacao = True
-                Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.CONEXAO)
+                Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.NaoConectado)
 
             Else
 
@@ -98,7 +98,7 @@ Partial Public Class HenryPrimmeAcesso
                         ' both match.
                         If TiraZerosEsquerda(myUltimoCodigoErro) = "26" Then
 
-                            Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.OUTROS)
+                            Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.ErroDesconhecido)
 
                         End If
 
@@ -164,7 +164,7 @@ Partial Public Class HenryPrimmeAcesso
             If IsConnected = False Then
 
                 Resultado.ErroComunicacao = True
-                Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.CONEXAO)
+                Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.NaoConectado)
 
             Else
                 Try
@@ -219,7 +219,7 @@ Partial Public Class HenryPrimmeAcesso
                         Catch tex As Exception
                             GravaErro(_sessao, tex)
                             Resultado.ErroComunicacao = True
-                            Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.TIMEOUT) & " " & tex.Message
+                            Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.FalhaAoReceberDados) & " " & tex.Message
                         End Try
 
                         Try
@@ -293,7 +293,7 @@ Partial Public Class HenryPrimmeAcesso
 
                         Catch ex As Exception
                             Resultado.ErroComunicacao = True
-                            Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.CONVERTER_BIO)
+                            Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.HouveErroDecodificar)
                             Return Resultado
                         End Try
 
@@ -305,7 +305,7 @@ Partial Public Class HenryPrimmeAcesso
 
                 Catch ex As Exception
                     Resultado.ErroComunicacao = True
-                    Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.TIMEOUT) & " " & ex.Message
+                    Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.FalhaAoReceberDados) & " " & ex.Message
                     Return Resultado
                 End Try
 
@@ -358,7 +358,7 @@ Partial Public Class HenryPrimmeAcesso
             If IsConnected = False Then
 
                 Resultado.ErroComunicacao = True
-                Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.CONEXAO)
+                Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.NaoConectado)
 
             Else
 
@@ -408,7 +408,7 @@ Partial Public Class HenryPrimmeAcesso
                                         Dim indice As Long
                                         Me.ObterProximoIndice(indice, DadosEquip)
                                         'da ultima pessoa incluida , para evitar conflitos de indice
-                                        If _listaPessoasNoEquipamento.Exists(Function(user As sDadosUsuario) user.Cartao.Matricula = usuario.Cartao.Matricula) Then
+                                        If _listaPessoasNoEquipamento.Exists(Function(user As sDadosUsuario) user.Cartao.NumeroCartao = usuario.Cartao.NumeroCartao) Then
                                             usuario.Cartao.Indice = indice.ToString
                                             usuario.Indice = indice.ToString
                                         End If
@@ -535,7 +535,7 @@ Partial Public Class HenryPrimmeAcesso
                             Catch ex As Exception When Resultado.ErroComunicacao = False
                                 GravaErro(_sessao, ex)
                                 Resultado.ErroComunicacao = True
-                                Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.TIMEOUT) & " " & ex.Message
+                                Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.FalhaAoReceberDados) & " " & ex.Message
                             End Try
 
                             e.Dispose()
@@ -668,7 +668,7 @@ Partial Public Class HenryPrimmeAcesso
 
             Catch ex As Exception
                 Resultado.ErroComunicacao = True
-                Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.CONVERTER_BIO)
+                Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.HouveErroDecodificar)
                 Return Resultado
             End Try
 

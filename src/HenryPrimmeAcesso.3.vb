@@ -45,9 +45,9 @@ Partial Public Class HenryPrimmeAcesso
         ' None of the Select Case blocks has a Case Else. An unmatched value leaves empty
         ' brackets, e.g. LAYOUT_TECLADO_USB[], and the key is still sent.
         Select Case configuracoes.LayoutTeclado
-          Case ConfiguracoesLayoutTeclado.Abnt
+          Case ConfiguracoesLayoutTeclado.ABNT2
             .Append("A")
-          Case ConfiguracoesLayoutTeclado.Us
+          Case ConfiguracoesLayoutTeclado.USA
             .Append("U")
         End Select
         .Append("]")
@@ -55,15 +55,15 @@ Partial Public Class HenryPrimmeAcesso
 
       .Append(PC_CONFIG_TIPO_VALIDA) : .Append("[")
       Select Case configuracoes.TipoValida
-        Case TiposValidacoes.Face
+        Case TiposValidacoes.Offline
           .Append("F")
-        Case TiposValidacoes.Outros
+        Case TiposValidacoes.Online
           .Append("O")
-        Case TiposValidacoes.ApenasLetraS
+        Case TiposValidacoes.OnOff
           .Append("A")
-        ' The letters are protocol codes, not initials of the enum names. Senha is S here but V
-        ' under ACESSO_USUARIO, and AcessoNegado is G.
-        Case TiposValidacoes.Senha
+        ' The letters are protocol codes, not initials of the enum names: ModoAcessoProx is S here,
+        ' LivreNaoCadastrados is V under ACESSO_USUARIO, and Negados is G.
+        Case TiposValidacoes.ModoAcessoProx
           .Append("S")
       End Select
       .Append("]")
@@ -74,9 +74,9 @@ Partial Public Class HenryPrimmeAcesso
           .Append("T")
         Case TiposGravacaoRegistro.Nenhum
           .Append("N")
-        Case TiposGravacaoRegistro.AcessoLiberado
+        Case TiposGravacaoRegistro.Liberados
           .Append("L")
-        Case TiposGravacaoRegistro.AcessoNegado
+        Case TiposGravacaoRegistro.Negados
           .Append("G")
       End Select
       .Append("]")
@@ -90,11 +90,11 @@ Partial Public Class HenryPrimmeAcesso
 
       .Append(PC_CONFIG_ACESSO_USUARIO) : .Append("[")
       Select Case configuracoes.AcessoUsuario
-        Case TipoAcessoUsuario.Biometria
+        Case TipoAcessoUsuario.BloquearNaoCadastrados
           .Append("B")
-        Case TipoAcessoUsuario.Senha
+        Case TipoAcessoUsuario.LivreNaoCadastrados
           .Append("V")
-        Case TipoAcessoUsuario.ListaDeAcesso
+        Case TipoAcessoUsuario.LivreTodos
           .Append("L")
       End Select
       .Append("]")
@@ -116,9 +116,9 @@ Partial Public Class HenryPrimmeAcesso
 
       .Append(PC_CONFIG_TIPO_COM) : .Append("[")
       Select Case configuracoes.TipoComunicacao
-        Case TiposComunicacao.SerialRS232
+        Case TiposComunicacao.Serial
           .Append("S")
-        Case TiposComunicacao.SerialRS485
+        Case TiposComunicacao.Serial485
           .Append("Q")
         Case TiposComunicacao.WiFi
           .Append("W")
@@ -189,11 +189,11 @@ Partial Public Class HenryPrimmeAcesso
         Select Case configuracoes.TamperExterno
           Case ConfiguracoesTamper.Desabilitado
             .Append("D")
-          Case ConfiguracoesTamper.ApenasFuncionarios
+          Case ConfiguracoesTamper.Alerta
             .Append("A")
-          Case ConfiguracoesTamper.Biometrias
+          Case ConfiguracoesTamper.Bloqueio
             .Append("B")
-          Case ConfiguracoesTamper.SistemaGalnelia
+          Case ConfiguracoesTamper.AlertaMaisBloqueio
             .Append("S")
         End Select
         .Append("]")
@@ -212,9 +212,9 @@ Partial Public Class HenryPrimmeAcesso
       Select Case configuracoes.CatracaTipoPlaca
         Case TipoPlacaCatraca.Desabilitado
           .Append("D")
-        Case TipoPlacaCatraca.HenryOriginal
-          .Append("H")
         Case TipoPlacaCatraca.Expansao
+          .Append("H")
+        Case TipoPlacaCatraca.Embarcada
           .Append("E")
       End Select
       .Append("]")

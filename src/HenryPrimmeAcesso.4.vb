@@ -446,7 +446,7 @@ Partial Public Class HenryPrimmeAcesso : Implements IEquipamentoOffline
                 Return RetornoDados
             ElseIf Not IsConnected Then
                 RetornoDados.ErroComunicacao = True
-                RetornoDados.MensagemErro = RetornaMensagemErro(HenryPrimmeAcesso.ResultadosComunicacao.NAO_CONECTADO_AO_EQUIPAMENTO_TCPIP)
+                RetornoDados.MensagemErro = RetornaMensagemErro(HenryPrimmeAcesso.ResultadosComunicacao.NaoConectado)
                 Return RetornoDados
             End If
 
@@ -469,7 +469,7 @@ Partial Public Class HenryPrimmeAcesso : Implements IEquipamentoOffline
                 RetornoDados = RecebeStatusInterno(False, Nothing, TiposStatus.QtdeRegistrosNaoColetados, numeroRegistrosPendentes)
 
                 If RetornoDados.ErroComunicacao Then
-                    RetornoDados.MensagemErro = RetornaMensagemErro(HenryPrimmeAcesso.ResultadosComunicacao.NAO_CONECTADO_AO_EQUIPAMENTO_TCPIP)
+                    RetornoDados.MensagemErro = RetornaMensagemErro(HenryPrimmeAcesso.ResultadosComunicacao.NaoConectado)
                     Return RetornoDados
                 End If
 
@@ -513,7 +513,7 @@ Partial Public Class HenryPrimmeAcesso : Implements IEquipamentoOffline
             ' was.
             GravaErro(_sessao, ex)
             RetornoDados.ErroComunicacao = True
-            RetornoDados.MensagemErro = RetornaMensagemErro(HenryPrimmeAcesso.ResultadosComunicacao.OCORREU_UM_ERRO_NA_EXECUCAO_DA_ROTINA) & " " & ex.Message
+            RetornoDados.MensagemErro = RetornaMensagemErro(HenryPrimmeAcesso.ResultadosComunicacao.ErroDesconhecido) & " " & ex.Message
         End Try
 
         ' The connection is closed only if this method opened it. It is also closed after

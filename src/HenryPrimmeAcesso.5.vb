@@ -123,8 +123,10 @@ Partial Public Class HenryPrimmeAcesso
 
             If LenComu Then
                 Dim RxBuf(LenComu) As Byte
-                Do While Me.mySTREAM.DataAvailable
-                    Dim RecCount As Integer = Me.mySTREAM.Read(Buffer, 0, tamanhoBuffer)
+                Do While Contador <= LenComu
+                    ' No more than this frame's bytes are taken, so a frame right behind it stays in the stream.
+                    Dim RecCount As Integer = Me.mySTREAM.Read(Buffer, 0, Math.Min(tamanhoBuffer, LenComu + 1 - Contador))
+                    If RecCount = 0 Then Exit Do
                     For r As Integer = 0 To RecCount - 1
                         If Contador <= LenComu Then
                             RxBuf(Contador) = Buffer(r)
@@ -190,8 +192,8 @@ Partial Public Class HenryPrimmeAcesso
         ' and stay outside it, so the final layout is STX, low, high, body, checksum, ETX.
         Dim valor_checksum As Byte = CheckSum(arr.ToArray)
         arr.Add(valor_checksum)
-        arr.Insert(0, Asc(ControlChars.Stx))
-        arr.Add(Asc(ControlChars.Etx))
+        arr.Insert(0, PC_STARTER_BYTE)
+        arr.Add(PC_ENDER_BYTE)
     End Sub
 
 #End Region
@@ -214,19 +216,19 @@ Partial Public Class HenryPrimmeAcesso
                 Return _sessao.TraduzPalavra("Falha ao receber dados")
             Case ResultadosComunicacao.HouveErroComunicacao
                 Return _sessao.TraduzPalavra("Houve um erro na comunicação com o equipamento")
-            Case ResultadosComunicacao.FalhaDecodificacao
+            Case ResultadosComunicacao.HouveErroDecodificar
                 Return _sessao.TraduzPalavra("Falha na decodificação dos dados recebidos")
             Case ResultadosComunicacao.NaoConectado
                 Return _sessao.TraduzPalavra("Não foi possível conectar com o equipamento")
-            Case ResultadosComunicacao.LimiteAtingido
+            Case ResultadosComunicacao.NumeroMaximoDeEnvioDeUsuarios
                 Return _sessao.TraduzPalavra("Limite de cadastro de usuários atingido")
-            Case ResultadosComunicacao.ComunicacaoInvalida
+            Case ResultadosComunicacao.RespostaNaComunicacaoInvalida
                 Return _sessao.TraduzPalavra("Resposta de comunicação inválida")
-            Case ResultadosComunicacao.PessoaNaoEncontrada
+            Case ResultadosComunicacao.UsuarioNaoEncontrandoNoEquipamento
                 Return _sessao.TraduzPalavra("Pessoa não encontrada no equipamento")
-            Case ResultadosComunicacao.DigitalNaoEncontrada
+            Case ResultadosComunicacao.BiometriaNaoEncotradaNoEquipamento
                 Return _sessao.TraduzPalavra("Biometria não encontrada no equipamento")
-            Case ResultadosComunicacao.SemErro
+            Case ResultadosComunicacao.OK
                 Return String.Empty
             Case Else
                 Return String.Empty
@@ -238,11 +240,11 @@ Partial Public Class HenryPrimmeAcesso
         Select Case Erro
             Case ResultadoConectar.FalhaAoConectar
                 Return _sessao.TraduzPalavra("Falha ao conectar com o equipamento")
-            Case ResultadoConectar.FaltaIP
+            Case ResultadoConectar.IPNaoInformado
                 Return _sessao.TraduzPalavra("IP não informado")
-            Case ResultadoConectar.FaltaPorta
+            Case ResultadoConectar.PortaNaoInformada
                 Return _sessao.TraduzPalavra("Porta não informada")
-            Case ResultadoConectar.Conectado
+            Case ResultadoConectar.OK
                 Return String.Empty
             Case Else
                 Return String.Empty
@@ -287,7 +289,7 @@ Partial Public Class HenryPrimmeAcesso
                 End If
             Catch ex As Exception
                 resp.ErroComunicacao = True
-                resp.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.FalhaDecodificacao)
+                resp.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.HouveErroDecodificar)
                 Return resp
             End Try
         End If
@@ -415,6 +417,8 @@ Partial Public Class HenryPrimmeAcesso
                             If resp.ErroComunicacao = False Then Exit For
                         Next
                         If resp.ErroComunicacao Then GoTo SAIR
+                        ' A chunk that added nothing ends the reading, even short of the count.
+                        If pessoas_equip.Count.ToString = valorReceber Then Exit While
                     End While
 
                     ''Vê se no que recebeu contém algum usuário que não esta no banco

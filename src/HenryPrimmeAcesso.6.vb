@@ -55,7 +55,7 @@ Partial Public Class HenryPrimmeAcesso
 
             If stRet.ErroComunicacao Then
                 stRet.ErroComunicacao = True
-                stRet.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.ErroComunicacao)
+                stRet.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.HouveErroComunicacao)
                 Return stRet
             End If
 
@@ -143,8 +143,8 @@ Partial Public Class HenryPrimmeAcesso
                     ' Field 6 gives the peripheral: 0 none, 1 or 6 reader 1, 2 or 7 reader 2,
                     ' 4 keypad, 3, 5 or 8 biometric, anything else Outros. For readers 1 and 2
                     ' the type follows that reader's configuration, and a configuration not
-                    ' listed leaves TipoPeriferico unset.
-                    periferico = CByte(dados(6))
+                    ' listed leaves TipoPeriferico unset. A record without field 6 counts as 0.
+                    periferico = If(dados.Length > 6, CByte(dados(6)), 0)
 
                     If periferico = 0 Then
                         .TipoPeriferico = TiposPerifericos.NaoInformado
@@ -752,5 +752,45 @@ Partial Public Class HenryPrimmeAcesso
         Return stRet
 
     End Function
+
+    ''' <summary>
+    ''' What the online loop shares with the threads it starts: the driver (fd) and the text of the
+    ''' last frame read (fc). The nested classes raise the driver's events from those threads.
+    ''' </summary>
+    Private Class ai
+        Public fd As HenryPrimmeAcesso
+        Public fc As StringBuilder
+
+        ''' <summary>
+        ''' fg raises ExistemRegistrosOffline with the count in fe.
+        ''' </summary>
+        Public Class aj
+            Public ff As ai
+            Public fe As String
+
+            Public Sub fg()
+                Dim evento = ff.fd.ExistemRegistrosOfflineEvent
+                If evento IsNot Nothing Then evento(ff.fd._online_equip.ID, CInt(fe))
+            End Sub
+        End Class
+
+        ''' <summary>
+        ''' fj raises RegistroOnline with the access in fh; fk raises EventoOnline with the frame text.
+        ''' </summary>
+        Public Class ak
+            Public fi As ai
+            Public fh As sAcessoOnline
+
+            Public Sub fj()
+                Dim evento = fi.fd.RegistroOnlineEvent
+                If evento IsNot Nothing Then evento(fh)
+            End Sub
+
+            Public Sub fk()
+                Dim evento = fi.fd.EventoOnlineEvent
+                If evento IsNot Nothing Then evento(fi.fd._online_equip.ID, fi.fc.ToString)
+            End Sub
+        End Class
+    End Class
 
 End Class

@@ -58,7 +58,7 @@ Partial Public Class HenryPrimmeAcesso
         If dadosFinal.Exists(Function(x) x = "00") Then
 
             retorno.ErroComunicacao = True
-            retorno.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.Sem_Erro)
+            retorno.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.OK)
             retorno.MensagemErro &= ". "
             retorno.MensagemErro &= _sessao.TraduzPalavra("Pessoas não enviadas", False, False)
             retorno.MensagemErro &= ": "
@@ -398,11 +398,11 @@ Partial Public Class HenryPrimmeAcesso
 
                 If Not ehArgos Then
                     Select Case cartoes(indice).Cartao.Posicao
-                        Case PosicaoCartao.Nenhuma
+                        Case PosicaoCartao.Fora
                             .Append("0")
-                        Case PosicaoCartao.Normal
+                        Case PosicaoCartao.Dentro
                             .Append("1")
-                        Case PosicaoCartao.Mestre
+                        Case PosicaoCartao.MantemUltimoEstado
                             .Append("2")
                     End Select
                 End If

@@ -123,7 +123,7 @@ Partial Public Class HenryPrimmeAcesso
 
         If Not IsConnected Then
             retorno.ErroComunicacao = True
-            retorno.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.SemConexao)
+            retorno.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.NaoConectado)
             Return retorno
         End If
 
@@ -142,7 +142,7 @@ Partial Public Class HenryPrimmeAcesso
 
         If Not SendData(BufferEnviar.ToArray()) Then
             retorno.ErroComunicacao = True
-            retorno.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.ErroEnviar)
+            retorno.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.FalhaAoEnviarDados)
             Return retorno
         End If
 
@@ -154,7 +154,7 @@ Partial Public Class HenryPrimmeAcesso
 
             If dResposta.Erro Then
                 retorno.ErroComunicacao = True
-                retorno.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.ErroReceber)
+                retorno.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.FalhaAoReceberDados)
                 Return retorno
             End If
 
@@ -181,7 +181,7 @@ Partial Public Class HenryPrimmeAcesso
                 ' character by character.
                 If Not dResposta.BufferComu(3 + cont) = Asc(comando.Chars(cont)) Then
                     retorno.ErroComunicacao = True
-                    retorno.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.ComandoNaoConfere)
+                    retorno.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.RespostaNaComunicacaoInvalida)
                 End If
             Next
         End If
@@ -275,13 +275,13 @@ Partial Public Class HenryPrimmeAcesso
         Dim sentido As String = ""
 
         Select Case liberacao
-            Case TipoLiberacaoCatraca.Ambos
+            Case TipoLiberacaoCatraca.Bloqueado
                 sentido = "B"
             Case TipoLiberacaoCatraca.Entrada
                 sentido = "E"
             Case TipoLiberacaoCatraca.Saida
                 sentido = "S"
-            Case TipoLiberacaoCatraca.Alarme
+            Case TipoLiberacaoCatraca.Ambos
                 sentido = "A"
         End Select
 
@@ -359,6 +359,8 @@ Partial Public Class HenryPrimmeAcesso
                 If retornos.ErroComunicacao Then
                     Return retornos
                 End If
+                ' A chunk that added nothing ends the download, even short of the count.
+                If _listaPessoasNoEquipamento.Count.ToString = qtdePessoasCadastradas Then Exit While
             End While
         End If
         indice = 1

@@ -239,6 +239,10 @@ Partial Public Class HenryPrimmeAcesso
         Provisorio
         CrachMestre
         Outros
+        Administrador
+        SuperMaster
+        Moderador
+        BloqueioTotal
     End Enum
 
     ''' <summary>
@@ -346,6 +350,7 @@ Partial Public Class HenryPrimmeAcesso
         NumeroMaximoDeEnvioDeUsuarios
         UsuarioNaoEncontrandoNoEquipamento
         BiometriaNaoEncotradaNoEquipamento
+        ErroDesconhecido
     End Enum
 
     ''' <summary>

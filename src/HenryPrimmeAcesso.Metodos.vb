@@ -633,7 +633,7 @@ Partial Public Class HenryPrimmeAcesso
             ' Any exception while parsing reports the reply as invalid. DadosEquip.Config is left
             ' untouched, so values already parsed from this reply are thrown away.
             RetornoCom.ErroComunicacao = True
-            RetornoCom.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.RetornoInvalido)
+            RetornoCom.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.RespostaNaComunicacaoInvalida)
             Return RetornoCom
 
         End Try

@@ -107,8 +107,6 @@ Partial Public Class HenryPrimmeAcesso
     ''' </summary>
     Private Const QTDE_REGISTROS_PACOTE As Byte = 50
     Private Const TAMANHO_TEMPLATE As Integer = 384
-    Private Const DIVISAO_PACOTE_ENVIO_PRIMME As Integer = 50
-    Private Const DIVISAO_PACOTE_ENVIO_ARGOS As Integer = 10
     Private Const DIVISAO_PACOTE_ENVIO_PRIMMESF As Integer = 5
 
     Private Const PING_N_VEZES As Integer = 3
@@ -147,9 +145,10 @@ Partial Public Class HenryPrimmeAcesso
 
 
 #Region "Suprema"
-    Private mHamSuprema As Suprema.UFScanner
-    Private manSuprema As Suprema.UFScannerManager = Nothing
-    Private mMatcher As Suprema.UFMatcher
+    ' The three fields below need the Suprema SDK stand-in of issue 7; they come back when it is in.
+    'Private mHamSuprema As Suprema.UFScanner
+    'Private manSuprema As Suprema.UFScannerManager = Nothing
+    'Private mMatcher As Suprema.UFMatcher
     Public Const UF_TEMPLATE_SIZE As Integer = 384
 #End Region
 
@@ -315,7 +314,7 @@ Partial Public Class HenryPrimmeAcesso
         strResposta.Append(TempoMensagem)
 
         strResposta.Append("]")
-        strResposta.Append(RemoveCaracteresReservados(Tira_Acentos(resposta.Mensagem)))
+        strResposta.Append(RemoveCaracteresReservados(Tira_Acentos(If(resposta.Mensagem, ""))))
         strResposta.Append("]")
 
         ' The reply is only stored here, not sent. IniciaOnline clears it so a new session never
@@ -330,7 +329,7 @@ Partial Public Class HenryPrimmeAcesso
     ''' </summary>
     Public Function RetornarPerifericoAmbosLados(ByVal Periferico As TiposPerifericos) As Boolean
         Select Case Periferico
-            Case TiposPerifericos.Codigo_de_barras
+            Case TiposPerifericos.Barras
                 If (_online_equip_config.Leitor1.Configuracao = ConfiguracoesLeitores.CodigoDeBarras) AndAlso (_online_equip_config.Leitor1.Direcao = TiposDirecoes.Ambos) Then
                     Return True
                 ElseIf _online_equip_config.Leitor2.Configuracao = ConfiguracoesLeitores.CodigoDeBarras AndAlso (_online_equip_config.Leitor2.Direcao = TiposDirecoes.Ambos) Then
@@ -340,13 +339,13 @@ Partial Public Class HenryPrimmeAcesso
                 Else
                     Return False
                 End If
-            Case TiposPerifericos.Leitor_biometrico
+            Case TiposPerifericos.Biometria
                 If (_online_equip_config.LeitorBiometria.Direcao = TiposDirecoes.Ambos) Then
                     Return True
                 Else
                     Return False
                 End If
-            Case TiposPerifericos.Leitor_de_cartao
+            Case TiposPerifericos.Mifare
                 If (_online_equip_config.Leitor1.Configuracao = ConfiguracoesLeitores.Mifare) AndAlso (_online_equip_config.Leitor1.Direcao = TiposDirecoes.Ambos) Then
                     Return True
                 ElseIf _online_equip_config.Leitor2.Configuracao = ConfiguracoesLeitores.Mifare AndAlso (_online_equip_config.Leitor2.Direcao = TiposDirecoes.Ambos) Then
@@ -437,7 +436,7 @@ Partial Public Class HenryPrimmeAcesso
             resposta.MensagemErro = RetornaMensagemErro(RespostaConexao)
         ElseIf Not IsConnected Then
             resposta.ErroComunicacao = True
-            resposta.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.SemConexao)
+            resposta.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.NaoConectado)
         Else
             Do
                 pacote = Nothing
@@ -460,7 +459,7 @@ Partial Public Class HenryPrimmeAcesso
                 Catch ex As Exception
                     GravaErro(_sessao, ex)
                     resposta.ErroComunicacao = True
-                    resposta.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.ErroReceber) & " " & ex.Message
+                    resposta.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.FalhaAoReceberDados) & " " & ex.Message
                 End Try
 
                 Dim RetornaItens As Boolean = True
@@ -530,7 +529,7 @@ Partial Public Class HenryPrimmeAcesso
                 Catch ex As Exception
                     ' This path returns without calling Desconectar, unlike the other exits.
                     resposta.ErroComunicacao = True
-                    resposta.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.ErroConverterDigitais)
+                    resposta.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.HouveErroDecodificar)
                     Return resposta
                 End Try
 
