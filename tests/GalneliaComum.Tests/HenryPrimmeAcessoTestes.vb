@@ -292,7 +292,7 @@ Public Class HenryPrimmeAcessoTestes
         Dim s = NovaSessao()
         Using sim As New SimuladorPrimmeAcesso
             sim.Mensagens = "2[BOM DIA[5[[3[[1["
-            sim.PausaNoMeioDaResposta = 300
+            sim.PausaNoMeioDaResposta = 1000
             Dim equip = Equipamento(s, sim)
             Dim driver As New HenryPrimmeAcesso(s)
 
