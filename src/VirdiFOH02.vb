@@ -1,4 +1,5 @@
 Imports Galnelia.Comum.ScannersDigitais
+Imports System.Drawing
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Text
@@ -687,7 +688,7 @@ Public Class VirdiFOH02
         Else
             For i As Integer = 0 To CInt(maxDeviceCount - 1L)
                 _hamsters.Add(New Hamster With {
-                                  .ID = CType(deviceList(i).NameID + deviceList(i).Instance << 8, Short),
+                                  .ID = CType(deviceList(i).NameID + (deviceList(i).Instance << 8), Short),
                                   .Nome = deviceList(i).Name,
                                   .Descricao = deviceList(i).Description})
             Next
