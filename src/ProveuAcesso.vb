@@ -675,7 +675,7 @@ FIM:
         If indiceOnline = -1 Then Return False
 
         ' Both display texts are padded to 15 characters.
-        Dim sErro As Integer = objPROVEU.ListaEquipamentos(indiceOnline).LiberarAcesso( _
+        Dim sErro As Integer = objPROVEU.ListaEquipamentos(listaOnline.Item(indiceOnline).Indice).LiberarAcesso( _
            operacao, _
           minhaSESSAO.TraduzPalavra("Acesso").PadRight(15, " "), _
           minhaSESSAO.TraduzPalavra("Liberado").PadRight(15, " "), 5)
@@ -883,7 +883,7 @@ FIM:
                             ' as not exit.
                             oArquivoBatidas.InsereRegistro(bRegistro.Matricula, bRegistro.Data, bRegistro.Hora, (bRegistro.TipoRegistro = TiposRegistroAcesso.Saida), numero_equipamento, bRegistro.Funcao, False, bRegistro.Negado, bRegistro.Confirmado, bRegistro.TipoPeriferico)
 
-                            Dim indiceIndice As Integer
+                            Dim indiceIndice As Integer = -1
 
                             For j As Integer = 0 To listaOnline.Count - 1
                                 If listaOnline.Item(j).stEquip.ID = DadosEquip.ID Then
@@ -892,7 +892,7 @@ FIM:
                                 End If
                             Next
 
-                            If indiceIndice = -1 Then
+                            If indiceIndice = -1 And listaOnline.Count > 0 Then
                                 respostaOffline.ErroComunicacao = True
                                 respostaOffline.MensagemErro = minhaSESSAO.TraduzPalavra("Equipamento") & " " & minhaSESSAO.TraduzPalavra("não encontrado")
                                 Return respostaOffline
@@ -1700,7 +1700,7 @@ FIM:
         ElseIf t = TipoAcaoLeitor.EntradaSaida Then
             Return "ENTRADASAIDA"
         ElseIf t = TipoAcaoLeitor.Entrada Then
-            Return "ENTRADASAIDA"
+            Return "ENTRADA"
         ElseIf t = TipoAcaoLeitor.Saida Then
             Return "SAIDA"
         ElseIf t = TipoAcaoLeitor.SaidaEntrada Then

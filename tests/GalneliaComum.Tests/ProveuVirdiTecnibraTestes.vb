@@ -120,4 +120,149 @@ Public Class ProveuVirdiTecnibraTestes
         Assert.Equal("22", remoto.VerificarTemplate(Dedo(2)))
     End Sub
 
+    Private Shared Function NovaSessaoProveu() As Sessao
+        Dim s = NovaSessao()
+        s.CaminhoApp &= Path.DirectorySeparatorChar
+        Comunicador.Terminais.Clear()
+        Return s
+    End Function
+
+    Private Shared Function NovoTerminal(ByVal Numero As String) As Terminal
+        Dim mTerminal As New Terminal With {.Numero = Numero, .IP = "127.0.0.1"}
+        Comunicador.Terminais.Add(mTerminal)
+        Return mTerminal
+    End Function
+
+    <Fact>
+    Public Sub ProveuAcesso_envia_pessoas_configuracoes_relogio_e_digitais_coleta_e_abre_o_gerenciador()
+        Dim s = NovaSessaoProveu()
+        Cria_Database(s).RetornaTabela("insert into pessoas (id, nome, n_identificador, sem_digital, estado, master, horario_id) values " &
+            "(1, 'José Ávila', '1234', 0, 0, 0, 0), (2, 'Bloqueado', '99', 0, 3, 0, 0), (3, 'Mestre', '77', 1, 2, 1, 0)")
+        Cria_Database(s).RetornaTabela("insert into numeros_especiais values ('555')")
+        Cria_Database(s).RetornaTabela("insert into equipamentos (id, codigo, descricao, tipo) values (5, '7', 'Catraca', 30)")
+        Dim terminal = NovoTerminal("0007")
+        Dim proveu As New ProveuAcesso(s)
+        Dim config = proveu.RetornaConfig(Nothing)
+        config.SenhaNovaEquipamento = "4321"
+        config.Leitor1 = ProveuAcesso.TipoAcaoLeitor.Entrada
+        Dim equip As New Equipamentos.stuEQUIPAMENTO With {.ID = 5, .Codigo = "7", .Config = proveu.RetornaString(config)}
+
+        Assert.Null(proveu.EnviarPessoasConfiguracoes(equip, False, False).MensagemErro)
+        Assert.Equal({"0000000000000077;Mestre          ;NAO;SIM;7", "0000000000001234;Jose Avila      ;SIM;SIM;0", "0000000000000555;             555;NAO;SIM;0"},
+                     ENCODING_WINDOWS_1252.GetString(terminal.Arquivos("Usuarios.prv")).Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        Assert.Contains("Leitor1=ENTRADA" & Environment.NewLine, ENCODING_WINDOWS_1252.GetString(terminal.Arquivos("Configuracao.ini")))
+        Assert.Equal("4321", terminal.Senha)
+        equip.Config = CStr(Valor(s, "select config from equipamentos where id = 5"))
+        Assert.Equal("4321", proveu.RetornaConfig(equip.Config).SenhaEquipamento)
+
+        Assert.Null(proveu.EnviaDataHora(equip).MensagemErro)
+        Assert.InRange((Now - terminal.DataHora).TotalSeconds, 0, 60)
+        terminal.Registros.Add("1234;15/03/2024;08:01;0;0;3;E;0;0;0")
+        Assert.Null(proveu.RecebeRegistrosOffline(equip).MensagemErro)
+        Assert.Equal({"1234;15/03/2024;08:01:00;E;7;255;0;0;1;5"}, File.ReadAllLines(s.CaminhoApp & "Batidas.txt"))
+        Assert.Single(proveu.RetornaListaDadosOffline())
+
+        Cadastrar(s, "1234", 1)
+        Dim lista As New ScannersDigitais.DataTableListaDigitais
+        lista.IncluirLinha("1234", "1", False, False, "1234-1", ScannersDigitais.TiposBiometrias.Virdi)
+        Assert.Null(proveu.EnviarDigitais(equip, lista).MensagemErro)
+        Dim digitais = terminal.Arquivos("Digitais.bin")
+        Assert.Equal(807, digitais.Length)
+        Assert.Equal({CByte(210), CByte(4), CByte(0), CByte(0), CByte(1), CByte(32), CByte(3)}, digitais.Take(7).ToArray())
+        Assert.Equal(Dedo(1), digitais.Skip(7).Take(200).ToArray())
+        Assert.Null(proveu.ApagarDigitais(equip, {"1234-1"}).MensagemErro)
+        Assert.Equal({CByte(210), CByte(4), CByte(0), CByte(0), CByte(0), CByte(32), CByte(3)}, terminal.Arquivos("Digitais.bin"))
+
+        Assert.Null(proveu.ExecutaGerenciadorBiometrico(equip).MensagemErro)
+        Assert.True(terminal.GerenciadorAberto)
+        Assert.Equal("O Gerenciador biométrico já esta em execução", proveu.ExecutaGerenciadorBiometrico(equip).MensagemErro)
+    End Sub
+
+    <Fact>
+    Public Sub ProveuAcesso_online_recebe_acessos_responde_libera_reconecta_e_finaliza()
+        Dim s = NovaSessaoProveu()
+        Cadastrar(s, "1234", 1)
+        Dim terminal = NovoTerminal("0007"), outro = NovoTerminal("0008")
+        terminal.Registros.Add("1234;15/03/2024;08:01;0;0;1;E;0;0;0")
+        Dim proveu As New ProveuAcesso(s)
+        Dim estados As New List(Of String), registros As New List(Of String), situacoes As New List(Of String), comOffline As New List(Of Integer)
+        AddHandler proveu.MudouEstadoOnline, Sub(c, id)
+                                                 SyncLock estados
+                                                     estados.Add(id & "=" & c)
+                                                 End SyncLock
+                                             End Sub
+        AddHandler proveu.ExistemRegistrosOffline, Sub(id) comOffline.Add(id)
+        AddHandler proveu.RegistroOnline, Sub(indice, id, cracha, periferico, operacao, dataHora, mestre) registros.Add(String.Join(";", indice, id, cracha, periferico, operacao))
+        AddHandler proveu.StatusOnline, Sub(id, situacao) situacoes.Add(id & "=" & situacao.ToString())
+        proveu.CarregarListaDigitais()
+        proveu.LigaOnline(New Equipamentos.stuEQUIPAMENTO With {.ID = 5, .Codigo = "7", .IP = "127.0.0.1"})
+        proveu.LigaOnline(New Equipamentos.stuEQUIPAMENTO With {.ID = 6, .Codigo = "8", .IP = "127.0.0.1"})
+        Assert.True(Esperar(Function() estados.Contains("5=True") AndAlso estados.Contains("6=True") AndAlso comOffline.Contains(5)))
+        Assert.Single(proveu.RetornaListaDadosOffline(5))
+
+        terminal.SolicitarAcesso("", 3, 1, "15/03/2024 08:02", "", Dedo(1))
+        Assert.True(Esperar(Function() registros.Count = 1))
+        Assert.Equal("0;5;1234;Biometria;Entrada", registros(0))
+        proveu.RespondeOnline(0, ProveuAcesso.TipoAcaoAcesso.LiberarEntrada, ProveuAcesso.TipoAcaoBiometria.NaoExige, "Bem vindo", "Ana", 3)
+        Assert.Equal("RESPOSTA;1;0;Bem vindo;Ana;5", terminal.Comandos.Last())
+        terminal.InformarStatus(1)
+        Assert.True(Esperar(Function() situacoes.Contains("5=GirouEntrada")))
+
+        ' Records collected for a device that is not online stay out of the online devices' lists.
+        outro.Registros.Add("77;15/03/2024;08:03;0;0;1;E;0;0;0")
+        Assert.Equal("Equipamento não encontrado", proveu.RecebeRegistrosOffline(New Equipamentos.stuEQUIPAMENTO With {.ID = 9, .Codigo = "9"}).MensagemErro)
+        Assert.Single(proveu.RetornaListaDadosOffline(5))
+        Assert.Empty(proveu.RetornaListaDadosOffline(6))
+
+        terminal.Desligar()
+        Assert.True(Esperar(Function() estados.Contains("5=False")))
+        terminal.Ligado = True
+        Assert.True(Esperar(Function() estados.LastIndexOf("5=True") > estados.IndexOf("5=False")))
+        Assert.True(proveu.LiberarAcesso(5, 1))
+        Assert.Equal("LIBERAR;1;Acesso;Liberado;5", terminal.Comandos.Last())
+        proveu.FinalizaOnline(5)
+        Assert.False(proveu.LiberarAcesso(5, 1))
+        Assert.True(proveu.LiberarAcesso(6, 2))
+        Assert.Equal("LIBERAR;2;Acesso;Liberado;5", outro.Comandos.Last())
+        proveu.FinalizaOnline(6)
+    End Sub
+
+    <Fact>
+    Public Sub ProveuAcesso_arquivo_de_coleta_da_sentido_negado_confirmado_e_periferico()
+        Dim s = NovaSessaoProveu()
+        Dim terminal = NovoTerminal("0007")
+        terminal.Registros.AddRange({"1234;15/03/2024;08:01;0;0;1;E;1;0;0", "1234;15/03/2024;12:00;0;1;2;S;1;0;0", "77;16/03/2024;13:30;0;0;5;D;0;0;0",
+                                    "77;16/03/2024;13:31;0;0;9;E", "88;16/03/2024;14:00;0;0;7;E;0;0;0"})
+        Dim proveu As New ProveuAcesso(s)
+        Dim config = proveu.RetornaConfig("")
+        config.TipoLeitor = ProveuAcesso.OpcoesTipoLeitor.Proximidade
+        Dim equip As New Equipamentos.stuEQUIPAMENTO With {.ID = 5, .Codigo = "7", .ControlarGiro = True, .Config = proveu.RetornaString(config)}
+
+        Assert.Null(proveu.RecebeRegistrosOffline(equip).MensagemErro)
+        equip.Catraca = True
+        terminal.Registros.AddRange({"1234;17/03/2024;08:00;0;0;1;E;1;0;0", "1234;17/03/2024;08:05;0;0;1;E;0;0;0"})
+        Assert.Null(proveu.RecebeRegistrosOffline(equip).MensagemErro)
+
+        Assert.Equal({"1234;15/03/2024;08:01:00;E;7;255;0;0;1;3", "1234;15/03/2024;12:00:00;S;7;255;0;1;1;1", "77;16/03/2024;13:30:00;E;7;255;0;0;0;5",
+                      "88;16/03/2024;14:00:00;E;7;255;0;0;1;6", "1234;17/03/2024;08:00:00;E;7;255;0;0;0;3", "1234;17/03/2024;08:05:00;E;7;255;0;0;1;3"},
+                     File.ReadAllLines(s.CaminhoApp & "Batidas.txt"))
+        Assert.Equal("Entrada Saida Registro Entrada", String.Join(" ", proveu.RetornaListaDadosOffline().Take(4).Select(Function(r) r.TipoRegistro)))
+        Assert.Equal("Equipamento não localizado", New ProveuAcesso(s).RecebeRegistrosOffline(New Equipamentos.stuEQUIPAMENTO With {.ID = 9, .Codigo = "9"}).MensagemErro)
+    End Sub
+
+    <Fact>
+    Public Sub ProveuAcesso_recusa_digitais_de_numero_longo_ou_nao_numerico()
+        Dim s = NovaSessaoProveu()
+        NovoTerminal("0007")
+        Cadastrar(s, "1234567890", 1)
+        Cadastrar(s, "12a", 2)
+        Dim equip As New Equipamentos.stuEQUIPAMENTO With {.ID = 5, .Codigo = "7"}
+        Dim lista As New ScannersDigitais.DataTableListaDigitais
+        lista.IncluirLinha("1234567890", "1", False, False, "1234567890-1", ScannersDigitais.TiposBiometrias.Virdi)
+        Assert.Equal("O campo N° Identificador deve possuir no máximo 9 dígitos", New ProveuAcesso(s).EnviarDigitais(equip, lista).MensagemErro)
+        lista.Clear()
+        lista.IncluirLinha("12a", "1", False, False, "12a-2", ScannersDigitais.TiposBiometrias.Virdi)
+        Assert.Equal("O campo N° Identificador deve conter somente números", New ProveuAcesso(s).EnviarDigitais(equip, lista).MensagemErro)
+    End Sub
+
 End Class
