@@ -1,45 +1,19 @@
 ' STAND-IN for the turnstile controller at the other end of the TCA line (see stubs/TCA/tca.c): a
 ' TCP server on 127.0.0.1 that a test starts. It hands out the packets a test queued, one a poll
 ' until confirmed, keeps the clock it was sent and lists the releases and denials it got. While
-' Desligada it refuses every command, as a controller that stopped answering.
-Imports System.Net
+' Desligada it refuses every command, as a controller that stopped answering. The line number
+' CqsTca opens is Porta - 30000 (PortaCOM one more).
 Imports System.Net.Sockets
 
 Public Class ControladoraTCA
+    Inherits ServidorTcpLocal
 
     Public ReadOnly Pacotes As New Concurrent.ConcurrentQueue(Of Byte())
     Public ReadOnly Comandos As New Concurrent.ConcurrentQueue(Of String)
     Public DataHora As String
     Public Desligada As Boolean
-    ''' <summary>
-    ''' The TCP port; the line number CqsTca opens is Porta - 30000 (PortaCOM one more).
-    ''' </summary>
-    Public ReadOnly Porta As Integer
-    Private _servidor As New TcpListener(IPAddress.Loopback, 0)
 
-    Public Sub New()
-        _servidor.Start()
-        Porta = CType(_servidor.LocalEndpoint, IPEndPoint).Port
-        Dim atendimento As New Threading.Thread(AddressOf Atender) With {.IsBackground = True}
-        atendimento.Start()
-    End Sub
-
-    Public Sub Parar()
-        _servidor.Stop()
-    End Sub
-
-    Private Sub Atender()
-        Try
-            Do
-                Dim cliente = _servidor.AcceptTcpClient()
-                Dim conversa As New Threading.Thread(Sub() Conversar(cliente)) With {.IsBackground = True}
-                conversa.Start()
-            Loop
-        Catch ex As SocketException
-        End Try
-    End Sub
-
-    Private Sub Conversar(cliente As TcpClient)
+    Protected Overrides Sub Conversar(cliente As TcpClient)
         Dim pacote As Byte() = Nothing
         Using leitor As New IO.StreamReader(cliente.GetStream(), Text.Encoding.ASCII),
               escritor As New IO.StreamWriter(cliente.GetStream(), Text.Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbLf}

@@ -5,12 +5,11 @@
 ' over the punches a test stored. Frames and commands for other pc/equipment codes are refused.
 ' SolicitarAcesso, GirarBraco and AvisarRegistros send what the device sends to the online host.
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 
 Public Class EquipamentoVetronic
+    Inherits ServidorTcpLocal
 
-    Public ReadOnly Porta As Integer
     Public CodigoComputador As String = "1"
     Public CodigoEquipamento As String = "2"
     Public Modelo As String = "3"
@@ -30,19 +29,7 @@ Public Class EquipamentoVetronic
     ''' </summary>
     Public DesligarAposColeta As Boolean
 
-    Private _servidor As New TcpListener(IPAddress.Loopback, 0)
     Private _online As New List(Of NetworkStream)
-
-    Public Sub New()
-        _servidor.Start()
-        Porta = CType(_servidor.LocalEndpoint, IPEndPoint).Port
-        Dim atendimento As New Threading.Thread(AddressOf Atender) With {.IsBackground = True}
-        atendimento.Start()
-    End Sub
-
-    Public Sub Parar()
-        _servidor.Stop()
-    End Sub
 
     Public Sub SolicitarAcesso(nIdentificador As String, sentido As String, canal As Integer)
         EnviarOnline("1;" & nIdentificador & ";" & sentido & ";" & canal & ";")
@@ -70,18 +57,7 @@ Public Class EquipamentoVetronic
         End SyncLock
     End Sub
 
-    Private Sub Atender()
-        Try
-            Do
-                Dim cliente = _servidor.AcceptTcpClient()
-                Dim conversa As New Threading.Thread(Sub() Conversar(cliente)) With {.IsBackground = True}
-                conversa.Start()
-            Loop
-        Catch ex As SocketException
-        End Try
-    End Sub
-
-    Private Sub Conversar(cliente As TcpClient)
+    Protected Overrides Sub Conversar(cliente As TcpClient)
         Dim fluxo = cliente.GetStream()
         SyncLock _online
             _online.Add(fluxo)

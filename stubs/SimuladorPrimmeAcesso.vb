@@ -4,18 +4,15 @@
 ' display messages, clock, users, cards, periods, schedules, fingerprints and punch records, and
 ' answers each command from what it holds: code 00 done, 26 not found / end of list, 27 template
 ' limit reached, 29 busy (for the next VezesOcupado frames of ComandoOcupado).
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
 
 Public Class SimuladorPrimmeAcesso
-    Implements IDisposable
+    Inherits ServidorTcpLocal
 
-    Private mServidor As TcpListener
     Private mFluxo As NetworkStream
     Private ReadOnly mTrava As New Object
 
-    Public ReadOnly Porta As Integer
     ''' <summary>Every command received, as "COMMAND+data".</summary>
     Public ReadOnly Comandos As New List(Of String)
     Public ReadOnly Configuracoes As New Dictionary(Of String, String)
@@ -40,14 +37,6 @@ Public Class SimuladorPrimmeAcesso
     ''' <summary>When set, each reply goes out in two halves this many milliseconds apart.</summary>
     Public PausaNoMeioDaResposta As Integer
 
-    Public Sub New()
-        mServidor = New TcpListener(IPAddress.Loopback, 0)
-        mServidor.Start()
-        Porta = CType(mServidor.LocalEndpoint, IPEndPoint).Port
-        Dim t As New Thread(AddressOf Aceita) With {.IsBackground = True}
-        t.Start()
-    End Sub
-
     ''' <summary>
     ''' Sends an online event (an access when it starts with "0]") on the open connection.
     ''' </summary>
@@ -55,23 +44,7 @@ Public Class SimuladorPrimmeAcesso
         Envia(mFluxo, "01+REON+00+" & Texto)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        mServidor.Stop()
-    End Sub
-
-    Private Sub Aceita()
-        Try
-            Do
-                Dim cliente = mServidor.AcceptTcpClient()
-                Dim t As New Thread(Sub() Atende(cliente)) With {.IsBackground = True}
-                t.Start()
-            Loop
-        Catch ex As Exception
-            ' Stopped.
-        End Try
-    End Sub
-
-    Private Sub Atende(ByVal Cliente As TcpClient)
+    Protected Overrides Sub Conversar(ByVal Cliente As TcpClient)
         Try
             Using Cliente
                 Dim fluxo = Cliente.GetStream()

@@ -7,13 +7,11 @@
 ' command, status) and the others with a data frame. Its stored records go out packet by packet;
 ' a deleted packet can be recovered. A test makes it push online records (171), turns (172) and
 ' polling requests (175).
-Imports System.Net
 Imports System.Net.Sockets
 
 Public Class TerminalMcaNetSimulado
-    Implements IDisposable
+    Inherits ServidorTcpLocal
 
-    Public ReadOnly Porta As Integer
     Public Codigo As Integer
     Public Configuracao As Byte() = New Byte(30) {}
     Public Relogio As Date
@@ -38,25 +36,14 @@ Public Class TerminalMcaNetSimulado
     Private ReadOnly _apagados As New List(Of Byte())
     Private _ultimoPacote As Integer
     Private _firmware As Byte()
-    Private ReadOnly _servidor As TcpListener
     Private _fluxo As NetworkStream
 
     ''' <summary>
     ''' Listens on the first free port from 23100 (the settings keep the port as a Short).
     ''' </summary>
     Public Sub New(numero As Integer)
+        MyBase.New(23100)
         Codigo = numero
-        For livre = 23100 To 23999
-            Try
-                _servidor = New TcpListener(IPAddress.Loopback, livre)
-                _servidor.Start()
-                Porta = livre
-                Exit For
-            Catch ex As SocketException
-            End Try
-        Next
-        Dim escuta As New Threading.Thread(AddressOf Aceitar) With {.IsBackground = True}
-        escuta.Start()
     End Sub
 
     Public ReadOnly Property RegistrosGuardados As Integer
@@ -95,18 +82,7 @@ Public Class TerminalMcaNetSimulado
         Return dados.ToArray()
     End Function
 
-    Private Sub Aceitar()
-        Try
-            While True
-                Dim cliente = _servidor.AcceptTcpClient()
-                Dim conexao As New Threading.Thread(Sub() Atender(cliente)) With {.IsBackground = True}
-                conexao.Start()
-            End While
-        Catch ex As Exception
-        End Try
-    End Sub
-
-    Private Sub Atender(cliente As TcpClient)
+    Protected Overrides Sub Conversar(cliente As TcpClient)
         Using cliente
             Dim fluxo = cliente.GetStream()
             _fluxo = fluxo
@@ -239,13 +215,9 @@ Public Class TerminalMcaNetSimulado
     End Sub
 
     Private Sub Escrever(bytes As Byte())
-        SyncLock _servidor
+        SyncLock Me
             _fluxo.Write(bytes, 0, bytes.Length)
         End SyncLock
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _servidor.Stop()
     End Sub
 
 End Class

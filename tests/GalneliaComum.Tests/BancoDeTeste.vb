@@ -12,6 +12,7 @@ Public Module BancoDeTeste
     Public Function NovaSessao(Optional ByVal UsuarioID As Integer = 1) As Sessao
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
         Threading.Thread.CurrentThread.CurrentUICulture = Threading.Thread.CurrentThread.CurrentCulture
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = Threading.Thread.CurrentThread.CurrentCulture
         Dim mPasta As String = Path.Combine(Path.GetTempPath(), "galnelia-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(mPasta)
         Dim mArquivo As String = Path.Combine(mPasta, "banco.sdf")
@@ -54,5 +55,25 @@ Public Module BancoDeTeste
         db.PreparaSelectComando(SQL)
         db.RetornaSelectComando()
     End Sub
+
+    ''' <summary>
+    ''' Registers the equipment as the program does and returns its id.
+    ''' </summary>
+    Public Function IncluiEquipamento(ByVal Sessao As Sessao, ByVal Equip As Equipamentos.stuEQUIPAMENTO) As Integer
+        Dim equipamentos As New Equipamentos(Sessao)
+        Assert.Equal(Equipamentos.ResultadoGravacaoEquipamento.OK, equipamentos.IncluirEquipamento(Equip))
+        Return equipamentos.RetornaID(Equip.Descricao)
+    End Function
+
+    ''' <summary>
+    ''' Waits until the condition holds (what another thread does), at most Segundos; returns it.
+    ''' </summary>
+    Public Function Esperar(ByVal Condicao As Func(Of Boolean), Optional ByVal Segundos As Integer = 15) As Boolean
+        Dim limite = Now.AddSeconds(Segundos)
+        While Not Condicao() AndAlso Now < limite
+            Threading.Thread.Sleep(50)
+        End While
+        Return Condicao()
+    End Function
 
 End Module

@@ -114,7 +114,6 @@ Public Class ComunicacaoExternaTestes
 
     <Fact>
     Public Sub Sistema_nao_registrado_nao_marca_registro_nem_faz_pesquisa()
-        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("pt-BR")
         Using site As New SiteGalnelia()
             Dim s = NovaSessao()
             Assert.False(s.TestaRegistroSistema())
@@ -133,7 +132,6 @@ Public Class ComunicacaoExternaTestes
 
     <Fact>
     Public Sub Pesquisa_de_satisfacao_primeira_verificacao_grava_a_data()
-        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("pt-BR")
         Dim s = NovaSessao()
         Assert.False(New PesquisaSatisfacao().DeveRealizarPesquisaSatisfacao(s).Result)
         Assert.Equal(Now.ToString("dd/MM/yyyy"), s.LerConfig("DataPesquisaSatisfacao"))

@@ -16,7 +16,6 @@ Public Class CqsTcaTestes
 
     Private Shared Function NovoCqs(ByRef s As Sessao) As CqsTca
         s = NovaSessao()
-        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("pt-BR")
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "libTCA.so"), s.CaminhoApp & "TCA.dll")
         Return New CqsTca(s)
     End Function
@@ -24,13 +23,6 @@ Public Class CqsTcaTestes
     Private Shared Function Equip(controladora As ControladoraTCA) As Equipamentos.stuEQUIPAMENTO
         Return New Equipamentos.stuEQUIPAMENTO With {.ID = 4, .Codigo = "1", .PortaCOM = CShort(controladora.Porta - 30000 + 1)}
     End Function
-
-    Private Shared Sub Esperar(condicao As Func(Of Boolean))
-        Dim limite = Now.AddSeconds(10)
-        While Not condicao() AndAlso Now < limite
-            Threading.Thread.Sleep(50)
-        End While
-    End Sub
 
     <Fact>
     Public Sub Online_entrega_leitura_e_giro_e_envia_respostas()

@@ -19,13 +19,6 @@ Public Class DimepTestes
         Return relogio
     End Function
 
-    Private Shared Sub Esperar(condicao As Func(Of Boolean), Optional segundos As Integer = 10)
-        Dim limite = Now.AddSeconds(segundos)
-        While Not condicao() AndAlso Now < limite
-            Threading.Thread.Sleep(50)
-        End While
-    End Sub
-
     <Fact>
     Public Sub Acesso_online_e_respondido_e_giro_e_data_hora_chegam()
         Dim equip As Equipamentos.stuEQUIPAMENTO = Nothing

@@ -9,10 +9,6 @@ Public Class EquipamentosTestes
                                                      .TabelaEspecificaRefeicao = 5, .VersaoEpron = 7}
     End Function
 
-    Private Shared Sub Exec(s As Sessao, SQL As String)
-        Cria_Database(s).RetornaTabela(SQL)
-    End Sub
-
     <Fact>
     Public Sub Equipamento_incluido_alterado_e_localizado()
         Dim s = NovaSessao()
@@ -22,7 +18,7 @@ Public Class EquipamentosTestes
         Dim id = eq.RetornaID("Portaria")
         Assert.True(id > 0)
         Assert.Equal("Portaria", eq.RetornaDescricao(id))
-        Exec(s, "update equipamentos set tipo_veiculo_id = 2 where id = " & id)
+        Executa(s, "update equipamentos set tipo_veiculo_id = 2 where id = " & id)
 
         Dim d As Equipamentos.stuEQUIPAMENTO
         Assert.True(eq.LocalizarEquipamento("Portaria", d))
@@ -116,18 +112,18 @@ Public Class EquipamentosTestes
             Tuple.Create("insert into usuarios_restricoes_equips (equipamento_id) values ({0})", x.RegistrosEmRestricoesUsuarios),
             Tuple.Create("insert into tempo_entre_acessos values (" & dois & ", {0}, 5)", x.RegistrosEmTempoEntreAcessos)}
         For Each b In bloqueios
-            Exec(s, String.Format(b.Item1, um))
+            Executa(s, String.Format(b.Item1, um))
             Assert.Equal(b.Item2, eq.ExcluirEquipamento(um))
             For Each limpa In {"delete from eventos_acessos", "update equipamentos set controlador_id = null", "delete from equipamentos_consistencia",
                                "delete from niveis_itens", "delete from usuarios_restricoes_equips", "delete from tempo_entre_acessos"}
-                Exec(s, limpa)
+                Executa(s, limpa)
             Next
         Next
         Assert.Equal(um, eq.RetornaID("Um"))
 
         eq.IncluirTempoEntreAcessos(um, dois, 30)
-        Exec(s, "insert into pessoas_digitais_envios values (" & um & ")")
-        Exec(s, "insert into eventos_registros (equipamento_id) values (" & um & ")")
+        Executa(s, "insert into pessoas_digitais_envios values (" & um & ")")
+        Executa(s, "insert into eventos_registros (equipamento_id) values (" & um & ")")
         Assert.Equal(x.OK, eq.ExcluirEquipamento(um))
         Assert.Equal(0L, CLng(Valor(s, "select (select count(*) from tempo_entre_acessos) + (select count(*) from pessoas_digitais_envios) + (select count(*) from eventos_registros) + (select count(*) from equipamentos where id = " & um & ")")))
         Assert.Equal(x.RegistroNaoEncontrado, eq.ExcluirEquipamento(um))
@@ -162,9 +158,9 @@ Public Class EquipamentosTestes
         Assert.Equal(0, eq.RetornaTabelaTempoEntreAcesso(henry).Rows.Count)
 
         ' Henry with Epron 7 over USB must disconnect; a NULL Epron version reads as 0.
-        Exec(s, "update equipamentos set tipo_com = " & CInt(TipoComunicacao.USB) & " where id = " & henry)
+        Executa(s, "update equipamentos set tipo_com = " & CInt(TipoComunicacao.USB) & " where id = " & henry)
         Assert.True(eq.RequerDesconectar(henry))
-        Exec(s, "update equipamentos set versao_epron = null where id = " & henry)
+        Executa(s, "update equipamentos set versao_epron = null where id = " & henry)
         Assert.False(eq.RequerDesconectar(henry))
         Assert.False(eq.RequerDesconectar(8, 7, 3))
 
@@ -185,7 +181,7 @@ Public Class EquipamentosTestes
     <Fact>
     Public Sub Catalogo_de_modelos_filtrado_pelas_licencas()
         Dim s = NovaSessao()
-        Exec(s, "insert into equipamentos_modelos values (101, 'Acme', 'Leitor X', 'prg.exe', null, 1)")
+        Executa(s, "insert into equipamentos_modelos values (101, 'Acme', 'Leitor X', 'prg.exe', null, 1)")
         s.SalvarConfig("EQUIP_HENRY", "True")
         s.SalvarConfig("EQUIP_ZK", "True")
         Dim lista As New ListaEquipamentosDisponiveis(s)

@@ -3,10 +3,6 @@
 ''' </summary>
 Public Class FinanceiroTestes
 
-    Private Shared Sub Executa(ByVal s As Sessao, ByVal SQL As String)
-        Cria_Database(s).RetornaTabela(SQL, 0)
-    End Sub
-
     Private Shared Function D(ByVal Data As Date) As String
         Return Data.ToString("\'yyyy-MM-dd 00:00:00\'")
     End Function

@@ -44,14 +44,6 @@ Public Class HenryPrimmeAcessoTestes
         Return lista
     End Function
 
-    Private Shared Sub Espera(condicao As Func(Of Boolean))
-        Dim limite = Now.AddSeconds(20)
-        While Not condicao() AndAlso Now < limite
-            Threading.Thread.Sleep(50)
-        End While
-        Assert.True(condicao())
-    End Sub
-
     <Fact>
     Public Sub Configuracoes_enviadas_e_lidas_de_volta_relogio_mensagens_e_status()
         Dim s = NovaSessao()
@@ -202,10 +194,10 @@ Public Class HenryPrimmeAcessoTestes
                                               End Sub
 
             driver.IniciaOnline(equip)
-            Espera(Function() estados.Contains(True) AndAlso pendentes = 1)
+            Assert.True(Esperar(Function() estados.Contains(True) AndAlso pendentes = 1, 20))
 
             sim.EnviarEvento("0]0123]10/05/2024 08:00:00]2]0]5]")
-            Espera(Function() sim.RespostasOnline.Count = 1)
+            Assert.True(Esperar(Function() sim.RespostasOnline.Count = 1, 20))
             Assert.Equal("30]3]]", sim.RespostasOnline(0))
             Assert.Equal("0123", acesso.Matricula)
             Assert.True(acesso.EhSaida)
@@ -213,14 +205,14 @@ Public Class HenryPrimmeAcessoTestes
             Assert.Equal(equip.ID, acesso.EquipamentoID)
 
             sim.EnviarEvento("9]PORTA ABERTA")
-            Espera(Function() evento = "9]PORTA ABERTA")
+            Assert.True(Esperar(Function() evento = "9]PORTA ABERTA", 20))
 
             driver.EnviarLiberacaoCatracaUnica()
-            Espera(Function() sim.RespostasOnline.Count = 2)
+            Assert.True(Esperar(Function() sim.RespostasOnline.Count = 2, 20))
             Assert.Equal("4]3] Acesso Liberado]", sim.RespostasOnline(1))
 
             driver.SolicitarInicioColetaOff()
-            Espera(Function() Not driver.ColetaOffEmEspera)
+            Assert.True(Esperar(Function() Not driver.ColetaOffEmEspera, 20))
             Assert.Equal({"1"}, sim.Coletados)
 
             ' Paused, a caller uses the online connection for its own command.
@@ -231,9 +223,9 @@ Public Class HenryPrimmeAcessoTestes
 
             ' Sent straight away; the loop takes the device's answers as events.
             Assert.True(driver.EnviarLiberacaoCatracaContinuo(HenryPrimmeAcesso.TipoLiberacaoCatraca.Entrada))
-            Espera(Function() sim.Comandos.Contains("EC+EXP_TIPO_LIBERACAO[E]"))
+            Assert.True(Esperar(Function() sim.Comandos.Contains("EC+EXP_TIPO_LIBERACAO[E]"), 20))
             Assert.True(driver.CancelarLiberacaoCatracaContinuo())
-            Espera(Function() sim.Comandos.Contains("EC+EXP_TIPO_LIBERACAO[B]"))
+            Assert.True(Esperar(Function() sim.Comandos.Contains("EC+EXP_TIPO_LIBERACAO[B]"), 20))
 
             driver.FinalizaOnline()
             Assert.False(estados.Last())

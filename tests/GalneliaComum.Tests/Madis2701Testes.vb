@@ -108,11 +108,4 @@ Public Class Madis2701Testes
         Assert.True(estados.First())
     End Sub
 
-    Private Shared Sub Esperar(condicao As Func(Of Boolean))
-        Dim limite = Now.AddSeconds(10)
-        While Not condicao() AndAlso Now < limite
-            Threading.Thread.Sleep(50)
-        End While
-    End Sub
-
 End Class

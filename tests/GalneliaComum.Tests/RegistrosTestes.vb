@@ -4,10 +4,6 @@
 ''' </summary>
 Public Class RegistrosTestes
 
-    Private Shared Sub Executa(ByVal s As Sessao, ByVal SQL As String)
-        Cria_Database(s).RetornaTabela(SQL)
-    End Sub
-
     Private Shared Function Logs(ByVal s As Sessao, ByVal Acoes As String) As Long
         Return CLng(Valor(s, "SELECT count(*) FROM logs WHERE acao_id IN (" & Acoes & ")"))
     End Function

@@ -131,7 +131,6 @@ Public Class SecMCANetTestes
 
     <Fact>
     Public Sub Online_registro_resposta_giro_e_polling()
-        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("pt-BR")
         Dim driver As New SecMCANet(Sessao())
         Dim estados As New List(Of Boolean)
         Dim giros As New List(Of Boolean)
@@ -142,23 +141,23 @@ Public Class SecMCANetTestes
         Using terminal As New TerminalMcaNetSimulado(300)
             driver.LigaOnline(Equipamento(terminal, driver))
             Try
-                DigiconMcaNetTestes.Esperar(Function() terminal.Pollings = 1)
+                Esperar(Function() terminal.Pollings = 1)
 
                 terminal.ApresentarCartao("4567", #3/5/2024 8:07:09 AM#, True, SecMCANet.McaNetTipoPeriferico.Mifare)
-                DigiconMcaNetTestes.Esperar(Function() registro.HasValue)
+                Esperar(Function() registro.HasValue)
                 Assert.Equal({"3", "4567", "05/03/2024 08:07:09", "True", "Mifare"}, {registro.Value.EquipamentoID.ToString(), registro.Value.NIdentificador,
                              registro.Value.DataHora.ToString("dd/MM/yyyy HH:mm:ss"), registro.Value.EhSaida.ToString(), registro.Value.Periferico.ToString()})
 
                 Assert.False(driver.EnviaRespostaOnline(TiposRespostaOnline.Saida, "Ate logo", 3).ErroComunicacao)
-                DigiconMcaNetTestes.Esperar(Function() terminal.RespostasOnline.Count = 1)
+                Esperar(Function() terminal.RespostasOnline.Count = 1)
                 Assert.Equal({2, 3}, terminal.RespostasOnline(0).Take(2).Select(Function(b) CInt(b)))
                 Assert.Equal("Ate logo".PadRight(32), System.Text.Encoding.ASCII.GetString(terminal.RespostasOnline(0), 2, 32))
 
                 terminal.GirarBraco(True)
-                DigiconMcaNetTestes.Esperar(Function() giros.Count = 1)
+                Esperar(Function() giros.Count = 1)
                 Assert.Equal({True}, giros)
                 terminal.PedirPolling()
-                DigiconMcaNetTestes.Esperar(Function() terminal.Pollings = 2)
+                Esperar(Function() terminal.Pollings = 2)
                 Assert.Equal(2, terminal.Pollings)
                 Assert.Equal({True}, estados)
             Finally

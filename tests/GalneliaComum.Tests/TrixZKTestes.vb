@@ -178,17 +178,13 @@ Public Class TrixZKTestes
         Dim equip As Equipamentos.stuEQUIPAMENTO = Nothing
         Dim terminal = NovoTerminal(equip)
         equip.Descricao = "ZK" : equip.Online = True
-        Dim equipamentos As New Equipamentos(s)
-        Assert.Equal(Equipamentos.ResultadoGravacaoEquipamento.OK, equipamentos.IncluirEquipamento(equip))
+        Dim id = IncluiEquipamento(s, equip)
         Dim zk As New TrixZK(s)
         Dim estados As New Concurrent.ConcurrentQueue(Of Boolean)
         AddHandler zk.MudouEstadoConexao, Sub(e, conectado) estados.Enqueue(conectado)
 
-        zk.AdcicionarEquipamentoReceberEventosOnline(equipamentos.RetornaID("ZK"))
-        Dim limite = Now.AddSeconds(10)
-        While estados.IsEmpty AndAlso Now < limite
-            Threading.Thread.Sleep(50)
-        End While
+        zk.AdcicionarEquipamentoReceberEventosOnline(id)
+        Esperar(Function() Not estados.IsEmpty)
 
         Assert.Equal({True}, estados.ToArray())
         Assert.Equal(32767, terminal.EventosRegistrados)

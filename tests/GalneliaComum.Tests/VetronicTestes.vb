@@ -8,7 +8,6 @@ Public Class VetronicTestes
 
     Private Shared Function NovoVetronic(ByRef s As Sessao, ByRef equip As Equipamentos.stuEQUIPAMENTO, equipamento As EquipamentoVetronic) As Vetronic
         s = NovaSessao()
-        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("pt-BR")
         Directory.CreateDirectory(s.CaminhoApp & "Vetronic")
         For Each nome In {"megacomm", "megaconfig2", "megaconfig2.exe"}
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FerramentasVetronic.exe"), Path.Combine(s.CaminhoApp, "Vetronic", nome))
@@ -16,11 +15,9 @@ Public Class VetronicTestes
         Dim pasta = s.CaminhoApp.Replace("\", "/") & "Vetronic/"
         Process.Start("chmod", "+x " & pasta & "megacomm " & pasta & "megaconfig2").WaitForExit()
         equip = New Equipamentos.stuEQUIPAMENTO With {.Codigo = "2", .Descricao = "Vetronic", .IP = "127.0.0.1", .TipoComunicacao = TipoComunicacao.TcpIP, .ControlarGiro = True}
-        Dim equipamentos As New Equipamentos(s)
-        Assert.Equal(Equipamentos.ResultadoGravacaoEquipamento.OK, equipamentos.IncluirEquipamento(equip))
-        equip.ID = equipamentos.RetornaID("Vetronic")
+        equip.ID = IncluiEquipamento(s, equip)
         equip.Config = "2;1;0;127.0.0.1;" & equipamento.Porta & ";10.0.0.1;255.255.255.0;127.0.0.1;3000"
-        equipamentos.SalvaConfig(equip.ID, equip.Config)
+        Call New Equipamentos(s).SalvaConfig(equip.ID, equip.Config)
         Return New Vetronic(s)
     End Function
 
@@ -168,13 +165,6 @@ Public Class VetronicTestes
         Assert.Equal({"77"}, coletas.ToArray())
         Assert.Equal({True, False, True, False}, estados.ToArray())
         equipamento.Parar()
-    End Sub
-
-    Private Shared Sub Esperar(condicao As Func(Of Boolean))
-        Dim limite = Now.AddSeconds(15)
-        While Not condicao() AndAlso Now < limite
-            Threading.Thread.Sleep(50)
-        End While
     End Sub
 
 End Class
