@@ -378,10 +378,10 @@ Public Class EnviarDadosSoftware
             Dim resultado As HttpResponseMessage
             Dim conteudo As FormUrlEncodedContent
             conteudo = New FormUrlEncodedContent(valores)
-            ' This blocks on Result until the post and its response complete, so the caller waits
-            ' on the network for each record.
             Dim endereco As String = _sessao.LerConfig("EnviarDadosEndereco")
             If endereco = "" Then endereco = "https://www.coleta-dados.example/ws_so/GravaDC.aspx?encoding=utf8"
+            ' This blocks on Result until the post and its response complete, so the caller waits
+            ' on the network for each record.
             resultado = client.PostAsync(endereco, conteudo).Result
 
             If resultado.IsSuccessStatusCode Then

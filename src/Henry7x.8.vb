@@ -445,8 +445,8 @@ Partial Public Class Henry7x
         Const CLSID_KERNEL As String = "4B679698-5334-4849-A580-AFD8CA5B9EA4"
         Try
             If mKernel Is Nothing Then
-                ' The component is activated by its COM class ID. If that class is not registered,
-                ' CreateInstance throws and the catch returns False.
+                ' The component is activated by its ProgId. If that class is not registered,
+                ' CreateObject throws and the catch returns False.
                 mKernel = CType(CreateObject("Kernel7x.Alternativo"), Kernel7x.Alternativo)
             End If
             Return True
