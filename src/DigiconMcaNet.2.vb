@@ -4,6 +4,8 @@ Imports Galnelia.Comum.DependenciaOnline
 Imports Galnelia.Comum.Equipamentos
 Imports Galnelia.Comum.Tipagens
 Imports System.Text
+Imports Galnelia.AcessoDados
+Imports Galnelia.Comum.DigiconMcaNet.BloquearDesbloquearHorario
 
 Partial Public Class DigiconMcaNet
     Implements IEquipamentoOffline

@@ -1139,15 +1139,14 @@ Public Class Equipamentos
 
     ''' <summary>
     ''' The inner join drops rows whose related device no longer exists. The label joins code and
-    ''' description with the + operator, or || on the SQL Server Compact backend (run over SQLite).
+    ''' description with the + operator.
     ''' </summary>
     Public Function RetornaTabelaTempoEntreAcesso(EquipamentoID As Integer) As DataTable
         Dim DAconsultas As New Consultas(minhaSESSAO)
         Dim dtTempoEntreAcesso As DataTable
         Dim sbSQL As New StringBuilder
-        Dim mais As String = If(minhaSESSAO.TipoBancoDeDados = TiposBancoDeDados.SQLServerCE, "||", "+")
 
-        sbSQL.Append("select tea.equip_relacionado_id, e.codigo " & mais & " ' - ' " & mais & " e.descricao as equip_relacionado, tea.tempo ")
+        sbSQL.Append("select tea.equip_relacionado_id, e.codigo + ' - ' + e.descricao as equip_relacionado, tea.tempo ")
         sbSQL.Append("from tempo_entre_acessos tea ")
         sbSQL.Append("inner join equipamentos e on tea.equip_relacionado_id = e.id ")
         sbSQL.Append("where tea.equipamento_id = ")

@@ -123,10 +123,8 @@ Partial Public Class HenryPrimmeAcesso
 
             If LenComu Then
                 Dim RxBuf(LenComu) As Byte
-                Do While Contador <= LenComu
-                    ' No more than this frame's bytes are taken, so a frame right behind it stays in the stream.
-                    Dim RecCount As Integer = Me.mySTREAM.Read(Buffer, 0, Math.Min(tamanhoBuffer, LenComu + 1 - Contador))
-                    If RecCount = 0 Then Exit Do
+                Do While Me.mySTREAM.DataAvailable
+                    Dim RecCount As Integer = Me.mySTREAM.Read(Buffer, 0, tamanhoBuffer)
                     For r As Integer = 0 To RecCount - 1
                         If Contador <= LenComu Then
                             RxBuf(Contador) = Buffer(r)
@@ -417,8 +415,6 @@ Partial Public Class HenryPrimmeAcesso
                             If resp.ErroComunicacao = False Then Exit For
                         Next
                         If resp.ErroComunicacao Then GoTo SAIR
-                        ' A chunk that added nothing ends the reading, even short of the count.
-                        If pessoas_equip.Count.ToString = valorReceber Then Exit While
                     End While
 
                     ''Vê se no que recebeu contém algum usuário que não esta no banco

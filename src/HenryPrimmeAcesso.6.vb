@@ -143,8 +143,8 @@ Partial Public Class HenryPrimmeAcesso
                     ' Field 6 gives the peripheral: 0 none, 1 or 6 reader 1, 2 or 7 reader 2,
                     ' 4 keypad, 3, 5 or 8 biometric, anything else Outros. For readers 1 and 2
                     ' the type follows that reader's configuration, and a configuration not
-                    ' listed leaves TipoPeriferico unset. A record without field 6 counts as 0.
-                    periferico = If(dados.Length > 6, CByte(dados(6)), 0)
+                    ' listed leaves TipoPeriferico unset.
+                    periferico = CByte(dados(6))
 
                     If periferico = 0 Then
                         .TipoPeriferico = TiposPerifericos.NaoInformado

@@ -359,8 +359,6 @@ Partial Public Class HenryPrimmeAcesso
                 If retornos.ErroComunicacao Then
                     Return retornos
                 End If
-                ' A chunk that added nothing ends the download, even short of the count.
-                If _listaPessoasNoEquipamento.Count.ToString = qtdePessoasCadastradas Then Exit While
             End While
         End If
         indice = 1

@@ -313,7 +313,7 @@ Partial Public Class HenryPrimmeAcesso
         strResposta.Append(TempoMensagem)
 
         strResposta.Append("]")
-        strResposta.Append(RemoveCaracteresReservados(Tira_Acentos(If(resposta.Mensagem, ""))))
+        strResposta.Append(RemoveCaracteresReservados(Tira_Acentos(resposta.Mensagem)))
         strResposta.Append("]")
 
         ' The reply is only stored here, not sent. IniciaOnline clears it so a new session never

@@ -163,7 +163,7 @@ Public Class SMSHumam
 
             Return strCONTEUDO
         Catch ex As Exception
-            Return "Erro: " & ex.Message
+            MsgBox("Erro: " & ex.Message)
         Finally
             ' Close everything.
             If Not IsNothing(request_stream) Then request_stream.Close()

@@ -679,7 +679,6 @@ Public Class Sessao
         ESPECIAL_CONSISTEM_MOTOROLA = xConfig_Especial.ToUpper().Contains("CONSISTEM_MOTOROLA")
         ESPECIAL_MODO_BILHETERIA = xConfig_Especial.ToUpper().Contains("MODO_BILHETERIA")
         ESPECIAL_INTEGRACAO_SAGRES = xConfig_Especial.ToUpper().Contains("INTEGRACAO_SAGRES")
-        ESPECIAL_SYTAVIO = xConfig_Especial.ToUpper().Contains("SYTAVIO")
 
         Dim cnsSql = New Consultas(Me)
         dt = cnsSql.RetornaTabela("SELECT mini_acesso FROM registro_sistema_config", 0, False)

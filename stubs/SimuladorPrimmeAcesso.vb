@@ -5,7 +5,6 @@
 ' answers each command from what it holds: code 00 done, 26 not found / end of list, 27 template
 ' limit reached, 29 busy (for the next VezesOcupado frames of ComandoOcupado).
 Imports System.Net.Sockets
-Imports System.Threading
 
 Public Class SimuladorPrimmeAcesso
     Inherits ServidorTcpLocal
@@ -34,8 +33,6 @@ Public Class SimuladorPrimmeAcesso
     Public ReadOnly RespostasOnline As New List(Of String)
     Public ComandoOcupado As String
     Public VezesOcupado As Integer
-    ''' <summary>When set, each reply goes out in two halves this many milliseconds apart.</summary>
-    Public PausaNoMeioDaResposta As Integer
 
     ''' <summary>
     ''' Sends an online event (an access when it starts with "0]") on the open connection.
@@ -215,13 +212,7 @@ Public Class SimuladorPrimmeAcesso
         quadro.Add(3)
         Dim b = quadro.ToArray()
         SyncLock mTrava
-            Dim metade = If(PausaNoMeioDaResposta > 0, b.Length \ 2, b.Length)
-            Fluxo.Write(b, 0, metade)
-            Fluxo.Flush()
-            If metade < b.Length Then
-                Thread.Sleep(PausaNoMeioDaResposta)
-                Fluxo.Write(b, metade, b.Length - metade)
-            End If
+            Fluxo.Write(b, 0, b.Length)
         End SyncLock
     End Sub
 

@@ -2,12 +2,14 @@
 ' only the members Galnelia.DBA.clsSQLCE calls, and hands them on to SQLite through Mono's
 ' Mono.Data.Sqlite: the file named by Data Source is opened as a SQLite 3 database (created when
 ' missing), every other key of the SQL CE connection string (Password, Max Database Size...) is
-' dropped, and the SQL function ucase is registered so the library's SQL runs unchanged.
+' dropped, the SQL function ucase is registered, and a + next to a quoted text literal is handed on
+' as || (SQLite's text join), so the library's SQL runs unchanged.
 ' Types: columns declared BOOLEAN come back as Boolean and DATETIME as DateTime (Mono.Data.Sqlite
 ' maps by the declared type). Booleans are stored as 1/0; dates as text 'yyyy-MM-dd HH:mm:ss'
 ' (ISO8601, which Mono.Data.Sqlite writes as "yyyy-MM-dd HH:mm:ss.FFFFFFF", so whole seconds, as
 ' clsSQLCE sends them, are stored exactly as the literals of clsSQLCE.DataSQL and compare with them).
 Imports System.Data.Common
+Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
 Namespace Global.System.Data.SqlServerCe
@@ -32,7 +34,7 @@ Namespace Global.System.Data.SqlServerCe
         End Function
 
         Public Overrides Function CreateCommand() As DbCommand
-            Return New SqliteCommand
+            Return New SqlCeCommand
         End Function
 
         Public Overrides Function CreateDataAdapter() As DbDataAdapter
@@ -77,6 +79,116 @@ Namespace Global.System.Data.SqlServerCe
                 End Select
             End Set
         End Property
+
+    End Class
+
+    ''' <summary>
+    ''' A SqliteCommand whose text is handed on with each + that stands next to a quoted text
+    ''' literal written as || (text joined with + in SQL CE). Literals themselves are left as they are.
+    ''' </summary>
+    Public NotInheritable Class SqlCeCommand
+        Inherits DbCommand
+
+        Private Shared ReadOnly JuncaoTexto As New Regex("'(?:[^']|'')*'|\+(?=\s*')|(?<='\s*)\+")
+        Private ReadOnly mComando As New SqliteCommand
+
+        Public Overrides Property CommandText As String
+            Get
+                Return mComando.CommandText
+            End Get
+            Set(ByVal value As String)
+                mComando.CommandText = If(value Is Nothing, Nothing, JuncaoTexto.Replace(value, Function(m) If(m.Value = "+", "||", m.Value)))
+            End Set
+        End Property
+
+        Public Overrides Property CommandTimeout As Integer
+            Get
+                Return mComando.CommandTimeout
+            End Get
+            Set(ByVal value As Integer)
+                mComando.CommandTimeout = value
+            End Set
+        End Property
+
+        Public Overrides Property CommandType As CommandType
+            Get
+                Return mComando.CommandType
+            End Get
+            Set(ByVal value As CommandType)
+                mComando.CommandType = value
+            End Set
+        End Property
+
+        Public Overrides Property DesignTimeVisible As Boolean
+            Get
+                Return mComando.DesignTimeVisible
+            End Get
+            Set(ByVal value As Boolean)
+                mComando.DesignTimeVisible = value
+            End Set
+        End Property
+
+        Public Overrides Property UpdatedRowSource As UpdateRowSource
+            Get
+                Return mComando.UpdatedRowSource
+            End Get
+            Set(ByVal value As UpdateRowSource)
+                mComando.UpdatedRowSource = value
+            End Set
+        End Property
+
+        Protected Overrides Property DbConnection As DbConnection
+            Get
+                Return mComando.Connection
+            End Get
+            Set(ByVal value As DbConnection)
+                mComando.Connection = CType(value, SqliteConnection)
+            End Set
+        End Property
+
+        Protected Overrides ReadOnly Property DbParameterCollection As DbParameterCollection
+            Get
+                Return mComando.Parameters
+            End Get
+        End Property
+
+        Protected Overrides Property DbTransaction As DbTransaction
+            Get
+                Return mComando.Transaction
+            End Get
+            Set(ByVal value As DbTransaction)
+                mComando.Transaction = CType(value, SqliteTransaction)
+            End Set
+        End Property
+
+        Public Overrides Sub Cancel()
+            mComando.Cancel()
+        End Sub
+
+        Public Overrides Sub Prepare()
+            mComando.Prepare()
+        End Sub
+
+        Public Overrides Function ExecuteNonQuery() As Integer
+            Return mComando.ExecuteNonQuery()
+        End Function
+
+        Public Overrides Function ExecuteScalar() As Object
+            Return mComando.ExecuteScalar()
+        End Function
+
+        Protected Overrides Function CreateDbParameter() As DbParameter
+            Return mComando.CreateParameter()
+        End Function
+
+        Protected Overrides Function ExecuteDbDataReader(ByVal behavior As CommandBehavior) As DbDataReader
+            Return mComando.ExecuteReader(behavior)
+        End Function
+
+        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+            If disposing Then mComando.Dispose()
+            MyBase.Dispose(disposing)
+        End Sub
 
     End Class
 

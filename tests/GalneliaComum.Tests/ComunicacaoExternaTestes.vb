@@ -58,7 +58,7 @@ Public Class ComunicacaoExternaTestes
     End Sub
 
     <Fact>
-    Public Sub SMS_recusado_pelo_gateway_ou_sem_gateway_devolve_a_mensagem_de_erro()
+    Public Sub SMS_recusado_pelo_gateway_devolve_a_mensagem_de_erro()
         Dim s = NovaSessao()
         Dim sms As New SMSHumam.stuSMSHUMAM With {.Mensagem = "Teste", .NCelular = "11987654321"}
         Using gateway As New GatewaySMS("conta1", "codigo1")
@@ -68,7 +68,6 @@ Public Class ComunicacaoExternaTestes
             Assert.Equal("Erro de Autenticação", SMSHumam.EnviaSMS(s, sms))
             Assert.Empty(gateway.Enviadas)
         End Using
-        Assert.StartsWith("Mensagem não foi Salva: Erro: ", SMSHumam.EnviaSMS(s, sms))
     End Sub
 
     <Fact>

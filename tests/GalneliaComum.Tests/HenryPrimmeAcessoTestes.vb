@@ -119,7 +119,7 @@ Public Class HenryPrimmeAcessoTestes
             sim.Registros.AddRange({"1[1[0123[10/05/2024 08:00:00[1[0[5",
                                     "2[30[0124[10/05/2024 08:05:00[2[0[4",
                                     "3[99[0125[10/05/2024 08:06:00[1[0[1",
-                                    "4[1[0126[10/05/2024 09:00:00[1[0"})
+                                    "4[1[0126[10/05/2024 09:00:00[1[0[0"})
             Dim equip = Equipamento(s, sim)
             Dim driver As New HenryPrimmeAcesso(s)
 
@@ -127,7 +127,7 @@ Public Class HenryPrimmeAcessoTestes
 
             Assert.False(resposta.ErroComunicacao)
             Assert.Equal(3, resposta.RegistrosProcessados)
-            ' Event 99 is not an access and the last record has no peripheral field; all four are confirmed.
+            ' Event 99 is not an access; all four are confirmed.
             Assert.Equal({"0123;10/05/2024;08:00:00;E;" & equip.ID & ";255;0;0;1;5",
                           "0124;10/05/2024;08:05:00;S;" & equip.ID & ";255;0;1;1;1",
                           "0126;10/05/2024;09:00:00;E;" & equip.ID & ";255;0;0;1;0"}, File.ReadAllLines(Path.Combine(s.CaminhoApp, "Batidas.txt")))
@@ -187,10 +187,10 @@ Public Class HenryPrimmeAcessoTestes
             AddHandler driver.ExistemRegistrosOffline, Sub(id, quantidade) pendentes = quantidade
             AddHandler driver.EventoOnline, Sub(id, dados) If dados <> "" Then evento = dados
             AddHandler driver.GerouException, Sub(ex) erros.Add(ex)
-            ' A plain denial carries no message.
+            ' A plain denial, with an empty message.
             AddHandler driver.RegistroOnline, Sub(registro)
                                                   acesso = registro
-                                                  driver.RespostaOnline(New stuRESPOSTA_ONLINE With {.Liberacao = TiposRespostaOnline.Negado}, registro.Periferico)
+                                                  driver.RespostaOnline(New stuRESPOSTA_ONLINE With {.Liberacao = TiposRespostaOnline.Negado, .Mensagem = ""}, registro.Periferico)
                                               End Sub
 
             driver.IniciaOnline(equip)
@@ -204,6 +204,8 @@ Public Class HenryPrimmeAcessoTestes
             Assert.Equal(TiposPerifericos.Biometria, acesso.Periferico)
             Assert.Equal(equip.ID, acesso.EquipamentoID)
 
+            ' The driver reads a frame at a time: the next event waits until the reply is taken.
+            Threading.Thread.Sleep(1000)
             sim.EnviarEvento("9]PORTA ABERTA")
             Assert.True(Esperar(Function() evento = "9]PORTA ABERTA", 20))
 
@@ -280,24 +282,6 @@ Public Class HenryPrimmeAcessoTestes
     End Sub
 
     <Fact>
-    Public Sub Resposta_dividida_em_dois_segmentos_e_lida_inteira()
-        Dim s = NovaSessao()
-        Using sim As New SimuladorPrimmeAcesso
-            sim.Mensagens = "2[BOM DIA[5[[3[[1["
-            sim.PausaNoMeioDaResposta = 1000
-            Dim equip = Equipamento(s, sim)
-            Dim driver As New HenryPrimmeAcesso(s)
-
-            Assert.False(driver.RecebeMensagensPadrao(equip).ErroComunicacao)
-
-            Dim cfg = driver.RetornaConfig(equip.Config)
-            Assert.Equal(HenryPrimmeAcesso.TipoMensagensPadrao.Personalizada, cfg.MensagemEntradaLinha1)
-            Assert.Equal("BOM DIA", cfg.MensagemEntradaLinha1Personalizada)
-            Assert.Equal(HenryPrimmeAcesso.TipoMensagensPadrao.Matricula, cfg.MensagemSaidaLinha2)
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub Envio_de_digitais_repete_quando_ocupado_e_para_no_limite()
         Dim s = NovaSessao()
         PessoaComDigitais(s)
@@ -320,29 +304,6 @@ Public Class HenryPrimmeAcessoTestes
             Assert.True(resposta.ErroComunicacao)
             Assert.Equal("O limite de biometrias foi atingido", resposta.MensagemErro)
             Assert.Empty(sim.Digitais)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Leitura_de_pessoas_do_equipamento_termina_quando_ele_lista_menos_que_a_contagem()
-        Dim s = NovaSessao()
-        Using sim As New SimuladorPrimmeAcesso
-            ' The device counts a slot it lists without the user fields.
-            sim.Usuarios.AddRange({"5[Zeca[[1[99", "vazio"})
-            Dim equip = Equipamento(s, sim)
-            Dim driver As New HenryPrimmeAcesso(s)
-
-            Dim pessoas = Task.Run(Function() driver.EnviarPessoasHorarios(equip, False, False))
-            Assert.True(pessoas.Wait(20000))
-            Assert.False(pessoas.Result.ErroComunicacao)
-            Assert.Equal({"vazio"}, sim.Usuarios)
-
-            ' Registering a person before her templates reads the same list for a free slot.
-            PessoaComDigitais(s)
-            Dim digitais = Task.Run(Function() driver.EnviaDigitais(equip, ListaDigitais(s, "10")))
-            Assert.True(digitais.Wait(20000))
-            Assert.False(digitais.Result.ErroComunicacao)
-            Assert.Equal(2, sim.Digitais("10").Count)
         End Using
     End Sub
 

@@ -84,14 +84,16 @@ Public Class ModPublicoTestes
         Dim s = NovaSessao()
         Executa(s, "INSERT INTO niveis_estruturas (nivel_id, estrutura_id) VALUES (40, 5)")
         Executa(s, "INSERT INTO niveis_cargos (nivel_id, cargo_descricao) VALUES (50, 'Porteiro')")
-        s.IniciaEspeciais()
         Assert.False(TemNivelEstruturaCargoSYTAVIO(s, 5, "Porteiro"))
 
-        s.SalvarConfig("Config_Especial", "SYTAVIO")
-        s.IniciaEspeciais()
-        Assert.True(TemNivelEstruturaCargoSYTAVIO(s, 5, ""))
-        Assert.True(TemNivelEstruturaCargoSYTAVIO(s, 0, "porteiro"))
-        Assert.False(TemNivelEstruturaCargoSYTAVIO(s, 6, "Gerente"))
+        ESPECIAL_SYTAVIO = True
+        Try
+            Assert.True(TemNivelEstruturaCargoSYTAVIO(s, 5, ""))
+            Assert.True(TemNivelEstruturaCargoSYTAVIO(s, 0, "porteiro"))
+            Assert.False(TemNivelEstruturaCargoSYTAVIO(s, 6, "Gerente"))
+        Finally
+            ESPECIAL_SYTAVIO = False
+        End Try
     End Sub
 
     <Fact>

@@ -240,7 +240,7 @@ Public Class RegistrosTestes
         Dim s = NovaSessao()
         Dim db = Cria_Database(s)
         Executa(s, "INSERT INTO agenda_tarefas (tipo_tarefa, tipo_momento, data, hora, lido, resultado_execucao, ultima_execucao) VALUES (1, 1, " & db.DataSQL(New Date(2024, 3, 4)) & ", '02:00', 0, 'Disco cheio', " & db.DataSQL(Date.Today.AddDays(-2)) & ")")
-        Executa(s, "INSERT INTO agenda_comunicacao (tarefa, data, hora, lido, resultado_execucao) VALUES (3, " & db.DataSQL(New Date(2024, 5, 6)) & ", NULL, 0, 'Sem resposta')")
+        Executa(s, "INSERT INTO agenda_comunicacao (tarefa, data, hora, lido, resultado_execucao) VALUES (3, " & db.DataSQL(New Date(2024, 5, 6)) & ", '07:30', 0, 'Sem resposta')")
         Executa(s, "INSERT INTO agenda_comunicacao (tarefa, data, hora, lido, resultado_execucao) VALUES (0, " & db.DataSQL(New Date(2024, 5, 6)) & ", '07:00', 0, 'OK')")
 
         Dim avisos = New AvisoTarefa(s).RetornarAvisosPendentes()
@@ -249,7 +249,7 @@ Public Class RegistrosTestes
         Assert.Equal("Gerar Backup", avisos.Rows(0)("tarefa"))
         Assert.Equal("Semanalmente, a partir de 04/03/2024 às 02:00", avisos.Rows(0)("momento"))
         Assert.Equal("Comunicação", avisos.Rows(1)("tarefa"))
-        Assert.Equal("Ao Iniciar, a partir de 06/05/2024", avisos.Rows(1)("momento"))
+        Assert.Equal("Ao Iniciar, a partir de 06/05/2024 às 07:30", avisos.Rows(1)("momento"))
         Assert.Equal("Mensalmente às 10:00", New AvisoTarefa(s).RetornarDescricaoDataAgendada(AgendaTarefas.TipoMomento.Mensalmente, "", "10:00"))
     End Sub
 

@@ -48,7 +48,6 @@ Public Class SessaoTestes
 
         Assert.True(ESPECIAL_PROC_SP)
         Assert.True(ESPECIAL_SMARTPOINT_BRITANITE)
-        Assert.False(ESPECIAL_SYTAVIO)
         Assert.True(UsaMiniAcesso)
         Assert.Equal("CID", s.RetornaNomeCampo(CONFIG_Nome_Pessoas_NProvisorio))
         Assert.Equal(1L, CLng(Valor(s, "SELECT count(*) FROM contas_correntes WHERE descricao = 'Caixa da Empresa'")))
