@@ -8,6 +8,7 @@ Module Programa
 
     Sub Main(ByVal Argumentos() As String)
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
+        Threading.Thread.CurrentThread.CurrentUICulture = Threading.Thread.CurrentThread.CurrentCulture
         Dim mPasta As String = If(Argumentos.Length > 0, Argumentos(0), Path.Combine(Path.GetTempPath(), "galnelia-exemplo"))
         Directory.CreateDirectory(mPasta)
         Dim mArquivo As String = Path.Combine(mPasta, "exemplo.sdf")

@@ -29,7 +29,7 @@ Public Class BoletosRetornos
         If Not cBoletosRetornosLayout.Localizar(NomeLayout, dadosLayout) Then Return ResultadoProcessamentoArquivo.LayoutNaoEncontrado
 
         cancelou = False
-        caminhoArquivo = CaminhoArquivo
+        Me.caminhoArquivo = CaminhoArquivo
 
         ' The table is rebuilt for each file, so earlier previews are discarded.
         CriaTabelaDadosArquivo()

@@ -92,12 +92,27 @@ Public Class Madis2701
 
         End Sub
 
+        ''' <summary>
+        ''' Reads the text ToString writes: the seven properties in their declared order, as numbers
+        ''' joined by "|". An empty text keeps the defaults.
+        ''' </summary>
         Sub New(stringConfigs As String)
             Me.New()
+            If String.IsNullOrEmpty(stringConfigs) Then Return
+
+            Dim dados() As String = stringConfigs.Split("|"c)
+            QuantidadeDigitos = CByte(dados(0))
+            TipoVerificador = CType(CInt(dados(1)), TipoDeDigitoVerificador)
+            TipoAcionamento = CType(CInt(dados(2)), TipoDeAcionamento)
+            TempoAcionamento = CShort(dados(3))
+            TipoLiberacaoEntrada = CType(CInt(dados(4)), TipoDeLiberacao)
+            TipoLiberacaoSaida = CType(CInt(dados(5)), TipoDeLiberacao)
+            SentidoGiro = CType(CInt(dados(6)), TipoDeSentido)
         End Sub
 
         Public Overrides Function ToString() As String
-            Return MyBase.ToString
+            Return String.Join("|", QuantidadeDigitos, CInt(TipoVerificador), CInt(TipoAcionamento), TempoAcionamento,
+                               CInt(TipoLiberacaoEntrada), CInt(TipoLiberacaoSaida), CInt(SentidoGiro))
         End Function
 
     End Class

@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Text
 Imports Galnelia.Comum.TecnibraTCAIHM
 
-Friend Class TecnibraIHMSocket
+Public Class TecnibraIHMSocket
     Private Enum IHMSockTipoEstadoMaquina
         Parado = 0
         Conectar = 1

@@ -1,5 +1,3 @@
-<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("GalneliaComum.Tests")>
-
 ''' <summary>
 ''' The Tecnibra TCA IHM terminal: what TecnibraIHMSocket reports for a command it sent.
 ''' </summary>

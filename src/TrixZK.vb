@@ -834,6 +834,30 @@ falhaConfig:
 
     End Sub
 
+    ''' <summary>
+    ''' A punch made while online, which the SDK reports once RegEvent has run: it is raised as
+    ''' ReportarRegistroOff, filled as RecebeRegistrosOffline fills a record of the log.
+    ''' </summary>
+    Private Sub objTrixZK_OnAttTransactionEx(ByVal EnrollNumber As String, ByVal IsInValid As Integer, ByVal AttState As Integer, ByVal VerifyMethod As Integer,
+                                             ByVal Year As Integer, ByVal Month As Integer, ByVal Day As Integer, ByVal Hour As Integer, ByVal Minute As Integer,
+                                             ByVal Second As Integer, ByVal WorkCode As Integer) Handles objTrixZK.OnAttTransactionEx
+        Dim sDADOSOFFLINE As New stuDADOSOFFLINE
+        Dim saida As Boolean = RetornarTipoRegistro(AttState) = TiposRegistroAcesso.Saida
+        Dim eBioface As Boolean = RetornarTipoPeriferico(VerifyMethod) = TiposPerifericos.Biometria
+
+        sDADOSOFFLINE.Matricula = EnrollNumber
+        sDADOSOFFLINE.Data = New Date(Year, Month, Day)
+        sDADOSOFFLINE.Hora = New TimeSpan(Hour, Minute, Second).ToString
+        sDADOSOFFLINE.EquipamentoID = sMEquip.ID
+        sDADOSOFFLINE.EquipamentoCodigo = sMEquip.Codigo
+        sDADOSOFFLINE.Confirmado = True
+        sDADOSOFFLINE.Funcao = 255
+        sDADOSOFFLINE.TipoRegistro = If(saida, TiposRegistroAcesso.Saida, TiposRegistroAcesso.Entrada)
+        sDADOSOFFLINE.TipoPeriferico = If(eBioface, TiposPerifericos.Biometria, TiposPerifericos.Teclado)
+
+        RaiseEvent ReportarRegistroOff(sDADOSOFFLINE)
+    End Sub
+
     Sub Desconectar()
 
         ' This re-enables the unit disabled in Conectar. It also clears _deveComunicar, which ends

@@ -123,7 +123,7 @@ Public Class VirdiFOH02
             ' Pixel bytes are copied from last to first. In a bottom-up BMP (positive biHeight)
             ' this keeps the rows the right way up but mirrors every row. The FlipX after loading
             ' undoes that mirror, so the copy order and the flip must change together.
-            For i = tamanhoImagem - 1 To 1 Step -1
+            For i = tamanhoImagem - 1 To 0 Step -1
 
                 bufferImagem(posicaoAtual) = bytesImagem(i)
                 posicaoAtual += 1

@@ -1444,9 +1444,10 @@ Public Module modPUBLICO
         Dim aRet(2) As String
         Dim NetRegion As New Globalization.RegionInfo(System.Threading.Thread.CurrentThread.CurrentUICulture.LCID)
 
-        aRet(0) = NetRegion.CurrencyNativeName.ToLower
+        ' The Brazilian currency is named by its ISO code: the culture data may call it "real brasileiro".
+        aRet(0) = If(NetRegion.ISOCurrencySymbol = "BRL", "real", NetRegion.CurrencyNativeName.ToLower)
 
-        If NetRegion.CurrencyNativeName = "Real" Then
+        If NetRegion.CurrencyNativeName = "Real" OrElse NetRegion.ISOCurrencySymbol = "BRL" Then
             aRet(1) = "reais"
         Else
             aRet(1) = NetRegion.CurrencyNativeName.ToLower & "s"

@@ -1,7 +1,9 @@
 ' STAND-IN for the terminal SDK zkemkeeper (COM class zkemkeeper.CZKEM), which can't be had here.
 ' Only the members TrixZK calls. The terminals it reaches are kept in CZKEM.Terminais by
 ' "ip:porta" (or "COM" & port): users, templates, punch log, options and communication key, put
-' there by a test; Connect_Net reaches only a terminal found there whose key matches.
+' there by a test; Connect_Net reaches only a terminal found there whose key matches. A punch a
+' test makes with TerminalZK.Marcar goes into the log and, as OnAttTransactionEx, to each
+' connection that registered for events.
 Imports System.Runtime.InteropServices
 
 Namespace Global.zkemkeeper
@@ -37,6 +39,15 @@ Namespace Global.zkemkeeper
         Public Habilitado As Boolean = True
         Public Reinicios As Integer
         Public EventosRegistrados As Integer
+        Friend ReadOnly Conexoes As New List(Of CZKEM)
+
+        Public Sub Marcar(matricula As String, verificacao As Integer, entradaSaida As Integer, dataHora As Date)
+            Dim registro As New RegistroZK With {.Matricula = matricula, .Verificacao = verificacao, .EntradaSaida = entradaSaida, .DataHora = dataHora}
+            Registros.Add(registro)
+            For Each conexao In Conexoes.ToArray()
+                conexao.AvisarMarcacao(registro)
+            Next
+        End Sub
     End Class
 
     <ProgId("zkemkeeper.CZKEM")>
@@ -75,7 +86,16 @@ Namespace Global.zkemkeeper
             Return _terminal IsNot Nothing
         End Function
 
+        Public Event OnAttTransactionEx(EnrollNumber As String, IsInValid As Integer, AttState As Integer, VerifyMethod As Integer, Year As Integer, Month As Integer,
+                                        Day As Integer, Hour As Integer, Minute As Integer, Second As Integer, WorkCode As Integer)
+
+        Friend Sub AvisarMarcacao(r As RegistroZK)
+            RaiseEvent OnAttTransactionEx(r.Matricula, 0, r.EntradaSaida, r.Verificacao, r.DataHora.Year, r.DataHora.Month, r.DataHora.Day,
+                                          r.DataHora.Hour, r.DataHora.Minute, r.DataHora.Second, 0)
+        End Sub
+
         Public Sub Disconnect()
+            If _terminal IsNot Nothing Then _terminal.Conexoes.Remove(Me)
             _terminal = Nothing
         End Sub
 
@@ -88,6 +108,8 @@ Namespace Global.zkemkeeper
         Public Function RegEvent(maquina As Integer, eventos As Integer) As Boolean
             If _terminal Is Nothing Then Return False
             _terminal.EventosRegistrados = eventos
+            ' Bit 1 is the attendance event.
+            If (eventos And 1) <> 0 AndAlso Not _terminal.Conexoes.Contains(Me) Then _terminal.Conexoes.Add(Me)
             Return True
         End Function
 

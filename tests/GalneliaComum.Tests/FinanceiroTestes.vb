@@ -331,6 +331,7 @@ Public Class FinanceiroTestes
         Assert.Equal(62.34, CDbl(Valor(s, "select sum(pagto_valor) from contas_receber_pagtos where conta_corrente_id = 3")), 6)
         Assert.Equal(pago, CDate(Valor(s, "select pagto_data from contas_receber_pagtos where conta_receber_id = " & id1)))
         Assert.Equal(2L, CLng(Valor(s, "select quantidade_quitacoes from boletos_retornos_historico where quantidade_boletos = 3")))
+        Assert.Equal(arquivo, CStr(Valor(s, "select local_arquivo from boletos_retornos_historico where quantidade_boletos = 3")))
 
         Assert.Equal(BoletosRetornos.ResultadoImportacaoRetornos.ExistemContasJaQuitadas, br.ImportarRetornos(3))
         Assert.Equal(2L, CLng(Valor(s, "select count(*) from contas_receber_pagtos")))

@@ -4,13 +4,16 @@ Public Class LogsTestes
     Public Sub Logs_listados_traduzidos_e_excluidos_ate_a_data()
         Dim s = NovaSessao()
         Executa(s, "INSERT INTO usuarios (id, nome) VALUES (1, 'Ana'), (2, 'Beto')")
-        Executa(s, "INSERT INTO logs_acoes (id, descricao) VALUES (3, 'Configuração alterada')")
+        ' Each action the library writes is named by the schema.
+        s.SalvarConfig("Tema", "Escuro")
+        s.FazerLogout()
+        Assert.Equal({"Configuração alterada", "Saída do sistema"}, New LogsDeInformacoes(s).RetornaTabelaLogs(1, "descricao").Rows.Cast(Of DataRow).Select(Function(r) r("descricao").ToString()))
+        Executa(s, "DELETE FROM logs")
         Executa(s, "INSERT INTO logs (usuario_id, acao_id, obs, data_hora) VALUES (1, 3, 'velho', '2020-01-10 08:00:00'), (2, 3, 'velho2', '2020-01-10 09:00:00'), (1, 3, 'novo', '2024-05-01 10:00:00')")
         File.WriteAllText(Path.Combine(s.CaminhoApp, "Idioma_Ingles.txt"), "Configuração alterada" & vbTab & "Setting changed" & vbLf)
         s.Idioma = Idiomas.Ingles
         s.LerArquivoIdioma()
         Dim logs As New LogsDeInformacoes(s)
-
         Dim dt As DataTable = logs.RetornaTabelaLogs(1, "data_hora DESC")
         Assert.Equal({"novo", "velho"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r("obs").ToString()))
         Assert.Equal("Setting changed", dt.Rows(0)("descricao"))

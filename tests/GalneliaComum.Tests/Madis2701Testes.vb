@@ -24,12 +24,15 @@ Public Class Madis2701Testes
         Dim equip As Equipamentos.stuEQUIPAMENTO = Nothing
         Dim relogio = NovoRelogio(equip)
         Dim madis As New Madis2701(NovaSessao())
+        equip.Config = New Madis2701.Configuracoes With {.QuantidadeDigitos = 8, .TipoAcionamento = Madis2701.TipoDeAcionamento.CatracaEntrada, .TempoAcionamento = 5,
+                                                         .TipoLiberacaoSaida = Madis2701.TipoDeLiberacao.Bloquear, .SentidoGiro = Madis2701.TipoDeSentido.Horario}.ToString()
+        Assert.Equal(8, New Madis2701.Configuracoes(equip.Config).QuantidadeDigitos)
 
         ' The clock answers before the command returns: the wait must still see it.
         Dim chamada = Task.Run(Function() madis.EnviaConfiguracoes(equip).ErroComunicacao Or madis.EnviaDataHora(equip).ErroComunicacao)
         Assert.True(chamada.Wait(10000))
         Assert.False(chamada.Result)
-        Assert.Equal("0;0;0;0;0", relogio.Configuracoes(0))
+        Assert.Equal("8;5;0;1;1", relogio.Configuracoes(0))
         Assert.InRange((Now - relogio.DataHora).TotalSeconds, 0, 5)
 
         equip.IP = "127.0.0.254"

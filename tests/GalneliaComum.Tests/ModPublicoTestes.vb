@@ -162,10 +162,9 @@ Public Class ModPublicoTestes
     <Fact>
     Public Sub Valor_por_extenso()
         Dim e As New NumeroExtenso(NovaSessao())
-        Dim moeda() As String = RetornaMoedaLocal()
-        Assert.Equal("Um mil duzentos e cinquenta " & moeda(1) & " e trinta e cinco centavos", e.NumeroParaExtenso(1250.35D))
-        Assert.Equal("Um " & moeda(0) & " e um centavo", e.NumeroParaExtenso(1.019D))
-        Assert.Equal("Dois milhões " & moeda(1), e.NumeroParaExtenso(2000000D))
+        Assert.Equal("Um mil duzentos e cinquenta reais e trinta e cinco centavos", e.NumeroParaExtenso(1250.35D))
+        Assert.Equal("Um real e um centavo", e.NumeroParaExtenso(1.019D))
+        Assert.Equal("Dois milhões reais", e.NumeroParaExtenso(2000000D))
         Assert.Equal("zero", e.NumeroParaExtenso(0D))
     End Sub
 

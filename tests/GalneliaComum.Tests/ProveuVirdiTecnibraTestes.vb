@@ -86,6 +86,8 @@ Public Class ProveuVirdiTecnibraTestes
         Assert.Equal(100, captura.Qualidade)
         Assert.Equal(1024, captura.BytesImagem.Length)
         Assert.Equal(32, captura.Imagem.Width)
+        ' The first pixel byte lands in the corner.
+        Assert.Equal(captura.BytesImagem(0), DirectCast(captura.Imagem, Drawing.Bitmap).GetPixel(0, 0).R)
         Assert.False(virdi.CapturarBiometria(captura.Template).Falha)
         UCBioAPI.DigitalNoSensor = Dedo(2)
         Assert.Equal("Digital não é semelhante à última informada", virdi.CapturarBiometria(captura.Template).MensagemFalha)

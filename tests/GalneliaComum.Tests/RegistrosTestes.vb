@@ -79,6 +79,21 @@ Public Class RegistrosTestes
     End Sub
 
     <Fact>
+    Public Sub Classificacao_incluida_numa_edicao_e_lida_em_outra()
+        Dim s = NovaSessao()
+        Dim c As New Classificacoes(s)
+        s.TipoSistema = TiposSistema.ModuloRecepcao
+        Assert.Equal(Classificacoes.ResultadoGravacaoClassif.OK, c.IncluirClassificacao(New Classificacoes.stuCLASSIF With {.Descricao = "Recepção"}))
+        s.TipoSistema = TiposSistema.SistemaPrincipal
+        Assert.Equal(Classificacoes.ResultadoGravacaoClassif.OK, c.IncluirClassificacao(New Classificacoes.stuCLASSIF With {.Descricao = "Portaria", .BoxObrigatorio = True}))
+
+        Dim d As Classificacoes.stuCLASSIF
+        Assert.True(c.LocalizarClassificacao("Recepção", d))
+        Assert.False(d.BoxObrigatorio)
+        Assert.False(c.VerificarExigirServicos(c.RetornaID("Portaria")))
+    End Sub
+
+    <Fact>
     Public Sub Filtros_3_e_4_incluidos_alterados_localizados_e_excluidos_com_log()
         Dim s = NovaSessao()
         Dim f3 As New Filtro3(s)

@@ -173,7 +173,7 @@ Public Class TrixZKTestes
     End Sub
 
     <Fact>
-    Public Sub Equipamento_online_avisa_conexao_ate_desconectar()
+    Public Sub Equipamento_online_avisa_conexao_e_batidas_ate_desconectar()
         Dim s = NovaSessao()
         Dim equip As Equipamentos.stuEQUIPAMENTO = Nothing
         Dim terminal = NovoTerminal(equip)
@@ -181,13 +181,20 @@ Public Class TrixZKTestes
         Dim id = IncluiEquipamento(s, equip)
         Dim zk As New TrixZK(s)
         Dim estados As New Concurrent.ConcurrentQueue(Of Boolean)
+        Dim batidas As New Concurrent.ConcurrentQueue(Of stuDADOSOFFLINE)
         AddHandler zk.MudouEstadoConexao, Sub(e, conectado) estados.Enqueue(conectado)
+        AddHandler zk.ReportarRegistroOff, Sub(b) batidas.Enqueue(b)
 
         zk.AdcicionarEquipamentoReceberEventosOnline(id)
         Esperar(Function() Not estados.IsEmpty)
 
         Assert.Equal({True}, estados.ToArray())
         Assert.Equal(32767, terminal.EventosRegistrados)
+        terminal.Marcar("321", 1, 1, New Date(2024, 6, 7, 8, 9, 10))
+        Dim batida = batidas.Single()
+        Assert.Equal({"321", "07/06/2024", "08:09:10", CStr(id)}, {batida.Matricula, batida.Data.ToString("dd/MM/yyyy"), batida.Hora, CStr(batida.EquipamentoID)})
+        Assert.Equal(TiposRegistroAcesso.Saida, batida.TipoRegistro)
+        Assert.Equal(TiposPerifericos.Biometria, batida.TipoPeriferico)
         zk.Desconectar()
     End Sub
 
