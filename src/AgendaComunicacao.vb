@@ -489,9 +489,8 @@ Public Class AgendaComunicacao
       Return ResultadoGravacaoAgendaCom.UsuarioNaoEncontrado
     End If
 
-    ' EnviarAcionamentos is not among these flags, so a task that only sets it is rejected as
-    ' having no communication selected.
-    If DadosAgendaCom.EnviarData = False And DadosAgendaCom.EnviarDigitais = False And DadosAgendaCom.EnviarHorarios = False And DadosAgendaCom.EnviarPessoas = False And DadosAgendaCom.ReceberDigitais = False And DadosAgendaCom.ReceberRegistros = False Then
+    ' A task with none of these flags set is rejected as having no communication selected.
+    If DadosAgendaCom.EnviarData = False And DadosAgendaCom.EnviarDigitais = False And DadosAgendaCom.EnviarHorarios = False And DadosAgendaCom.EnviarPessoas = False And DadosAgendaCom.EnviarAcionamentos = False And DadosAgendaCom.ReceberDigitais = False And DadosAgendaCom.ReceberRegistros = False Then
       Return ResultadoGravacaoAgendaCom.NenhumaComunicacaoSelecionada
     End If
 

@@ -434,7 +434,8 @@ Public Class RegistrosTestes
         Assert.Equal(AgendaTarefas.ResultadoGravacaoAgenda.UsuarioNaoEncontrado, New AgendaTarefas(s).IncluirAgenda(New AgendaTarefas.stuAGENDA With {.TipoTarefa = AgendaTarefas.TipoTarefa.EnvioAvisosEmail}))
         Assert.Equal(AgendaComunicacao.ResultadoExclusaoAgendaCom.UsuarioNaoEncontrado, New AgendaComunicacao(s).ExcluirAgendaCom(1))
         Dim s1 = NovaSessao()
-        Assert.Equal(AgendaComunicacao.ResultadoGravacaoAgendaCom.NenhumaComunicacaoSelecionada, New AgendaComunicacao(s1).IncluirAgendaCom(New AgendaComunicacao.stuAGENDACOM With {.EnviarAcionamentos = True}))
+        Assert.Equal(AgendaComunicacao.ResultadoGravacaoAgendaCom.NenhumaComunicacaoSelecionada, New AgendaComunicacao(s1).IncluirAgendaCom(New AgendaComunicacao.stuAGENDACOM))
+        Assert.Equal(AgendaComunicacao.ResultadoGravacaoAgendaCom.OK, New AgendaComunicacao(s1).IncluirAgendaCom(New AgendaComunicacao.stuAGENDACOM With {.EnviarAcionamentos = True}))
         Assert.Equal(AgendaTarefas.ResultadoGravacaoAgenda.CaminhoBackUpVazio, New AgendaTarefas(s1).IncluirAgenda(New AgendaTarefas.stuAGENDA With {.TipoTarefa = AgendaTarefas.TipoTarefa.GerarBackup, .Obs = " "}))
     End Sub
 
