@@ -114,9 +114,9 @@ Public Class AvisoTarefa
             Dim sql As New StringBuilder
             sql.Append(_sessao.TraduzPalavra(modPUBLICO.RetornaDescricaoValorEnum(momento), False, False))
 
-            ' The comma appears only when both date and time are present. With only a time, " às"
+            ' The comma appears whenever a date is present. With only a time, " às"
             ' follows the moment text directly.
-            If Not String.IsNullOrEmpty(data) And Not String.IsNullOrEmpty(hora) Then
+            If Not String.IsNullOrEmpty(data) Then
                 sql.Append(", ")
             End If
 

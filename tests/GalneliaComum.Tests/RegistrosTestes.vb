@@ -266,6 +266,7 @@ Public Class RegistrosTestes
         Assert.Equal("Comunicação", avisos.Rows(1)("tarefa"))
         Assert.Equal("Ao Iniciar, a partir de 06/05/2024 às 07:30", avisos.Rows(1)("momento"))
         Assert.Equal("Mensalmente às 10:00", New AvisoTarefa(s).RetornarDescricaoDataAgendada(AgendaTarefas.TipoMomento.Mensalmente, "", "10:00"))
+        Assert.Equal("Semanalmente, a partir de 04/03/2024", New AvisoTarefa(s).RetornarDescricaoDataAgendada(AgendaTarefas.TipoMomento.Semanalmente, "04/03/2024", ""))
     End Sub
 
     <Fact>
