@@ -110,7 +110,15 @@ Public Class AvisosVencimento
             Using dtContas = Consultas.RetornaTabela(sql.ToString, 0, False)
 
                 'NOMEIA POR PERÍODO, PARA OS SERVICOS QUE NAO GERAM CONTAS NESTE PERIODO
-                TestaContasNaoGeradas(PessoaID, 0, dtContas)
+                sql.Length = 0
+                sql.Append("select max(t.bloquear_tolerancia) as maior_tolerancia from (select bloquear_tolerancia from servicos union all select bloquear_tolerancia from pessoas_servicos) t")
+                Dim maiorTolerancia As Integer = 0
+                Using dtTolerancia As DataTable = Consultas.RetornaTabela(sql.ToString, 0, False)
+                    If dtTolerancia.Rows.Count > 0 AndAlso Not dtTolerancia.Rows(0).Item("maior_tolerancia") Is DBNull.Value Then
+                        maiorTolerancia = CInt(dtTolerancia.Rows(0).Item("maior_tolerancia"))
+                    End If
+                End Using
+                TestaContasNaoGeradas(PessoaID, -maiorTolerancia, dtContas)
 
                 For Each linha As DataRow In dtContas.Rows
 

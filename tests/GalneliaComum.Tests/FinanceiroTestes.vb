@@ -360,6 +360,12 @@ Public Class FinanceiroTestes
         verde = False
         Assert.StartsWith("Próximo vencimento em 3 dias", av.VerificaMensagemVencimento(10, True, verde))
         Assert.True(verde)
+
+        ' A periodic service's bill not yet generated, overdue but still inside the tolerance.
+        s = SessaoComServico(DiaVenc:=0, Tol:=5, Geracao:=0)
+        av = New AvisosVencimento(s)
+        av.SalvarConfigAvisosVencimento(New AvisosVencimento.stuCONFIG_AVISOS With {.ExibirDentroTolerancia = True})
+        Assert.Equal("Vencido em " & Today.AddDays(-5).ToString("dd/MM"), av.VerificaMensagemVencimento(10))
     End Sub
 
 End Class
