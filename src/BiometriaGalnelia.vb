@@ -25,10 +25,6 @@ Public Class BiometriaGalnelia
     Private _dadosTemplate As ScannersDigitais.TemplateScanner
     Private _capturandoTemplate As Boolean
     Private _cancelaCapturaTemplate As Boolean
-    ''' <summary>
-    ''' Result of the last Match; its worker threads also read it as the signal to stop.
-    ''' </summary>
-    Private _pessoaId As Integer
 
     'Constantes ONLINE
     Private _listaEquipsOnline As New List(Of Equipamentos.stuEQUIPAMENTO)
@@ -44,6 +40,7 @@ Public Class BiometriaGalnelia
     Private _ultimoScannerAcesso As New List(Of String)
     Private _portaSerial As SerialPort()
     Private _listaEstadoLPT() As Byte
+    Private _listaLeituraLPT() As Byte
     Private _listaTemplates As New List(Of DadosTemplateOnline)
     ''' <summary>
     ''' DigitalId is the pessoas_digitais row id; PessoaId is what Match returns.
@@ -65,13 +62,13 @@ Public Class BiometriaGalnelia
     Private _timerRecarregarDigitais As System.Threading.Timer
     Private _ultQuantidadeDigitais As Integer
     Private _ultIdDigitais As Integer
-    Private _ultimo_estado_DsrHolding As Boolean
-    Private _ultimo_estado_CtsHolding As Boolean
+    Private _ultimosEstadosDsr As New Dictionary(Of Integer, Boolean)
+    Private _ultimosEstadosCts As New Dictionary(Of Integer, Boolean)
     ''' <summary>
-    ''' Set by the serial rotation monitor and read by the release routines to end their wait early.
-    ''' One flag is shared by all equipments.
+    ''' Set for each equipment by the serial rotation monitor and read by the release routines to
+    ''' end their wait early.
     ''' </summary>
-    Private _girou As Boolean
+    Private _listaGirou() As Boolean
 
     Private WithEvents _henryCatmec3 As HenryCatmec3
 
@@ -367,14 +364,18 @@ Public Class BiometriaGalnelia
         Select Case pino
             Case 6
                 ' Reports True only on a change to asserted; a held line or a release reads False.
-                ' The last state is kept in one field per signal, shared by all equipments.
-                If _ultimo_estado_DsrHolding <> _portaSerial(indiceEquipamento).DsrHolding Then
-                    _ultimo_estado_DsrHolding = _portaSerial(indiceEquipamento).DsrHolding
+                ' The last state is kept per equipment for each signal.
+                Dim ultimoDsr As Boolean
+                _ultimosEstadosDsr.TryGetValue(indiceEquipamento, ultimoDsr)
+                If ultimoDsr <> _portaSerial(indiceEquipamento).DsrHolding Then
+                    _ultimosEstadosDsr(indiceEquipamento) = _portaSerial(indiceEquipamento).DsrHolding
                     Return _portaSerial(indiceEquipamento).DsrHolding
                 End If
             Case 8
-                If _ultimo_estado_CtsHolding <> _portaSerial(indiceEquipamento).CtsHolding Then
-                    _ultimo_estado_CtsHolding = _portaSerial(indiceEquipamento).CtsHolding
+                Dim ultimoCts As Boolean
+                _ultimosEstadosCts.TryGetValue(indiceEquipamento, ultimoCts)
+                If ultimoCts <> _portaSerial(indiceEquipamento).CtsHolding Then
+                    _ultimosEstadosCts(indiceEquipamento) = _portaSerial(indiceEquipamento).CtsHolding
                     Return _portaSerial(indiceEquipamento).CtsHolding
                 End If
         End Select
@@ -688,6 +689,8 @@ Public Class BiometriaGalnelia
 
         ReDim Preserve _listaEstadoLPT(0 To _listaEquipsOnline.Count - 1)
         Array.Clear(_listaEstadoLPT, 0, _listaEstadoLPT.Length)
+        ReDim _listaLeituraLPT(0 To _listaEquipsOnline.Count - 1)
+        ReDim _listaGirou(0 To _listaEquipsOnline.Count - 1)
 
         ReDim Preserve _listaEquipsConfigs(0 To _listaEquipsOnline.Count - 1)
         Array.Clear(_listaEquipsConfigs, 0, _listaEquipsConfigs.Length)
@@ -898,6 +901,7 @@ Public Class BiometriaGalnelia
                                     _listaEstadoLPT(index) = LeEstadoLPT(RegistradorStatusLpt.Lpt2)
 
                             End Select
+                            _listaLeituraLPT(index) = _listaEstadoLPT(index)
                         End If
                     End If
 
@@ -956,7 +960,8 @@ Public Class BiometriaGalnelia
         Try
             Dim con As Consultas = New Consultas(_sessao)
             ' Cleared first, so a failed query leaves an empty list and Match then finds no one.
-            _listaTemplates.Clear()
+            _listaTemplates = New List(Of DadosTemplateOnline)
+            Dim novaLista As New List(Of DadosTemplateOnline)
             Using dt As DataTable = con.RetornaTabela("select id, pessoa_id, template, template_qualidade from pessoas_digitais " _
                                                           & "where template is not null and template_qualidade > 0 and tipo_biometria = " & 7 & " order by id", 0, False)
                 ' Rows come ordered by id, so the last row holds the highest id, which the timer
@@ -972,8 +977,9 @@ Public Class BiometriaGalnelia
                     template.Buffer = CType(dr("template"), Byte())
                     template.Size = template.Buffer.Length
                     template.Quality = dr("template_qualidade")
-                    _listaTemplates.Add(New DadosTemplateOnline(CInt(dr("id")), CInt(dr("pessoa_id")), template))
+                    novaLista.Add(New DadosTemplateOnline(CInt(dr("id")), CInt(dr("pessoa_id")), template))
                 Next
+                _listaTemplates = novaLista
             End Using
 
         Catch ex As Exception
@@ -1004,13 +1010,15 @@ Public Class BiometriaGalnelia
                 If dt.Rows.Count > 0 Then
                     _ultQuantidadeDigitais += dt.Rows.Count
                     _ultIdDigitais = CInt(dt.Rows(dt.Rows.Count - 1)("id"))
+                    Dim novaLista As New List(Of DadosTemplateOnline)(_listaTemplates)
                     For Each dr As DataRow In dt.Rows
                         Dim template As FingerprintTemplate = New FingerprintTemplate()
                         template.Buffer = CType(dr("template"), Byte())
                         template.Size = template.Buffer.Length
                         template.Quality = dr("template_qualidade")
-                        _listaTemplates.Add(New DadosTemplateOnline(CInt(dr("id")), CInt(dr("pessoa_id")), template))
+                        novaLista.Add(New DadosTemplateOnline(CInt(dr("id")), CInt(dr("pessoa_id")), template))
                     Next
+                    _listaTemplates = novaLista
                 End If
             End Using
 
@@ -1044,6 +1052,8 @@ Public Class BiometriaGalnelia
                     pinoLpt = NumeroParaPino(_listaEquipsConfigs(indiceEquipamento).PinoAcionaEntrada) Or NumeroParaPino(_listaEquipsConfigs(indiceEquipamento).PinoAcionaSaida)
             End Select
 
+            _listaGirou(indiceEquipamento) = False
+
             If liberacao = TipoLiberacao.LiberarUm Or liberacao = TipoLiberacao.LiberarContinuo Then
                 ' The write sets the whole data byte, so any data pin not in pinoLpt is switched
                 ' off.
@@ -1054,7 +1064,7 @@ Public Class BiometriaGalnelia
                 Dim contador As Integer
                 For contador = 1 To 60
                     Thread.Sleep(100)
-                    If _girou Then
+                    If _listaGirou(indiceEquipamento) Then
                         Exit For
                     End If
                 Next
@@ -1064,7 +1074,7 @@ Public Class BiometriaGalnelia
                 Else
                     For index As Integer = 1 To _listaEquipsConfigs(indiceEquipamento).TempoAcionamentoPino * 10
                         Thread.Sleep(100)
-                        If _girou Then
+                        If _listaGirou(indiceEquipamento) Then
                             Exit For
                         End If
                     Next
@@ -1096,11 +1106,13 @@ Public Class BiometriaGalnelia
                     Return
             End Select
 
-            ' Any difference from the status byte read when the port was opened counts as a
-            ' rotation, reported without a direction.
+            ' A change away from the status byte read when the port was opened counts as a
+            ' rotation, reported once and without a direction.
             Dim estado As Byte = LeEstadoLPT(pino)
+            Dim anterior As Byte = _listaLeituraLPT(indiceEquipamento)
+            _listaLeituraLPT(indiceEquipamento) = estado
 
-            If estado <> _listaEstadoLPT(indiceEquipamento) Then
+            If estado <> _listaEstadoLPT(indiceEquipamento) AndAlso anterior = _listaEstadoLPT(indiceEquipamento) Then
 
                 Dim fgAvisarGiro As AcaoGriaule
 
@@ -1136,7 +1148,7 @@ Public Class BiometriaGalnelia
 
             ' Cleared before driving the pins, so a rotation seen earlier does not cut this wait
             ' short.
-            _girou = False
+            _listaGirou(indiceEquipamento) = False
 
             ' LiberarUm pulses the pins. LiberarContinuo only switches them on and
             ' LiberarContinuoCancela only switches them off, so a continuous release stays until
@@ -1150,7 +1162,7 @@ Public Class BiometriaGalnelia
                 Dim contador As Integer
                 For contador = 1 To 60
                     Thread.Sleep(100)
-                    If _girou Then
+                    If _listaGirou(indiceEquipamento) Then
                         Exit For
                     End If
                 Next
@@ -1163,7 +1175,7 @@ Public Class BiometriaGalnelia
                     ' gives 30 polls, about 3 seconds.
                     For index As Integer = 1 To _listaEquipsConfigs(indiceEquipamento).TempoAcionamentoPino * 10
                         Thread.Sleep(100)
-                        If _girou Then
+                        If _listaGirou(indiceEquipamento) Then
                             Exit For
                         End If
                     Next
@@ -1195,7 +1207,7 @@ Public Class BiometriaGalnelia
             If pinoEntrada = 0 Or pinoSaida = 0 Then 'Se só um sensor foi ativado
                 Dim sensor As Byte = If(pinoEntrada = 0, pinoSaida, pinoEntrada)
                 If LeEstadoPinoSerial(indiceEquipamento, sensor) Then
-                    _girou = True
+                    _listaGirou(indiceEquipamento) = True
                     Dim fgAvisarGiro1 As AcaoGriaule = Sub()
                                                            RaiseEvent GirouBraco(_listaEquipsOnline(indiceEquipamento).ID, Nothing)
                                                        End Sub
@@ -1207,7 +1219,7 @@ Public Class BiometriaGalnelia
                 ' Each sensor raises only on its own rising edge, giving "E" for the entry sensor
                 ' and "S" for the exit one.
                 If LeEstadoPinoSerial(indiceEquipamento, pinoEntrada) Then
-                    _girou = True
+                    _listaGirou(indiceEquipamento) = True
                     Dim fgAvisarGiro As AcaoGriaule = Sub()
                                                           RaiseEvent GirouBraco(_listaEquipsOnline(indiceEquipamento).ID, "E"c)
                                                       End Sub
@@ -1217,7 +1229,7 @@ Public Class BiometriaGalnelia
                 End If
 
                 If LeEstadoPinoSerial(indiceEquipamento, pinoSaida) Then
-                    _girou = True
+                    _listaGirou(indiceEquipamento) = True
 
                     Dim fgAvisarGiro As AcaoGriaule = Sub()
 
@@ -1436,37 +1448,40 @@ Public Class BiometriaGalnelia
     Public Function Match(ByVal template As FingerprintTemplate, ByVal digitalIdIgnorar As Integer) As Integer
 
         Dim threads As New List(Of Thread)
+        Dim lista As List(Of DadosTemplateOnline) = _listaTemplates
+        ' Each call keeps its own result, which is also the stop signal for its threads.
+        Dim pessoaEncontrada As Integer
         Dim numero_de_threads As Integer = 1
-        If (_listaTemplates.Count > 200) Then
+        If (lista.Count > 200) Then
             numero_de_threads = Environment.ProcessorCount
         End If
 
         For i As Integer = 1 To numero_de_threads
             Dim indiceThread As Integer = i - 1
             Dim t As New Thread(Sub()
-                                    Dim quantidadePorThread As Integer = CInt(Math.Ceiling(_listaTemplates.Count / numero_de_threads))
+                                    Dim quantidadePorThread As Integer = CInt(Math.Ceiling(lista.Count / numero_de_threads))
                                     Dim inicio As Integer = quantidadePorThread * indiceThread
                                     ' When the start index is past the end, fim ends up below
                                     ' inicio and the thread checks nothing. For example, 201
                                     ' templates on 64 processors gives 4 per thread, so the last
                                     ' thread starts at 252.
-                                    Dim fim As Integer = If(inicio + quantidadePorThread >= _listaTemplates.Count, _listaTemplates.Count - 1, inicio + quantidadePorThread - 1)
+                                    Dim fim As Integer = If(inicio + quantidadePorThread >= lista.Count, lista.Count - 1, inicio + quantidadePorThread - 1)
                                     For j As Integer = inicio To fim
                                         Dim matchScore As Integer
                                         ' Once any thread stores a person, the others stop at
                                         ' their next template. With several matches, which person
                                         ' is returned depends on thread timing.
-                                        If _pessoaId > 0 Then
+                                        If pessoaEncontrada > 0 Then
                                             Exit For
-                                        ElseIf _listaTemplates(j).DigitalId = digitalIdIgnorar Then
+                                        ElseIf lista(j).DigitalId = digitalIdIgnorar Then
                                             Continue For
                                         End If
                                         Try
                                             ' A Verify result of 1 counts as a match, and the
                                             ' score is not used. An exception on one template is
                                             ' logged and the scan goes on.
-                                            If (_griauleCore.Verify(_listaTemplates(j).Template, template, matchScore) = 1) Then
-                                                _pessoaId = _listaTemplates(j).PessoaId
+                                            If (_griauleCore.Verify(lista(j).Template, template, matchScore) = 1) Then
+                                                pessoaEncontrada = lista(j).PessoaId
                                             End If
                                         Catch ex As Exception
                                             GravaErro(_sessao, ex)
@@ -1475,11 +1490,6 @@ Public Class BiometriaGalnelia
                                 End Sub)
             threads.Add(t)
         Next
-        ' The result field is also the stop signal for every thread, so it has to be zeroed before
-        ' any thread starts. A value left from the previous call would make all threads exit at
-        ' once and return the old person.
-        _pessoaId = 0
-
         For Each t In threads
             t.Start()
         Next
@@ -1489,7 +1499,7 @@ Public Class BiometriaGalnelia
             End If
         Next
 
-        Return _pessoaId
+        Return pessoaEncontrada
     End Function
     ''' <summary>
     ''' Returns the n_identificador of the matching person, or "0" when the lookup finds no row.
