@@ -516,7 +516,7 @@ Public Class BoletosLayouts
                         Case TCampoLayout.GeralQuebraLinha
                             Tamanho = 0
                             Int16.TryParse(Valor, Tamanho)
-                            Textos.Add(StrDup(Tamanho, vbNewLine))
+                            Textos.Add(StrDup(Tamanho, vbCr).Replace(vbCr, vbNewLine))
                             Cores.Add(Color.Black)
 
                     End Select
@@ -604,6 +604,11 @@ Public Class BoletosLayouts
             Dim DADOS() As String
             Dim Ordem As Integer = 1
 
+            Dim LINHAS() As String = IO.File.ReadAllLines(CaminhoArquivo, ENCODING_WINDOWS_1252)
+            For I As Integer = 2 To LINHAS.Length - 1
+                If Not String.IsNullOrEmpty(LINHAS(I)) AndAlso Not LinhaImportacaoValida(LINHAS(I)) Then Return False
+            Next
+
             ' The file is read as Windows-1252, so accented labels must be saved in that
             ' encoding to match the translated labels.
             Using SR As New IO.StreamReader(CaminhoArquivo, ENCODING_WINDOWS_1252)
@@ -630,8 +635,8 @@ Public Class BoletosLayouts
                         ' detail, 2 footer), and the rest is "label=value". For example, the
                         ' line "1Pessoa - Nome=40" stores secao 1, comando PessoaNome and
                         ' valor "40". The digit is not checked against TSecaoLayout, and a
-                        ' first character that CByte cannot convert throws and ends the
-                        ' import.
+                        ' first character that is not a digit ends the import before any
+                        ' row is deleted.
                         BANCO_DADOS.Insere_Campo("secao", CByte(STR_SECAO.Substring(0, 1)), TiposCampos.Inteiro)
                         BANCO_DADOS.Insere_Campo("ordem", Ordem, TiposCampos.Inteiro)
                         STR_SECAO = STR_SECAO.Substring(1)
@@ -642,8 +647,7 @@ Public Class BoletosLayouts
                         ' rejected.
                         BANCO_DADOS.Insere_Campo("comando", CInt(RetornaCampoPorNome(minhaSESSAO.TraduzPalavra(DADOS(0), False, False))), TiposCampos.Inteiro)
                         ' Only the text between the first and second '=' becomes the value. A
-                        ' line with no '=' throws here; the catch then returns False, and the
-                        ' rows already deleted or inserted for this name stay as they are.
+                        ' line with no '=' ends the import before any row is deleted.
                         BANCO_DADOS.Insere_Campo("valor", DADOS(1), TiposCampos.Texto)
                         BANCO_DADOS.Atualiza()
                         Ordem += 1
@@ -658,6 +662,11 @@ Public Class BoletosLayouts
             GravaErro(minhaSESSAO, ex)
         End Try
         Return False
+    End Function
+
+    Private Shared Function LinhaImportacaoValida(ByVal Linha As String) As Boolean
+        Dim Secao As Byte
+        Return Byte.TryParse(Linha.Substring(0, 1), Secao) AndAlso Linha.IndexOf("="c, 1) >= 0
     End Function
 
     ''' <summary>
