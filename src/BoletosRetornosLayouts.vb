@@ -159,7 +159,7 @@ Public Class BoletosRetornosLayouts
         Dim id = RetornaId(nome)
 
         Dim LOG_BANCO_ENTIDADES_EXCLUSAO As Integer
-        If minhaSessao.TipoSistema = TiposSistema.ModuloConsultasAcademiaNet OrElse EhEstacionamentoNet(minhaSessao) Then
+        If minhaSessao.TipoSistema = TiposSistema.AcademiaNet OrElse EhEstacionamentoNet(minhaSessao) Then
             LOG_BANCO_ENTIDADES_EXCLUSAO = 203
         Else
             LOG_BANCO_ENTIDADES_EXCLUSAO = 191
