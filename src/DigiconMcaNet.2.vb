@@ -76,11 +76,11 @@ Partial Public Class DigiconMcaNet
         'Carrega a DLL
         resposta = VerificarSeDllExiste()
 
-        AdicionarEquipamentoOffline(dadosEquipamento)
-
         If resposta.ErroComunicacao Then
             Return resposta
         End If
+
+        AdicionarEquipamentoOffline(dadosEquipamento)
 
         Try
 
@@ -128,14 +128,14 @@ Partial Public Class DigiconMcaNet
 
         Dim codigoEquipamento As Integer = dadosEquip.Codigo
 
-        AdicionarEquipamentoOffline(dadosEquip)
-
         'Carrega a DLL
         Dim resposta = VerificarSeDllExiste()
 
         If resposta.ErroComunicacao Then
             Return resposta
         End If
+
+        AdicionarEquipamentoOffline(dadosEquip)
 
         Try
 
@@ -569,11 +569,11 @@ Partial Public Class DigiconMcaNet
 
         Dim codigoEquipamento As Integer = dadosEquip.Codigo
 
-        AdicionarEquipamentoOffline(dadosEquip)
-
         If resposta.ErroComunicacao Then
             Return Nothing
         End If
+
+        AdicionarEquipamentoOffline(dadosEquip)
 
         Try
             If Not Conectar() Then
@@ -709,7 +709,8 @@ Partial Public Class DigiconMcaNet
             RemoverPendencia(codigoEquipamento, Pendencia.EnviandoDadosPessoa)
 
         Catch ex As Exception
-
+            GravaErro(_sessao, ex)
+            RemoverPendencia(codigoEquipamento, Pendencia.EnviandoDadosPessoa)
         End Try
 
     End Sub
