@@ -190,11 +190,10 @@ Partial Public Class DigiconMcaNet
 
     Private Function ConsistirNumeroIdentificador(ByVal numeroIdentificador As String) As Boolean
 
-        Dim num As Double
-        ' Double.TryParse fails on Nothing, and OrElse stops there, so Length is never read on
-        ' a null string. Text such as "1.5" or "-3" parses and passes, as long as it is at
-        ' most 12 characters.
-        If Not Double.TryParse(numeroIdentificador, num) OrElse numeroIdentificador.Length > 12 Then
+        Dim num As Long
+        ' Long.TryParse fails on Nothing, and OrElse stops there, so Length is never read on
+        ' a null string. Only a positive whole number of at most 12 characters passes.
+        If Not Long.TryParse(numeroIdentificador, num) OrElse num <= 0 OrElse numeroIdentificador.Length > 12 Then
             Return False
         End If
 
@@ -529,9 +528,9 @@ Partial Public Class DigiconMcaNet
     Private Function EnviarDataHoraParaEquipamento(ByVal codigoEquipamento As Integer) As Boolean
 
         Dim comando As New UpdateDateTime
-        ' In a custom format string, "/" is replaced by the current culture's date separator,
-        ' so the text sent depends on the machine's culture. HH gives a 24-hour clock.
-        comando.Time = Now.ToString("dd/MM/yyyy HH:mm:ss")
+        ' The invariant culture keeps "/" as the date separator, whatever the machine's
+        ' culture. HH gives a 24-hour clock.
+        comando.Time = Now.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
         'Cria a pendência
         CriarPendencia(codigoEquipamento, Pendencia.EnviandoDataHora)
