@@ -260,7 +260,8 @@ Partial Public Class DigiconMcaNet
             If Not (evento.EventID = 10 AndAlso equipamento.ControlarGiro) AndAlso
                                                  (evento.EventID <> 21 And evento.EventID <> 20) Then
                 dadosGiro = New DadosGiro
-                dadosGiro.EquipamentoID = _listaEquipamentosOnline.Item(evento.DeviceID).ID
+                dadosGiro.EquipamentoID = If(_estaOnline, _listaEquipamentosOnline.Item(evento.DeviceID).ID,
+                                             _listaEquipamentosOffline.Item(evento.DeviceID).ID)
                 dadosGiro.Sentido = acessoOffLine.TipoRegistro
 
                 RaiseEvent GirouBraco(dadosGiro)
