@@ -85,10 +85,10 @@ Partial Public Class DigiconMcaNet
         End Sub
 
         ''' <summary>
-        ''' True when any reader of this type is in the list.
+        ''' True when any reader of this type in the list is not deactivated.
         ''' </summary>
         Public Function TemLeitoraHabilitada(tipo As LeitoraDigicon.TipoLeitora) As Boolean
-            Return Leitoras.Any(Function(leitora) leitora.Tipo = tipo)
+            Return Leitoras.Any(Function(leitora) leitora.Tipo = tipo AndAlso leitora.Sentido <> LeitoraDigicon.SentidoLeitora.Desativado)
         End Function
 
         ''' <summary>
@@ -212,10 +212,10 @@ Partial Public Class DigiconMcaNet
                 configuracao.InitSummerTime = "01/01/1974"
                 configuracao.EndSummerTime = "01/01/1974"
             Else
-                ' In a custom format, "/" is the current culture's date separator, so the text
-                ' contains "/" only under cultures that use it.
-                configuracao.InitSummerTime = VeraoInicio.ToString("dd/MM/yyyy")
-                configuracao.EndSummerTime = VeraoFim.ToString("dd/MM/yyyy")
+                ' The invariant culture is used so that the text always contains "/" as the
+                ' date separator, whatever the current culture.
+                configuracao.InitSummerTime = VeraoInicio.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+                configuracao.EndSummerTime = VeraoFim.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
             End If
 
             ' Fuso Horário
@@ -257,7 +257,7 @@ Partial Public Class DigiconMcaNet
                 configuracao.UseDisplay = 1
             End If
 
-            ' RFID type and complement are sent only when an Rfid reader exists; otherwise these
+            ' RFID type and complement are sent only when an enabled Rfid reader exists; otherwise these
             ' fields are left unset.
             If TemLeitoraHabilitada(LeitoraDigicon.TipoLeitora.Rfid) Then
                 configuracao.RfidType = RfidTipo
