@@ -447,9 +447,9 @@ Partial Public Class DigiconMcaNet
 
         Public Sub Load(linha As String)
 
-            ' Only the text before the first comma is kept, so a saved message must not contain
+            ' Only the first comma separates the fields, so the message itself may contain
             ' commas.
-            Dim dados() As String = linha.Split(",")
+            Dim dados() As String = linha.Split(New Char() {","c}, 2)
             TipoMensagem = CByte(dados(0))
             Mensagem = dados(1).ToString()
 
