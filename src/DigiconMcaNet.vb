@@ -92,7 +92,10 @@ Partial Public Class DigiconMcaNet
 
         'Verificando se a dll do Rep existe
         retorno = VerificarSeDllExiste()
-        If retorno.ErroComunicacao Then Return retorno
+        If retorno.ErroComunicacao Then
+            RemoverEquipamentoOffline(idEquipamento)
+            Return retorno
+        End If
 
         dadosConfiguracoes = RetornarConfig(dadosEquip)
 
@@ -218,12 +221,16 @@ Partial Public Class DigiconMcaNet
         If Not dadosEquip.ComunicarServidor And ServicoRodando(_sessao) Then
             retorno.ErroComunicacao = True
             retorno.MensagemErro = _sessao.TraduzPalavra("Para comunicar offline com este equipamento enquanto o Serviço Online estiver em execução, deve-se utilizar a opção 'Comunicar somente atráves do Serviço Online'.")
+            RemoverEquipamentoOffline(idEquipamento)
             Return retorno
         End If
 
         'Verificando se a dll do Rep existe
         retorno = VerificarSeDllExiste()
-        If retorno.ErroComunicacao Then Return retorno
+        If retorno.ErroComunicacao Then
+            RemoverEquipamentoOffline(idEquipamento)
+            Return retorno
+        End If
 
         Try
             dtPessoas = RetornarDataTablePessoas(somenteSemDigital, ignorarBloqueados)
@@ -233,6 +240,7 @@ Partial Public Class DigiconMcaNet
             retorno = ConsistirNumeroIdentificador(dtPessoas, "n_identificador")
             If retorno.ErroComunicacao Then
                 Desconectar()
+                RemoverEquipamentoOffline(idEquipamento)
                 Return retorno
             End If
 
@@ -240,6 +248,7 @@ Partial Public Class DigiconMcaNet
             GravaErro(_sessao, ex)
             retorno.ErroComunicacao = True
             retorno.MensagemErro = _sessao.TraduzPalavra("Erro ao abrir tabela") & " " & _sessao.TraduzPalavra("de").ToLower & " " & _sessao.TraduzPalavra("pessoas").ToLower
+            RemoverEquipamentoOffline(idEquipamento)
             Return retorno
         End Try
 
@@ -249,6 +258,7 @@ Partial Public Class DigiconMcaNet
             retorno = ConsistirNumeroIdentificador(dtNumerosEspeciais, "numero")
             If retorno.ErroComunicacao Then
                 Desconectar()
+                RemoverEquipamentoOffline(idEquipamento)
                 Return retorno
             End If
 
@@ -256,6 +266,7 @@ Partial Public Class DigiconMcaNet
             GravaErro(_sessao, ex)
             retorno.ErroComunicacao = True
             retorno.MensagemErro = _sessao.TraduzPalavra("Erro ao abrir tabela") & " " & _sessao.TraduzPalavra("de").ToLower & " " & _sessao.TraduzPalavra("números especiais").ToLower
+            RemoverEquipamentoOffline(idEquipamento)
             Return retorno
         End Try
 
@@ -325,6 +336,7 @@ Partial Public Class DigiconMcaNet
             If Not dadosEquip.ComunicarServidor And ServicoRodando(_sessao) Then
                 retorno.ErroComunicacao = True
                 retorno.MensagemErro = _sessao.TraduzPalavra("Para comunicar offline com este equipamento enquanto o Serviço Online estiver em execução, deve-se utilizar a opção 'Comunicar somente atráves do Serviço Online'.")
+                RemoverEquipamentoOffline(idEquipamento)
                 Return retorno
             End If
         End If
@@ -335,7 +347,10 @@ Partial Public Class DigiconMcaNet
 
         'Verificando se a dll do Rep existe
         retorno = VerificarSeDllExiste()
-        If retorno.ErroComunicacao Then Return retorno
+        If retorno.ErroComunicacao Then
+            RemoverEquipamentoOffline(idEquipamento)
+            Return retorno
+        End If
 
         ' A fresh file object is used for each collection. It is written only when there are
         ' records.
@@ -417,6 +432,7 @@ Partial Public Class DigiconMcaNet
         AdicionarEquipamentoOffline(dadosEquip)
 
         If retorno.ErroComunicacao Then
+            RemoverEquipamentoOffline(idEquipamento)
             Return Nothing
         Else
             ' The table is prepared before connecting, and it is the one read at the end of
@@ -440,8 +456,8 @@ Partial Public Class DigiconMcaNet
                 Return Nothing
             End If
 
-            ' A pending task is removed here only on a wait timeout. The other failure paths
-            ' return Nothing and leave it in place.
+            ' A pending task is removed here on a wait timeout. The other failure paths
+            ' return Nothing and leave it to the Finally block.
             If Not AguardarRespostaComunicacao(idEquipamento, Pendencia.ReceberStatus, TIME_OUT_RECEBER_STATUS) Then
                 RemoverPendencia(idEquipamento, Pendencia.ReceberStatus)
                 Return Nothing
@@ -480,6 +496,9 @@ Partial Public Class DigiconMcaNet
             'Encerrando a conexao
             Desconectar()
             RemoverEquipamentoOffline(idEquipamento)
+            If TemPendencia(idEquipamento, Pendencia.ReceberStatus) Then RemoverPendencia(idEquipamento, Pendencia.ReceberStatus)
+            If TemPendencia(idEquipamento, Pendencia.ReceberStatusEntradasDigitais) Then RemoverPendencia(idEquipamento, Pendencia.ReceberStatusEntradasDigitais)
+            If TemPendencia(idEquipamento, Pendencia.ReceberStatusSaidasDigitais) Then RemoverPendencia(idEquipamento, Pendencia.ReceberStatusSaidasDigitais)
         End Try
 
         ' Only the StatusEquipamento table is returned. The input and output requests must
