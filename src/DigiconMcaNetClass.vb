@@ -164,7 +164,7 @@ Partial Public Class DigiconMcaNet
 
             PreencherConfiguracoesAcionamentosEstadosPadroes(configuracoes, strs(24))
 
-            PreencherConfiguracoesEntradasDigitais(configuracoes, strs(25))
+            PreencherConfiguracoesEntradasDigitaisCompatibilidade(configuracoes, strs(25))
         End If
 
     End Sub
