@@ -96,7 +96,7 @@ Public Class Digifort
 
     Public Sub IniciaMonitoramento() Implements IntegracaoDVR.IniciaMonitoramento
 
-        If thrMONITORAMENTO Is Nothing Then
+        If thrMONITORAMENTO Is Nothing OrElse Not thrMONITORAMENTO.IsAlive Then
             thrMONITORAMENTO = New System.Threading.Thread(AddressOf ThreadMonitoramento)
             thrMONITORAMENTO.Start()
         End If
@@ -199,7 +199,7 @@ Public Class Digifort
 
         Try
             For I As Integer = 1 To 3
-                ms = New IO.MemoryStream(FazRequest("Cameras/GetSnapshot", "&Camera=" & Camera))
+                ms = New IO.MemoryStream(FazRequest("Cameras/GetSnapshot", "&Camera=" & Uri.EscapeDataString(Camera)))
                 Try
                     img = Drawing.Image.FromStream(ms)
                 Catch ex As Exception
@@ -235,11 +235,11 @@ Public Class Digifort
         URL = "http://" & IP & ":" & Porta.ToString & "/Interface/" & pagina & "?ResponseFormat=Text"
 
         If Not String.IsNullOrEmpty(Usuario) Then
-            URL &= "&AuthUser=" & Usuario
+            URL &= "&AuthUser=" & Uri.EscapeDataString(Usuario)
         End If
 
         If Not String.IsNullOrEmpty(Senha) Then
-            URL &= "&AuthPass=" & Senha
+            URL &= "&AuthPass=" & Uri.EscapeDataString(Senha)
         End If
 
         If Not String.IsNullOrEmpty(Parametros) Then
