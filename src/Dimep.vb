@@ -210,30 +210,36 @@ Public Class Dimep
         ' Aguardar até que seja requisitado o fechamento do teste de conexão
         While Not _finalizar
 
-            ' Aguardar até que o tempo de pulso se esgote
-            If _contador_teste_conexao >= TIMEOUT Then
-                _contador_teste_conexao = 0
+            Try
+                ' Aguardar até que o tempo de pulso se esgote
+                If _contador_teste_conexao >= TIMEOUT Then
+                    _contador_teste_conexao = 0
 
-                ' A lost connection comes back through ErroComunicacao, which sets _erroConexao.
-                _comunicacaoBioPrint.Status(_dadosEquipamento.Codigo)
+                    ' A lost connection comes back through ErroComunicacao, which sets _erroConexao.
+                    _comunicacaoBioPrint.Status(_dadosEquipamento.Codigo)
 
-                If _erroConexao Then
-                    DispararEventoTrocaConexao(False)
+                    If _erroConexao Then
+                        DispararEventoTrocaConexao(False)
 
-                    ' Sempre que houver uma desconexão do dispositivo vamos efetuar uma tentativa simples de reconexão antes de reiniciar todo o comando
-                    _comunicacaoBioPrint.ConectarRelogio(_dadosEquipamento.Codigo)
+                        ' Sempre que houver uma desconexão do dispositivo vamos efetuar uma tentativa simples de reconexão antes de reiniciar todo o comando
+                        _comunicacaoBioPrint.ConectarRelogio(_dadosEquipamento.Codigo)
 
-                    ' The flag is cleared even if the reconnect fails. The next status check
-                    ' raises it again.
-                    _erroConexao = False
+                        ' The flag is cleared even if the reconnect fails. The next status check
+                        ' raises it again.
+                        _erroConexao = False
 
-                ElseIf EstaPingando() Then
-                    DispararEventoTrocaConexao(True)
+                    ElseIf EstaPingando() Then
+                        DispararEventoTrocaConexao(True)
+                    End If
+
+                Else
+                    _contador_teste_conexao = _contador_teste_conexao + 1
                 End If
-
-            Else
-                _contador_teste_conexao = _contador_teste_conexao + 1
-            End If
+            Catch ex As Exception
+                If Not _finalizar Then
+                    GravaErro(_sessao, ex)
+                End If
+            End Try
 
             Thread.Sleep(1000)
         End While
