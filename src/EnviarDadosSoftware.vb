@@ -92,6 +92,7 @@ Public Class EnviarDadosSoftware
     ''' Sends the company record and the equipment model records.
     ''' </summary>
     Public Sub EnviarDadosRegistro()
+        _dadosPesquisa = Nothing
         MontarDadosPadroes()
         EnviarDados()
     End Sub
@@ -242,6 +243,7 @@ Public Class EnviarDadosSoftware
 
         Dim empresaPrincipal = RetornarDocumentoPaisEmpresaPrincipal()
         Dim equipamentos = New ListaEquipamentosDisponiveis(_sessao, False)
+        _dadosEquipamento.Clear()
 
         ' Without a main company no model records are added. EnviarDadosEquipamento then loops
         ' zero times and reports success.
