@@ -186,10 +186,8 @@ Public Class Grupos
 
             Return ResultadoExclusaoGrupo.OK
         Catch f As Exception
-            ' Any exception from the checks or the delete comes back as UsuariosRelacionados
-            ' rather than being rethrown, so callers cannot tell it apart from the real user
-            ' check.
-            Return ResultadoExclusaoGrupo.UsuariosRelacionados
+            ' Any exception from the checks or the delete is rethrown to the caller.
+            Throw
         End Try
     End Function
 
