@@ -249,6 +249,9 @@ Partial Public Class Henry7x
 
         Catch ex As Exception
             GravaErro(minhaSESSAO, ex)
+            If ComunicandoServidor = False Then
+                Desconectar(False)
+            End If
             resp_config.ErroComunicacao = True
             resp_config.MensagemErro = (minhaSESSAO.TraduzPalavra("Houve um erro inesperado") & " " _
                                         & minhaSESSAO.TraduzPalavra("na comunicação") & ": " & ex.Message)
@@ -281,6 +284,9 @@ Partial Public Class Henry7x
                 tentativas += 1
                 mKernel.RecebeConfigDSP(H7xThread, pConfigBio.NivelSeguranca, pConfigBio.Velocidade, pConfigBio.Sensibilidade, pConfigBio.QualidadeImagem, pConfigBio.CondicaoIluminacao, pConfigBio.Status)
                 If _cancelar_op Then
+                    If ComunicandoServidor = False Then
+                        Desconectar(False)
+                    End If
                     Return False
                 End If
             Loop
@@ -291,6 +297,10 @@ Partial Public Class Henry7x
 
             Return True
         Catch ex As Exception
+            GravaErro(minhaSESSAO, ex)
+            If ComunicandoServidor = False Then
+                Desconectar(False)
+            End If
             Return False
         End Try
     End Function
@@ -319,6 +329,9 @@ Partial Public Class Henry7x
 
             Return True
         Catch ex As Exception
+            If ComunicandoServidor = False Then
+                Desconectar(False)
+            End If
             Return False
         End Try
     End Function
@@ -376,6 +389,9 @@ Partial Public Class Henry7x
             Return True
 
         Catch ex As Exception
+            If Not ComunicandoServidor Then
+                Desconectar(False)
+            End If
             Return False
         End Try
     End Function
