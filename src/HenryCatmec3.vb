@@ -281,11 +281,10 @@ Public Class HenryCatmec3
                     For i = 0 To _online_resposta.Length - 1
                         bufer.Add(Asc(_online_resposta(i)))
                     Next
-                    _online_resposta = String.Empty
 
                     MontarFimBuffer(bufer)
 
-                    SendData(bufer.ToArray)
+                    If SendData(bufer.ToArray) Then _online_resposta = String.Empty
                 End If
 
                 'Verificando se tem alguma coisa pra ler
@@ -574,7 +573,10 @@ Public Class HenryCatmec3
         Try
             _comunicacaoSerial.ReadTimeout = 3000
 
-            _comunicacaoSerial.Read(arrayResposta, 0, arrayResposta.Length)
+            Dim lidosCabecalho As Integer = 0
+            Do While lidosCabecalho < arrayResposta.Length
+                lidosCabecalho += _comunicacaoSerial.Read(arrayResposta, lidosCabecalho, arrayResposta.Length - lidosCabecalho)
+            Loop
 
             'Pegamos os dois bytes e descobrimos quantos bytes virão, multiplicando primeiro o segundo camapo pelo máximo existente lá e depois somando com o primeiro(esse cara pode ir só até 255.
             'Depois somamos mais 1 pelo checkSum que vem na resposta.
@@ -588,11 +590,11 @@ Public Class HenryCatmec3
                 ' and checksum. The check below drops any bytes beyond that.
                 Dim arrayResposta1(tamanhoDados) As Byte
 
-                ' Reads only what has already arrived. The short sleep gives the rest of the
-                ' frame time to come in. Only the header read waits for the 3 s timeout.
-                Do While _comunicacaoSerial.BytesToRead > 0
+                ' Reads until the whole frame has arrived. Each read waits up to the 3 s
+                ' timeout.
+                Do While posicaoResposta <= tamanhoDados
 
-                    quantidadeBytesLidos = _comunicacaoSerial.Read(arrayDados, 0, tamanhoDados)
+                    quantidadeBytesLidos = _comunicacaoSerial.Read(arrayDados, 0, Math.Min(arrayDados.Length, tamanhoDados + 1 - posicaoResposta))
 
                     For i = 0 To quantidadeBytesLidos - 1
                         If posicaoResposta <= tamanhoDados Then
@@ -626,6 +628,7 @@ Public Class HenryCatmec3
             _comunicacaoSerial.Write(dados, 0, dados.Length)
             Return True
         Catch ex As Exception
+            GravaErro(_sessao, ex)
             Return False
         End Try
     End Function
