@@ -123,8 +123,9 @@ Partial Public Class HenryPrimmeAcesso
 
             If LenComu Then
                 Dim RxBuf(LenComu) As Byte
-                Do While Me.mySTREAM.DataAvailable
-                    Dim RecCount As Integer = Me.mySTREAM.Read(Buffer, 0, tamanhoBuffer)
+                Do While Contador <= LenComu
+                    Dim RecCount As Integer = Me.mySTREAM.Read(Buffer, 0, Math.Min(tamanhoBuffer, LenComu + 1 - Contador))
+                    If RecCount = 0 Then Exit Do
                     For r As Integer = 0 To RecCount - 1
                         If Contador <= LenComu Then
                             RxBuf(Contador) = Buffer(r)
@@ -138,6 +139,7 @@ Partial Public Class HenryPrimmeAcesso
                     End If
                     If _op_cancelada Then Exit Do
                 Loop
+                If Contador <= LenComu Then Dados.Erro = True
                 Dados.BufferComu = RxBuf 'Manda o Buffer lido
             End If
         Catch e1 As System.Net.Sockets.SocketException
@@ -562,10 +564,10 @@ Partial Public Class HenryPrimmeAcesso
                 modPUBLICO.GravaErro(_sessao, ex)
             End Try
 
+SAIR:
             Desconectar()
         End If
 
-SAIR:
         Return resp
     End Function
 

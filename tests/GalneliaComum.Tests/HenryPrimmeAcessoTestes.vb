@@ -204,8 +204,6 @@ Public Class HenryPrimmeAcessoTestes
             Assert.Equal(TiposPerifericos.Biometria, acesso.Periferico)
             Assert.Equal(equip.ID, acesso.EquipamentoID)
 
-            ' The driver reads a frame at a time: the next event waits until the reply is taken.
-            Threading.Thread.Sleep(1000)
             sim.EnviarEvento("9]PORTA ABERTA")
             Assert.True(Esperar(Function() evento = "9]PORTA ABERTA", 20))
 
