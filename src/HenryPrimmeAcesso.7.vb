@@ -69,7 +69,13 @@ Partial Public Class HenryPrimmeAcesso
             dadosFinal.ForEach(
                 Sub(numeroCartao)
 
+                    If numeroCartao = "00" OrElse numeroCartao = "" Then Return
+
                     numeroCartao = modPUBLICO.TiraZerosEsquerda(numeroCartao)
+
+                    If contadorPessoas > 0 Then pessoasNaoEnviadas &= ", "
+                    pessoasNaoEnviadas &= numeroCartao
+                    contadorPessoas += 1
 
                 End Sub)
 
