@@ -177,6 +177,7 @@ Partial Public Class HenryPrimmeAcesso
             ' with no "[" makes subItem(1) throw, which fails the whole read.
             Dim strArray = strConfig.ToString.Split("]"c)
             Dim subItem As String()
+            Dim strPortaTcp As String = Nothing
 
             For I As Integer = 0 To strArray.Length - 1
 
@@ -387,13 +388,9 @@ Partial Public Class HenryPrimmeAcesso
                         Configuracao.MAC = subItem(1)
 
                     Case PC_CONFIG_PORTA_TCP
-                        ' The port is kept only if ModoTcp is Servidor at the moment this entry is
-                        ' handled. The mode entry is requested after the port. So if the reply
-                        ' keeps the request order, the test sees the mode already stored, not the
-                        ' one in this reply.
-                        If Configuracao.ModoTcp = ModoTCP.Servidor Then
-                            UShort.TryParse(subItem(1), Configuracao.PortaTCP)
-                        End If
+                        ' The port is kept only if ModoTcp is Servidor once every entry has been
+                        ' handled, so the mode in this reply decides, whatever the entry order.
+                        strPortaTcp = subItem(1)
 
                     Case PC_CONFIG_VEL_SERIAL
                         Integer.TryParse(subItem(1), Configuracao.VelocidadeSerial)
@@ -627,6 +624,10 @@ Partial Public Class HenryPrimmeAcesso
                 End Select
 
             Next
+
+            If strPortaTcp IsNot Nothing AndAlso Configuracao.ModoTcp = ModoTCP.Servidor Then
+                UShort.TryParse(strPortaTcp, Configuracao.PortaTCP)
+            End If
 
         Catch Ex As Exception
 
