@@ -324,7 +324,7 @@ VerificaFabricante:
                 ' Model 1 with Epron "6x" loses USB and has its speeds narrowed. For example,
                 ' "9600;19200;57600;115200" becomes "9600;19200". The test is exact, so "6X"
                 ' or "7x" keep the row's values.
-                If Modelo = 1 And VersaoEpron = "6x" Then
+                If Modelo = 1 And VersaoEpron = "6x" And Not mEQUIP_ESPECIAL Then
                     USB = False
                     Velocidades = "9600;19200"
                 End If
@@ -556,7 +556,7 @@ VerificaFabricante:
             With dtEQUIPS.Rows
                 ' In the special list, ID 1 is a different device from normal model 1. This
                 ' row has no Digital flag, a single speed and no Epron versions, so the "6x"
-                ' rule in RetornaDadosPorVersaoEpron still applies to it when ID 1 is passed.
+                ' rule in RetornaDadosPorVersaoEpron does not apply to it when ID 1 is passed.
                 .Add(1, "Henry", "Placa Controladora", False, True, True, True, False, False, False, False, False, False, False, False, False, True, False, False, False, "9600", False, False, "", False, False, True, False)
                 .Add(2, "Commbox", "Multi I/O series", False, True, False, True, False, False, False, False, False, False, False, False, False, True, False, False, False, "", False, False, "", True, False, True, False)
             End With
