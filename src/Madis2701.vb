@@ -171,10 +171,9 @@ Public Class Madis2701
 
                                                            m_pararOnline = False
                                                            InformarEquipamento(equipamento)
-                                                           Conectar()
-                                                           m_conectado = True
+                                                           m_conectado = Conectar()
 
-                                                           RaiseEvent EstadoComunicacaoOnline(m_dadosEquipamento, True)
+                                                           RaiseEvent EstadoComunicacaoOnline(m_dadosEquipamento, m_conectado)
 
                                                            Do While Not m_pararOnline
 
@@ -186,10 +185,9 @@ Public Class Madis2701
                                                                        ' same state as the first connection, with no clock
                                                                        ' left registered.
                                                                        Desconectar()
-                                                                       Conectar()
+                                                                       m_conectado = Conectar()
 
-                                                                       m_conectado = True
-                                                                       RaiseEvent EstadoComunicacaoOnline(m_dadosEquipamento, True)
+                                                                       RaiseEvent EstadoComunicacaoOnline(m_dadosEquipamento, m_conectado)
 
                                                                    End If
 
@@ -377,6 +375,7 @@ Public Class Madis2701
 
     Public Function EnviarPessoas(dadosEquipamento As Equipamentos.stuEQUIPAMENTO) As stuRESPOSTA_OFFLINE
 
+        m_dadosEquipamento = dadosEquipamento
         m_tabelaPessoas = RetornarTabelaPessoas()
 
         ' All identifiers are checked before the device is touched, so an over-long one leaves
@@ -531,8 +530,8 @@ Public Class Madis2701
                     ' always kept. horario_id must not be DBNull for Desligado rows.
                     If CType(pessoa("horario_id"), Integer) = 1 Then
 
-                        ' m_dadosEquipamento is the equipment stored by the last
-                        ' InformarEquipamento call.
+                        ' m_dadosEquipamento is the equipment the list is being
+                        ' sent to.
                         Dim tabNiveisEquips = consultas.RetornaTabela("select nivel_id from niveis_itens where equipamento_id = " & m_dadosEquipamento.ID, 0, False)
 
                         Try
