@@ -1,3 +1,5 @@
+Imports System.Globalization
+
 Public Class PesquisaSatisfacao
 
     Public Function DeveRealizarPesquisaSatisfacao(sessao As Sessao) As Task(Of Boolean)
@@ -6,8 +8,8 @@ Public Class PesquisaSatisfacao
 
                                          ' A missing or unreadable date counts as the first
                                          ' check: today is recorded and no survey is shown.
-                                         If IsDate(data) Then
-                                             Dim dataPesquisa As Date = CDate(data)
+                                         Dim dataPesquisa As Date
+                                         If DateTime.TryParseExact(data, "dd/MM/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, dataPesquisa) Then
                                              Dim diferencaDatas As TimeSpan = Now - dataPesquisa
 
                                              ' Counts whole days only: 89 days and 23 hours gives
@@ -18,13 +20,13 @@ Public Class PesquisaSatisfacao
                                                  ' next call.
                                                  Dim temInternet As Boolean = TestarConexaoInternet(sessao.LerConfig("EnderecoTesteInternet")).Result
                                                  If temInternet Then
-                                                     sessao.SalvarConfig("DataPesquisaSatisfacao", DateTime.Now.ToString("dd/MM/yyyy"))
+                                                     sessao.SalvarConfig("DataPesquisaSatisfacao", DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
                                                  End If
 
                                                  Return temInternet
                                              End If
                                          Else
-                                             sessao.SalvarConfig("DataPesquisaSatisfacao", DateTime.Now.ToString("dd/MM/yyyy"))
+                                             sessao.SalvarConfig("DataPesquisaSatisfacao", DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
                                          End If
 
                                          Return False
