@@ -399,7 +399,7 @@ Public Class ReservasRefeicoes
     End Function
 
     ''' <summary>
-    ''' Any exception is swallowed, and the result is whatever temReserva held at that moment,
+    ''' Any exception is logged and swallowed, and the result is whatever temReserva held at that moment,
     ''' normally False.
     ''' </summary>
     Private Function TemReservaPonto4(numeroFolhaPessoa As Object, idExternoPessoa As Object) As Boolean
@@ -512,8 +512,8 @@ Public Class ReservasRefeicoes
                                 ' ends six days before today.
                                 For x As Integer = 1 To 6
                                     diaVerificado -= 1
-                                    If diaVerificado = 0 Then
-                                        diaVerificado = 7
+                                    If diaVerificado <= 0 Then
+                                        diaVerificado += 7
                                     End If
 
                                     nowDate = nowDate.AddDays(-1)
@@ -613,7 +613,7 @@ Public Class ReservasRefeicoes
                 tabelaAuxiliar.Dispose()
             End If
         Catch ex As Exception
-
+            GravaErro(_sessao, ex)
         End Try
 
         Return temReserva
@@ -639,7 +639,7 @@ Public Class ReservasRefeicoes
         'Para a ponto 4 esta solução irá garantir que a aplicação sempre estará ligada a equipamentos para estar sempre querendo ler o banco.
 
         Try
-            Dim configIntegracao As stuINTEGRACAO_CONFIG = _sessao.DadosIntegracao
+            Dim configIntegracao As stuRESERVA_REF = _sessao.DadosReservaRefeicoes
             Dim objDatabaseIntegra As Galnelia.DBA.IDBConnection
 
             If configIntegracao.BancoTipo = TiposBancoDeDados.SQLServer Then
