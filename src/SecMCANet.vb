@@ -214,6 +214,7 @@ Partial Public Class SecMCANet
     ''' Stop flag for the online thread, checked before and after each 50 ms pass.
     ''' </summary>
     Private fechar As Boolean
+    Private objESCRITA As New Object
 
     Public Sub New(ByRef SessaoAtual As Sessao)
         minhaSESSAO = SessaoAtual
@@ -878,7 +879,7 @@ Fim:
                         stuDIG.Panico = CBool(drIDENT("panico"))
                         stuDIG.Dedo = TiposDeDedos.MinimoDireito
                         stuDIG.Template = bytTEMPLATE
-                        stuDIG.TipoBiometria = ScannersDigitais.TiposBiometrias.DigiconSagem
+                        stuDIG.TipoBiometria = ScannersDigitais.TiposBiometrias.MCA_Sagem
                         objDIGITAIS.IncluirDigital(stuDIG)
 
                     End If
@@ -1327,7 +1328,7 @@ Fim:            arqLEITURA.Close()
     ''' Otherwise digital.bin holds the template and digital.bmp the image.
     ''' </summary>
     Public Function CapturarDigital() As ScannersDigitais.TemplateScanner
-        Dim myPROCESSO As Process
+        Dim myPROCESSO As Process = Nothing
         Dim strLINHA As String
         Dim leitor As StreamReader
         Dim arqLEITURA As FileStream
@@ -1392,6 +1393,7 @@ Fim:            arqLEITURA.Close()
             IO.File.Delete(minhaSESSAO.CaminhoApp & "erro.txt")
             IO.File.Delete(minhaSESSAO.CaminhoApp & "digital.bin")
             IO.File.Delete(minhaSESSAO.CaminhoApp & "digital.bmp")
+            If myPROCESSO Is Nothing = False Then myPROCESSO.Dispose()
         End Try
 
         Return objTEMPLATE
@@ -1513,7 +1515,7 @@ Fim:            arqLEITURA.Close()
         End If
 
         'Limpa buffer de entrada
-        While mySTREAM.DataAvailable
+        While Comando <> McaNetComandos.ResponderOnline AndAlso mySTREAM.DataAvailable
             ' Stale bytes from an earlier exchange are discarded, so the next 10-byte header read
             ' belongs to this command's reply.
             intBYTE_READ = mySTREAM.ReadByte()
@@ -1571,8 +1573,10 @@ Fim:            arqLEITURA.Close()
             ' For ResponderOnline and EnviarPooling, the method returns right after this write,
             ' with the one-byte zero array and no reply check. Anything the terminal sends next is
             ' left for the online loop to read.
-            mySTREAM.Write(lstDADOS_ENVIO.ToArray, 0, lstDADOS_ENVIO.Count)
-            mySTREAM.Flush()
+            SyncLock objESCRITA
+                mySTREAM.Write(lstDADOS_ENVIO.ToArray, 0, lstDADOS_ENVIO.Count)
+                mySTREAM.Flush()
+            End SyncLock
 
         Catch ex As Exception
             'O equipamento não está conectado
@@ -1600,7 +1604,7 @@ Fim:            arqLEITURA.Close()
 
             While True
                 Try
-                    mySTREAM.Read(stuREC, 0, 10)
+                    LerBytes(stuREC, 10)
                 Catch ex As Exception
                     'Erro ao receber dados do equipamento
                     Resposta.ErroComunicacao = True
