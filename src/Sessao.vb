@@ -139,17 +139,19 @@ Public Class Sessao
             Exit Sub
         End If
 
-        mDatabase.PreparaSelectComando("SELECT valor FROM configs WHERE ucase(nome) = @nome", 0)
+        mDatabase.PreparaSelectComando("SELECT nome FROM configs WHERE ucase(nome) = @nome", 0)
         mDatabase.Insere_Parametro("@nome", ConfigNome.ToUpper(), TiposCampos.String)
         Dim dtExiste As DataTable = mDatabase.RetornaSelectComando()
         ' The existence check matches the name case-insensitively, and the result decides between
         ' update and insert.
         mExiste = dtExiste.Rows.Count <> 0
+        Dim mNomeGravado As String = ConfigNome
+        If mExiste AndAlso Not IsDBNull(dtExiste.Rows(0).Item(0)) Then mNomeGravado = dtExiste.Rows(0).Item(0).ToString()
         dtExiste.Dispose()
 
         If mExiste Then
             mDatabase.Inicia_Update("configs")
-            mDatabase.Insere_Where("nome", ConfigNome, TiposCampos.String, "=")
+            mDatabase.Insere_Where("nome", mNomeGravado, TiposCampos.String, "=")
         Else
             mDatabase.Inicia_Insert("configs")
             mDatabase.Insere_Campo("nome", ConfigNome, TiposCampos.String)
