@@ -131,13 +131,13 @@ Public Class Seventh
 
         Dim bd As IDBConnection = Cria_Database(minhaSESSAO)
 
-        If bd.AntiSQLIn(Configs.Servidor) Then
+        If bd.AntiSQLIn(Configs.Servidor) OrElse Configs.Servidor.Contains("|") Then
             Return ResultadoGravacaoConfigs.ServidorCaracteresInvalidos
-        ElseIf bd.AntiSQLIn(Configs.Usuario) Then
+        ElseIf bd.AntiSQLIn(Configs.Usuario) OrElse (Configs.Usuario IsNot Nothing AndAlso Configs.Usuario.Contains("|")) Then
             Return ResultadoGravacaoConfigs.UsuarioCaracteresInvalidos
-        ElseIf bd.AntiSQLIn(Configs.Senha) Then
+        ElseIf bd.AntiSQLIn(Configs.Senha) OrElse (Configs.Senha IsNot Nothing AndAlso Configs.Senha.Contains("|")) Then
             Return ResultadoGravacaoConfigs.SenhaCaracteresInvalidos
-        ElseIf bd.AntiSQLIn(Configs.Camera) Then
+        ElseIf bd.AntiSQLIn(Configs.Camera) OrElse Configs.Camera.Contains("|") Then
             Return ResultadoGravacaoConfigs.CameraCaracteresInvalidos
         End If
 
@@ -207,7 +207,8 @@ Public Class Seventh
         Dim requisicao As HttpWebRequest = CriaRequest("http://" & IP & ":" & Porta.ToString & "/" & cgi)
         Dim response As HttpWebResponse = requisicao.GetResponse
 
-        cokSESSAO = response.Cookies("SessaoId") 'Quando ocorrer o login, pegar o cookie do response.
+        Dim cokRESPOSTA As Cookie = response.Cookies("SessaoId") 'Quando ocorrer o login, pegar o cookie do response.
+        If cokRESPOSTA IsNot Nothing Then cokSESSAO = cokRESPOSTA
         Dim stream_RECEBIDO As Stream = response.GetResponseStream
         Dim stream_RETORNO As MemoryStream = New MemoryStream
         Dim bytBUFFER(4095) As Byte
