@@ -126,7 +126,7 @@ Public Class TecnibraIHMSocket
             Dados &= System.Convert.ToChar(13)
         End If
         _dados_enviar = Dados
-        _envio_confirmado = False
+        _envio_confirmado = NaoAguardarRetorno
         ' The worker thread sends the data on its next cycle, within about 200 ms.
         myESTADO_MAQUINA = IHMSockTipoEstadoMaquina.EnviarComando
         If NaoAguardarRetorno = True Then
@@ -310,7 +310,7 @@ Public Class TecnibraIHMSocket
                             End If
                             If sBuffer.Length Then
                                 Dim thRECONEXAO As New Thread(AddressOf CriaEventoDadosRecebidos)
-                                thRECONEXAO.Start(sBuffer)
+                                thRECONEXAO.Start(sBuffer.ToString)
                             End If
                         End If
                     End If
@@ -325,11 +325,13 @@ Public Class TecnibraIHMSocket
                             ' qualify: "01;13;" becomes "01;13;" + CR, 7 characters, prefix
                             ' "01;13;". Shorter commands set no prefix and cannot be
                             ' confirmed.
-                            If _dados_enviar.Length > 6 Then
+                            If _dados_enviar.Length > 6 AndAlso Not _envio_confirmado Then
                                 _strComando_enviado = _dados_enviar.Substring(0, 6)
                             End If
                             _dados_enviar = ""
-                            myESTADO_MAQUINA = IHMSockTipoEstadoMaquina.Pooling
+                            If myESTADO_MAQUINA = IHMSockTipoEstadoMaquina.EnviarComando Then
+                                myESTADO_MAQUINA = IHMSockTipoEstadoMaquina.Pooling
+                            End If
                             Exit For
                         Catch ex As Exception
                             If lend = 3 Then
