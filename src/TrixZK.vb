@@ -217,6 +217,8 @@ falhaConfig:
             sRET.ErroComunicacao = True
             sRET.MensagemErro = minhaSESSAO.TraduzPalavra("Houve um erro inesperado") & " " &
                 minhaSESSAO.TraduzPalavra("na comunicação") & ": " & ex.Message
+            Desconectar()
+            Return sRET
         End Try
 
         CONFIG.ModoSensor = CByte(modoSensor)
@@ -808,11 +810,15 @@ falhaConfig:
                                                    While _deveComunicar
 
                                                        ' After the device comes back from a failed ping,
-                                                       ' the thread reconnects once and clears the flag.
+                                                       ' the thread reconnects and clears the flag once
+                                                       ' the reconnect succeeds.
                                                        If EstaPingando() Then
                                                            If disparado Then
-                                                               Conectar(dadosEquip)
-                                                               disparado = False
+                                                               If Conectar(dadosEquip).ErroComunicacao Then
+                                                                   _deveComunicar = True
+                                                               Else
+                                                                   disparado = False
+                                                               End If
                                                            End If
                                                        Else
                                                            disparado = True
@@ -1245,8 +1251,8 @@ falhaConfig:
 
         teste = templateCodigo.Split("-")
 
-        ' With no received templates, the matrícula and index come straight from the code's second
-        ' and third parts.
+        ' With no received templates, or no match among them, the matrícula and index come
+        ' straight from the code's second and third parts.
         If ListaDigitaisRecebidas.Count > 0 Then
             For i = 0 To ListaDigitaisRecebidas.Count - 1
                 If CInt(teste(1)) = CInt(ListaDigitaisRecebidas(i).Matricula) And CInt(teste(2)) = ListaDigitaisRecebidas(i).IndiceTemplate Then
@@ -1259,6 +1265,11 @@ falhaConfig:
             d.IndiceTemplate = CInt(teste(2))
             Return d
         End If
+
+        d = Nothing
+        d.Matricula = CStr(teste(1))
+        d.IndiceTemplate = CInt(teste(2))
+        Return d
 
     End Function
 
