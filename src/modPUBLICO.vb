@@ -828,6 +828,8 @@ Public Module modPUBLICO
         ' Drawing one pixel past the target size covers the right and bottom edge, which GDI+
         ' scaling can otherwise leave partly transparent.
         grafico.DrawImage(imagemCopia, 0, 0, imagemFinal.Width + 1, imagemFinal.Height + 1)
+        grafico.Dispose()
+        imagemCopia.Dispose()
         Imagem = imagemFinal
     End Sub
 
@@ -1415,6 +1417,7 @@ Public Module modPUBLICO
         Dim memory As New MemoryStream()
         Dim bitmapimage As New Windows.Media.Imaging.BitmapImage()
         bitmap.Save(memory, Drawing.Imaging.ImageFormat.Png)
+        memory.Position = 0
         bitmapimage.BeginInit()
         bitmapimage.StreamSource = memory
         bitmapimage.EndInit()
@@ -1614,7 +1617,7 @@ Public Module modPUBLICO
                 For Each Coluna As DataColumn In table.Columns
                     If Coluna.DataType Is GetType(String) Then
                         If sb.Length > 0 Then sb.Append(" or ")
-                        sb.Append(Coluna.ColumnName & " like '%" & textoPesquisa & "%'")
+                        sb.Append("[" & Coluna.ColumnName.Replace("\", "\\").Replace("]", "\]") & "] like '%" & textoPesquisa & "%'")
                     End If
                 Next
                 table.DefaultView.RowFilter = sb.ToString()
