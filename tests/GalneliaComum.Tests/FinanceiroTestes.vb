@@ -24,7 +24,7 @@ Public Class FinanceiroTestes
         Return CInt(Valor(s, "select max(id) from contas_receber"))
     End Function
 
-    ' ---------- Job 1: receivables ----------
+    ' ---------- Receivables ----------
 
     <Fact>
     Public Sub Conta_a_receber_incluida_quitada_paga_com_recibo_e_excluida()
@@ -77,7 +77,7 @@ Public Class FinanceiroTestes
         Assert.Equal(ContasReceber.ResultadoExclusaoContaReceber.RegistroNaoEncontrado, cr.ExcluirContaReceber(99))
     End Sub
 
-    ' ---------- Job 2: financial access check ----------
+    ' ---------- Financial access check ----------
 
     <Fact>
     Public Sub Acesso_bloqueado_so_por_conta_aberta_vencida_alem_da_tolerancia()
@@ -112,7 +112,7 @@ Public Class FinanceiroTestes
         Assert.Equal({12}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToArray())
     End Sub
 
-    ' ---------- Job 3: charge generation ----------
+    ' ---------- Charge generation ----------
 
     <Fact>
     Public Sub Geracao_em_massa_cria_cobrancas_periodicas_sem_duplicar()
@@ -183,7 +183,7 @@ Public Class FinanceiroTestes
         Assert.False(cr.ChecaDataGeracaoContasReceber())
     End Sub
 
-    ' ---------- Job 4: bank-slip layouts ----------
+    ' ---------- Bank-slip layouts ----------
 
     <Fact>
     Public Sub Layout_de_boleto_campos_ordem_exemplo_nome_e_exclusao()
@@ -250,7 +250,7 @@ Public Class FinanceiroTestes
         Assert.Equal({"0:3:0001:1", "1:21:40:2", "2:2:FIM:3"}, dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(":", r.ItemArray)).ToArray())
     End Sub
 
-    ' ---------- Job 5: return-file layouts ----------
+    ' ---------- Return-file layouts ----------
 
     Private Shared Function LayoutRetorno() As BoletosRetornosLayouts.stuBoletoRetornoLayout
         Return New BoletosRetornosLayouts.stuBoletoRetornoLayout With {
@@ -302,7 +302,7 @@ Public Class FinanceiroTestes
         Assert.Equal(BoletosRetornosLayouts.ResultadoGravacaoLayout.UsuarioNaoEncontrado, sem.SalvarLayout(LayoutRetorno()))
     End Sub
 
-    ' ---------- Job 6: bank return files ----------
+    ' ---------- Bank return files ----------
 
     <Fact>
     Public Sub Arquivo_de_retorno_processado_e_importado_quita_as_contas()
@@ -339,7 +339,7 @@ Public Class FinanceiroTestes
         Assert.Equal(8L, CLng(Valor(s, "select quantidade_quitacoes from boletos_retornos_historico where local_arquivo = 'manual.txt'")))
     End Sub
 
-    ' ---------- Job 7: due-date warnings ----------
+    ' ---------- Due-date warnings ----------
 
     <Fact>
     Public Sub Aviso_de_vencimento_dentro_da_tolerancia_e_antes_do_vencimento()

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The registers of issue 3: groups and users, classifications, filters, screen restrictions,
+''' The registers: groups and users, classifications, filters, screen restrictions,
 ''' event records, schedules, pending-task warnings, custom reports and meal reservations.
 ''' </summary>
 Public Class RegistrosTestes
