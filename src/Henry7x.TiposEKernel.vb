@@ -532,7 +532,7 @@ Partial Public Class Henry7x
 
             ' The event is raised on a new thread so handlers do not run on the component's
             ' callback thread. Handlers that touch controls must marshal to the UI thread.
-            Dim ds As New ThreadStart(AddressOf bs)
+            Dim ds As New ThreadStart(AddressOf DispararEventoSincroniaGPRS)
             Dim dst As New Thread(ds)
             dst.Start()
 
@@ -543,7 +543,7 @@ Partial Public Class Henry7x
     ''' Reads _sincronizado when the thread runs, so if another status arrives first, the newer
     ''' value is reported.
     ''' </summary>
-    Private Sub bs()
+    Private Sub DispararEventoSincroniaGPRS()
         RaiseEvent SincroniaGPRS(Me._sincronizado)
     End Sub
 

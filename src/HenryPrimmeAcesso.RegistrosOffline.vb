@@ -390,11 +390,11 @@ Partial Public Class HenryPrimmeAcesso
     Private Sub FazPoolingOnline()
 
         Dim _conexaoOk_Last As Boolean
-        Dim stA As New ai()
-        stA.fd = Me
+        Dim pooling As New DadosPoolingOnline()
+        pooling.Driver = Me
 
         Dim mensagemComando As String = ""
-        stA.fc = New System.Text.StringBuilder
+        pooling.TextoRecebido = New System.Text.StringBuilder
         Dim stLeitura As sDadosLeitura
         Dim i As Integer
         Dim status As stuRESPOSTA_OFFLINE
@@ -430,26 +430,26 @@ Partial Public Class HenryPrimmeAcesso
                     _iniciarColetaOff = False
                 End If
 
-                ' On a connection change, st.fe is set to "1" for ARGOS and PRIMMESF. For
-                ' other models it gets the device's count of uncollected records, or "0" when
-                ' none comes back. Then st.fg runs on its own thread.
+                ' On a connection change, aviso.Quantidade is set to "1" for ARGOS and PRIMMESF.
+                ' For other models it gets the device's count of uncollected records, or "0" when
+                ' none comes back. Then aviso.DispararRegistrosOffline runs on its own thread.
                 If _conexaoOk_Last <> IsConnected Then
-                    Dim st As New ai.aj
-                    st.ff = stA
-                    st.fe = "0"
+                    Dim aviso As New DadosPoolingOnline.AvisoRegistrosOffline
+                    aviso.Pooling = pooling
+                    aviso.Quantidade = "0"
 
                     Dim cfgR As sDadosConfigs = RetornaConfig(Me._online_equip.Config)
 
                     If cfgR.Modelo = TiposModelo.ARGOS OrElse
                         cfgR.Modelo = TiposModelo.PRIMMESF Then
-                        st.fe = "1"
+                        aviso.Quantidade = "1"
                     Else
-                        RecebeStatusInterno(False, _online_equip, TiposStatus.QtdeRegistrosNaoColetados, st.fe)
+                        RecebeStatusInterno(False, _online_equip, TiposStatus.QtdeRegistrosNaoColetados, aviso.Quantidade)
 
-                        If String.IsNullOrEmpty(st.fe) Then st.fe = "0"
+                        If String.IsNullOrEmpty(aviso.Quantidade) Then aviso.Quantidade = "0"
                     End If
 
-                    Dim t As New Thread(AddressOf st.fg)
+                    Dim t As New Thread(AddressOf aviso.DispararRegistrosOffline)
                     t.Start()
 
                     _conexaoOk_Last = IsConnected
@@ -465,8 +465,8 @@ Partial Public Class HenryPrimmeAcesso
 
                     If Not stLeitura.Erro Then
 
-                        Dim st As New ai.ak
-                        st.fi = stA
+                        Dim aviso As New DadosPoolingOnline.AvisoRegistroOnline
+                        aviso.Pooling = pooling
 
                         ut_check = Now
                         ' The first two raw bytes are kept before the buffer is cleaned,
@@ -476,55 +476,55 @@ Partial Public Class HenryPrimmeAcesso
 
                         stLeitura.BufferComu = LimpaBufferResposta(stLeitura.BufferComu)
 
-                        stA.fc.Length = 0
+                        pooling.TextoRecebido.Length = 0
                         For i = 0 To stLeitura.BufferComu.Length - 3
-                            stA.fc.Append(Chr(stLeitura.BufferComu(i)))
+                            pooling.TextoRecebido.Append(Chr(stLeitura.BufferComu(i)))
                         Next
 
-                        Dim retorno() As String = stA.fc.ToString.Split("]")
+                        Dim retorno() As String = pooling.TextoRecebido.ToString.Split("]")
 
-                        st.fh = New sAcessoOnline
+                        aviso.Acesso = New sAcessoOnline
 
                         ' A first field of "0" is an access event. Any other reply goes to
-                        ' st.fk on its own thread.
+                        ' aviso.DispararEventoOnline on its own thread.
                         If retorno(0) = "0" Then
 
                             ' The fields are: 1 matricula, 2 date and time (Date.MinValue if
                             ' it does not parse), 3 "2" for exit, 4 "1" for master, 5
                             ' peripheral.
-                            st.fh.Matricula = retorno(1)
-                            Date.TryParse(retorno(2), st.fh.DataHora)
-                            st.fh.EhSaida = (retorno(3) = "2")
-                            st.fh.EhMaster = (retorno(4) = "1")
+                            aviso.Acesso.Matricula = retorno(1)
+                            Date.TryParse(retorno(2), aviso.Acesso.DataHora)
+                            aviso.Acesso.EhSaida = (retorno(3) = "2")
+                            aviso.Acesso.EhMaster = (retorno(4) = "1")
 
-                            st.fh.EquipamentoID = _online_equip.ID
+                            aviso.Acesso.EquipamentoID = _online_equip.ID
 
                             ' Unlike the offline read, code 3 is not biometric here, and any
                             ' reader configuration other than barcode or Mifare maps to
                             ' Proximidade. Unlisted codes leave Periferico unset.
                             If (retorno(5) = "5" Or retorno(5) = "8") Then
-                                st.fh.Periferico = TiposPerifericos.Biometria
+                                aviso.Acesso.Periferico = TiposPerifericos.Biometria
                             ElseIf (retorno(5) = "4") Then
-                                st.fh.Periferico = TiposPerifericos.Teclado
+                                aviso.Acesso.Periferico = TiposPerifericos.Teclado
                             ElseIf (retorno(5) = "1" Or retorno(5) = "6") Then
                                 If _online_equip_config.Leitor1.Configuracao = ConfiguracoesLeitores.CodigoDeBarras Or
                                    _online_equip_config.Leitor1.Configuracao = ConfiguracoesLeitores.BarrasMifare Or
                                    _online_equip_config.Leitor1.Configuracao = ConfiguracoesLeitores.BarrasWiegandEMifare Then
-                                    st.fh.Periferico = TiposPerifericos.Barras
+                                    aviso.Acesso.Periferico = TiposPerifericos.Barras
                                 ElseIf _online_equip_config.Leitor1.Configuracao = ConfiguracoesLeitores.Mifare Then
-                                    st.fh.Periferico = TiposPerifericos.Mifare
+                                    aviso.Acesso.Periferico = TiposPerifericos.Mifare
                                 Else
-                                    st.fh.Periferico = TiposPerifericos.Proximidade
+                                    aviso.Acesso.Periferico = TiposPerifericos.Proximidade
                                 End If
                             ElseIf (retorno(5) = "2" Or retorno(5) = "7") Then
                                 If _online_equip_config.Leitor2.Configuracao = ConfiguracoesLeitores.CodigoDeBarras Or
                                    _online_equip_config.Leitor2.Configuracao = ConfiguracoesLeitores.BarrasMifare Or
                                    _online_equip_config.Leitor2.Configuracao = ConfiguracoesLeitores.BarrasWiegandEMifare Then
-                                    st.fh.Periferico = TiposPerifericos.Barras
+                                    aviso.Acesso.Periferico = TiposPerifericos.Barras
                                 ElseIf _online_equip_config.Leitor2.Configuracao = ConfiguracoesLeitores.Mifare Then
-                                    st.fh.Periferico = TiposPerifericos.Mifare
+                                    aviso.Acesso.Periferico = TiposPerifericos.Mifare
                                 Else
-                                    st.fh.Periferico = TiposPerifericos.Proximidade
+                                    aviso.Acesso.Periferico = TiposPerifericos.Proximidade
                                 End If
 
                             End If
@@ -534,7 +534,7 @@ Partial Public Class HenryPrimmeAcesso
                             ' start right after the seventh "]". The bytes are read from the
                             ' whole text, not from the split fields, because the template
                             ' itself can contain "]" or "[".
-                            If st.fh.Matricula = "-1" Then
+                            If aviso.Acesso.Matricula = "-1" Then
 
                                 Dim tamanhoTag As Integer = CInt(retorno(6))
                                 Dim enviouDtT As Integer = -1
@@ -543,8 +543,8 @@ Partial Public Class HenryPrimmeAcesso
                                 ' Example: in 0]-1]X]1]0]5]4]ABCD the seventh "]" sits just
                                 ' before ABCD, so enviouDtT points at A and a length of 4
                                 ' takes ABCD.
-                                For u As Integer = 0 To stA.fc.ToString.Length - 1
-                                    If stA.fc.ToString()(u) = "]" Then
+                                For u As Integer = 0 To pooling.TextoRecebido.ToString.Length - 1
+                                    If pooling.TextoRecebido.ToString()(u) = "]" Then
                                         quantosDT += 1
                                     End If
 
@@ -554,7 +554,7 @@ Partial Public Class HenryPrimmeAcesso
                                     End If
                                 Next
 
-                                Dim textoRecebido As String = stA.fc.ToString()
+                                Dim textoRecebido As String = pooling.TextoRecebido.ToString()
 
                                 ' A missing seventh separator or a length beyond the received
                                 ' text throws here. The outer Catch then raises GerouException
@@ -565,24 +565,24 @@ Partial Public Class HenryPrimmeAcesso
                                     Throw New FormatException("Tamanho de biometria inválido")
                                 End If
 
-                                ReDim st.fh.Biometria(tamanhoTag - 1)
+                                ReDim aviso.Acesso.Biometria(tamanhoTag - 1)
 
                                 For bioB As Integer = 0 To tamanhoTag - 1
-                                    st.fh.Biometria(bioB) = CByte(Asc(textoRecebido(enviouDtT + bioB)))
+                                    aviso.Acesso.Biometria(bioB) = CByte(Asc(textoRecebido(enviouDtT + bioB)))
                                 Next
 
                             End If
 
-                            st.fh.IgnorarAmbosLadosVisitante = _online_equip_config.IgnorarAmbosLadosVisitantes
+                            aviso.Acesso.IgnorarAmbosLadosVisitante = _online_equip_config.IgnorarAmbosLadosVisitantes
 
                             ' Each event gets its own thread so the loop keeps reading while
                             ' it is processed.
-                            Dim t As New Thread(AddressOf st.fj)
+                            Dim t As New Thread(AddressOf aviso.DispararRegistroOnline)
                             t.Start()
 
                         Else
 
-                            Dim t As New Thread(AddressOf st.fk)
+                            Dim t As New Thread(AddressOf aviso.DispararEventoOnline)
                             t.Start()
 
                         End If
@@ -754,41 +754,41 @@ Partial Public Class HenryPrimmeAcesso
     End Function
 
     ''' <summary>
-    ''' What the online loop shares with the threads it starts: the driver (fd) and the text of the
-    ''' last frame read (fc). The nested classes raise the driver's events from those threads.
+    ''' What the online loop shares with the threads it starts: the driver and the text of the last
+    ''' frame read. The nested classes raise the driver's events from those threads.
     ''' </summary>
-    Private Class ai
-        Public fd As HenryPrimmeAcesso
-        Public fc As StringBuilder
+    Private Class DadosPoolingOnline
+        Public Driver As HenryPrimmeAcesso
+        Public TextoRecebido As StringBuilder
 
         ''' <summary>
-        ''' fg raises ExistemRegistrosOffline with the count in fe.
+        ''' Raises ExistemRegistrosOffline with the count in Quantidade.
         ''' </summary>
-        Public Class aj
-            Public ff As ai
-            Public fe As String
+        Public Class AvisoRegistrosOffline
+            Public Pooling As DadosPoolingOnline
+            Public Quantidade As String
 
-            Public Sub fg()
-                Dim evento = ff.fd.ExistemRegistrosOfflineEvent
-                If evento IsNot Nothing Then evento(ff.fd._online_equip.ID, CInt(fe))
+            Public Sub DispararRegistrosOffline()
+                Dim evento = Pooling.Driver.ExistemRegistrosOfflineEvent
+                If evento IsNot Nothing Then evento(Pooling.Driver._online_equip.ID, CInt(Quantidade))
             End Sub
         End Class
 
         ''' <summary>
-        ''' fj raises RegistroOnline with the access in fh; fk raises EventoOnline with the frame text.
+        ''' Raises RegistroOnline with the access in Acesso, or EventoOnline with the frame text.
         ''' </summary>
-        Public Class ak
-            Public fi As ai
-            Public fh As sAcessoOnline
+        Public Class AvisoRegistroOnline
+            Public Pooling As DadosPoolingOnline
+            Public Acesso As sAcessoOnline
 
-            Public Sub fj()
-                Dim evento = fi.fd.RegistroOnlineEvent
-                If evento IsNot Nothing Then evento(fh)
+            Public Sub DispararRegistroOnline()
+                Dim evento = Pooling.Driver.RegistroOnlineEvent
+                If evento IsNot Nothing Then evento(Acesso)
             End Sub
 
-            Public Sub fk()
-                Dim evento = fi.fd.EventoOnlineEvent
-                If evento IsNot Nothing Then evento(fi.fd._online_equip.ID, fi.fc.ToString)
+            Public Sub DispararEventoOnline()
+                Dim evento = Pooling.Driver.EventoOnlineEvent
+                If evento IsNot Nothing Then evento(Pooling.Driver._online_equip.ID, Pooling.TextoRecebido.ToString)
             End Sub
         End Class
     End Class
