@@ -963,7 +963,7 @@ Public Class BiometriaGalnelia
             _listaTemplates = New List(Of DadosTemplateOnline)
             Dim novaLista As New List(Of DadosTemplateOnline)
             Using dt As DataTable = con.RetornaTabela("select id, pessoa_id, template, template_qualidade from pessoas_digitais " _
-                                                          & "where template is not null and template_qualidade > 0 and tipo_biometria = " & 7 & " order by id", 0, False)
+                                                          & "where template is not null and template_qualidade > 0 and tipo_biometria = " & CByte(ScannersDigitais.TiposBiometrias.Online) & " order by id", 0, False)
                 ' Rows come ordered by id, so the last row holds the highest id, which the timer
                 ' uses as its watermark for new rows.
                 _ultQuantidadeDigitais = dt.Rows.Count
@@ -995,7 +995,7 @@ Public Class BiometriaGalnelia
         Dim con As Consultas = New Consultas(_sessao)
         Try
             Using dt As DataTable = con.RetornaTabela("select count(id) as c from pessoas_digitais " _
-                                                          & "where template is not null and template_qualidade > 0 and tipo_biometria = " & 7, 0, False)
+                                                          & "where template is not null and template_qualidade > 0 and tipo_biometria = " & CByte(ScannersDigitais.TiposBiometrias.Online), 0, False)
                 ' A drop in the count means rows were removed, which the id watermark cannot see,
                 ' so the whole list is reloaded. Otherwise only rows with an id above the last one
                 ' loaded are appended. A changed template on an existing row is not picked up.
@@ -1006,7 +1006,7 @@ Public Class BiometriaGalnelia
             End Using
 
             Using dt As DataTable = con.RetornaTabela("select id, pessoa_id, template, template_qualidade from pessoas_digitais " _
-                                                          & "where template is not null and template_qualidade > 0 and tipo_biometria = " & 7 & " and id > " & _ultIdDigitais & " order by id", 0, False)
+                                                          & "where template is not null and template_qualidade > 0 and tipo_biometria = " & CByte(ScannersDigitais.TiposBiometrias.Online) & " and id > " & _ultIdDigitais & " order by id", 0, False)
                 If dt.Rows.Count > 0 Then
                     _ultQuantidadeDigitais += dt.Rows.Count
                     _ultIdDigitais = CInt(dt.Rows(dt.Rows.Count - 1)("id"))

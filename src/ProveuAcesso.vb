@@ -1261,7 +1261,7 @@ FIM:
         Dim comando As New System.Text.StringBuilder
 
         comando.Append("SELECT template FROM pessoas_digitais WHERE tipo_biometria = ")
-        comando.Append(CShort(10))
+        comando.Append(CShort(ScannersDigitais.TiposBiometrias.Virdi))
         comando.Append(" AND template_codigo = '{0}'")
 
         ' Sorting keeps each identifier's rows together. A new key is added only when the
@@ -1293,7 +1293,7 @@ FIM:
 
         Dim sql As New System.Text.StringBuilder
         sql.Append("SELECT matricula_digital FROM pessoas_digitais WHERE tipo_biometria = ")
-        sql.Append(CShort(10))
+        sql.Append(CShort(ScannersDigitais.TiposBiometrias.Virdi))
         sql.Append(" AND template_codigo IN ('")
         ' Nothing entries become empty codes, and single quotes are doubled inside the literal.
         sql.Append(Join(listaDigitais.Select(Function(codigo) If(codigo, "").Replace("'", "''")).ToArray(), "', '"))

@@ -4,10 +4,9 @@
 Public Class ScannersDigitais
 
     ''' <summary>
-    ''' Stored in pessoas_digitais.tipo_biometria, so the numbers must not change. The drivers also
-    ''' compare with the bare numbers: 3 (Digicon/MCA Sagem), 7 (own online scanner), 9 (ZK) and
-    ''' 10 (Virdi). MCA_Sagem is the same template kind as DigiconSagem, and FingerMatch (the
-    ''' label Henry7x gives the templates it reads) the same as Henry7x.
+    ''' Stored in pessoas_digitais.tipo_biometria, so the numbers must not change. MCA_Sagem is the
+    ''' same template kind as DigiconSagem, and FingerMatch (the label Henry7x gives the templates it
+    ''' reads) the same as Henry7x.
     ''' </summary>
     Public Enum TiposBiometrias
         NaoInformado = 0

@@ -863,7 +863,7 @@ Fim:
 
                         ' Any stored template for this number is deleted before the new one is
                         ' inserted, so each number keeps a single row.
-                        dtIDENT = objCONS.RetornaTabela("select id from pessoas_digitais where matricula_digital = '" & drIDENT("n_identificador").ToString & "' and tipo_biometria = " & CByte(3).ToString)
+                        dtIDENT = objCONS.RetornaTabela("select id from pessoas_digitais where matricula_digital = '" & drIDENT("n_identificador").ToString & "' and tipo_biometria = " & CByte(ScannersDigitais.TiposBiometrias.MCA_Sagem).ToString)
                         Try
                             If dtIDENT.Rows.Count > 0 Then objDIGITAIS.ExcluirDigital(CInt(dtIDENT.Rows(0)("id")))
                         Finally
@@ -938,7 +938,7 @@ Fim:
 
                 If Integer.TryParse(drIDENT("n_identificador").ToString, intDIG) = True AndAlso intDIG <= 99999999 Then
 
-                    dtDIG = objCONS.RetornaTabela("select template from pessoas_digitais where matricula_digital = '" & drIDENT("n_identificador").ToString & "' and tipo_biometria = " & CByte(3).ToString())
+                    dtDIG = objCONS.RetornaTabela("select template from pessoas_digitais where matricula_digital = '" & drIDENT("n_identificador").ToString & "' and tipo_biometria = " & CByte(ScannersDigitais.TiposBiometrias.MCA_Sagem).ToString())
 
                     Try
 

@@ -777,7 +777,7 @@ falhaConfig:
                         ' on "-", so the order of the parts must not change, and the prefix and
                         ' matrícula must not contain "-". Index 0 becomes finger "A" and index 9
                         ' becomes "J".
-                        Lista.IncluirLinha(ListaDadosPessoasRecebidas(j).Matricula, Chr(65 + i), False, False, IdentificarTemplateCodigo(DadosEquip.Tipo) & "-" & ListaDadosPessoasRecebidas(j).Matricula & "-" & i.ToString & "-" & CStr(flags), 9)
+                        Lista.IncluirLinha(ListaDadosPessoasRecebidas(j).Matricula, Chr(65 + i), False, False, IdentificarTemplateCodigo(DadosEquip.Tipo) & "-" & ListaDadosPessoasRecebidas(j).Matricula & "-" & i.ToString & "-" & CStr(flags), ScannersDigitais.TiposBiometrias.ZK)
 
                     End If
 

@@ -339,7 +339,7 @@ Public Class VirdiFOH02
             sql.Append("where (p.estado IS NULL OR p.estado <> ")
             sql.Append(3)
             sql.Append(") and d.tipo_biometria = ")
-            sql.Append(10)
+            sql.Append(CShort(ScannersDigitais.TiposBiometrias.Virdi))
             sql.Append(" and d.id > ")
             sql.Append(_ultimoIdDigital)
 
@@ -357,7 +357,7 @@ Public Class VirdiFOH02
             sql.Append("where (p.estado IS NULL OR p.estado <> ")
             sql.Append(3)
             sql.Append(") and d.tipo_biometria = ")
-            sql.Append(10)
+            sql.Append(CShort(ScannersDigitais.TiposBiometrias.Virdi))
 
             Using tabela = _consultas.RetornaTabela(sql.ToString, 0, False)
                 ' A NULL count is treated as 0.
@@ -404,7 +404,7 @@ Public Class VirdiFOH02
             sql.Append("where (p.estado IS NULL OR p.estado <> ")
             sql.Append(3)
             sql.Append(") and d.tipo_biometria = ")
-            sql.Append(10)
+            sql.Append(CShort(ScannersDigitais.TiposBiometrias.Virdi))
             sql.Append(" and d.id > ")
             sql.Append(_ultimoIdDigital)
             sql.Append(" order by d.id")
