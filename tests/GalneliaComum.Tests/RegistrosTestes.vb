@@ -1,5 +1,5 @@
 ''' <summary>
-''' The registers of issue 3: groups and users, classifications, filters, screen restrictions,
+''' The registers: groups and users, classifications, filters, screen restrictions,
 ''' event records, schedules, pending-task warnings, custom reports and meal reservations.
 ''' </summary>
 Public Class RegistrosTestes
@@ -266,6 +266,7 @@ Public Class RegistrosTestes
         Assert.Equal("Comunicação", avisos.Rows(1)("tarefa"))
         Assert.Equal("Ao Iniciar, a partir de 06/05/2024 às 07:30", avisos.Rows(1)("momento"))
         Assert.Equal("Mensalmente às 10:00", New AvisoTarefa(s).RetornarDescricaoDataAgendada(AgendaTarefas.TipoMomento.Mensalmente, "", "10:00"))
+        Assert.Equal("Semanalmente, a partir de 04/03/2024", New AvisoTarefa(s).RetornarDescricaoDataAgendada(AgendaTarefas.TipoMomento.Semanalmente, "04/03/2024", ""))
     End Sub
 
     <Fact>
@@ -434,7 +435,8 @@ Public Class RegistrosTestes
         Assert.Equal(AgendaTarefas.ResultadoGravacaoAgenda.UsuarioNaoEncontrado, New AgendaTarefas(s).IncluirAgenda(New AgendaTarefas.stuAGENDA With {.TipoTarefa = AgendaTarefas.TipoTarefa.EnvioAvisosEmail}))
         Assert.Equal(AgendaComunicacao.ResultadoExclusaoAgendaCom.UsuarioNaoEncontrado, New AgendaComunicacao(s).ExcluirAgendaCom(1))
         Dim s1 = NovaSessao()
-        Assert.Equal(AgendaComunicacao.ResultadoGravacaoAgendaCom.NenhumaComunicacaoSelecionada, New AgendaComunicacao(s1).IncluirAgendaCom(New AgendaComunicacao.stuAGENDACOM With {.EnviarAcionamentos = True}))
+        Assert.Equal(AgendaComunicacao.ResultadoGravacaoAgendaCom.NenhumaComunicacaoSelecionada, New AgendaComunicacao(s1).IncluirAgendaCom(New AgendaComunicacao.stuAGENDACOM))
+        Assert.Equal(AgendaComunicacao.ResultadoGravacaoAgendaCom.OK, New AgendaComunicacao(s1).IncluirAgendaCom(New AgendaComunicacao.stuAGENDACOM With {.EnviarAcionamentos = True}))
         Assert.Equal(AgendaTarefas.ResultadoGravacaoAgenda.CaminhoBackUpVazio, New AgendaTarefas(s1).IncluirAgenda(New AgendaTarefas.stuAGENDA With {.TipoTarefa = AgendaTarefas.TipoTarefa.GerarBackup, .Obs = " "}))
     End Sub
 
