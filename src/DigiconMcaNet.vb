@@ -88,14 +88,11 @@ Partial Public Class DigiconMcaNet
         Dim idEquipamento As Integer = dadosEquip.Codigo
         Dim dadosConfiguracoes As DadosConfiguracoes
 
-        AdicionarEquipamentoOffline(dadosEquip)
-
         'Verificando se a dll do Rep existe
         retorno = VerificarSeDllExiste()
-        If retorno.ErroComunicacao Then
-            RemoverEquipamentoOffline(idEquipamento)
-            Return retorno
-        End If
+        If retorno.ErroComunicacao Then Return retorno
+
+        AdicionarEquipamentoOffline(dadosEquip)
 
         dadosConfiguracoes = RetornarConfig(dadosEquip)
 
@@ -216,21 +213,15 @@ Partial Public Class DigiconMcaNet
         Dim retorno = New stuRESPOSTA_OFFLINE
         Dim idEquipamento As Integer = dadosEquip.Codigo
 
-        AdicionarEquipamentoOffline(dadosEquip)
-
         If Not dadosEquip.ComunicarServidor And ServicoRodando(_sessao) Then
             retorno.ErroComunicacao = True
             retorno.MensagemErro = _sessao.TraduzPalavra("Para comunicar offline com este equipamento enquanto o Serviço Online estiver em execução, deve-se utilizar a opção 'Comunicar somente atráves do Serviço Online'.")
-            RemoverEquipamentoOffline(idEquipamento)
             Return retorno
         End If
 
         'Verificando se a dll do Rep existe
         retorno = VerificarSeDllExiste()
-        If retorno.ErroComunicacao Then
-            RemoverEquipamentoOffline(idEquipamento)
-            Return retorno
-        End If
+        If retorno.ErroComunicacao Then Return retorno
 
         Try
             dtPessoas = RetornarDataTablePessoas(somenteSemDigital, ignorarBloqueados)
@@ -240,7 +231,6 @@ Partial Public Class DigiconMcaNet
             retorno = ConsistirNumeroIdentificador(dtPessoas, "n_identificador")
             If retorno.ErroComunicacao Then
                 Desconectar()
-                RemoverEquipamentoOffline(idEquipamento)
                 Return retorno
             End If
 
@@ -248,7 +238,6 @@ Partial Public Class DigiconMcaNet
             GravaErro(_sessao, ex)
             retorno.ErroComunicacao = True
             retorno.MensagemErro = _sessao.TraduzPalavra("Erro ao abrir tabela") & " " & _sessao.TraduzPalavra("de").ToLower & " " & _sessao.TraduzPalavra("pessoas").ToLower
-            RemoverEquipamentoOffline(idEquipamento)
             Return retorno
         End Try
 
@@ -258,7 +247,6 @@ Partial Public Class DigiconMcaNet
             retorno = ConsistirNumeroIdentificador(dtNumerosEspeciais, "numero")
             If retorno.ErroComunicacao Then
                 Desconectar()
-                RemoverEquipamentoOffline(idEquipamento)
                 Return retorno
             End If
 
@@ -266,9 +254,10 @@ Partial Public Class DigiconMcaNet
             GravaErro(_sessao, ex)
             retorno.ErroComunicacao = True
             retorno.MensagemErro = _sessao.TraduzPalavra("Erro ao abrir tabela") & " " & _sessao.TraduzPalavra("de").ToLower & " " & _sessao.TraduzPalavra("números especiais").ToLower
-            RemoverEquipamentoOffline(idEquipamento)
             Return retorno
         End Try
+
+        AdicionarEquipamentoOffline(dadosEquip)
 
         ' People and special numbers are counted together. For example, 120 people plus 5
         ' special numbers gives "Enviando 125 pessoas...".
@@ -328,15 +317,10 @@ Partial Public Class DigiconMcaNet
             Return retorno
         End If
 
-        If idEquipamento > 0 Then
-            AdicionarEquipamentoOffline(dadosEquip)
-        End If
-
         If Not comunicandoOnline Then
             If Not dadosEquip.ComunicarServidor And ServicoRodando(_sessao) Then
                 retorno.ErroComunicacao = True
                 retorno.MensagemErro = _sessao.TraduzPalavra("Para comunicar offline com este equipamento enquanto o Serviço Online estiver em execução, deve-se utilizar a opção 'Comunicar somente atráves do Serviço Online'.")
-                RemoverEquipamentoOffline(idEquipamento)
                 Return retorno
             End If
         End If
@@ -347,9 +331,10 @@ Partial Public Class DigiconMcaNet
 
         'Verificando se a dll do Rep existe
         retorno = VerificarSeDllExiste()
-        If retorno.ErroComunicacao Then
-            RemoverEquipamentoOffline(idEquipamento)
-            Return retorno
+        If retorno.ErroComunicacao Then Return retorno
+
+        If idEquipamento > 0 Then
+            AdicionarEquipamentoOffline(dadosEquip)
         End If
 
         ' A fresh file object is used for each collection. It is written only when there are
@@ -429,12 +414,11 @@ Partial Public Class DigiconMcaNet
         Dim retorno = VerificarSeDllExiste()
         Dim idEquipamento As Integer = dadosEquip.Codigo
 
-        AdicionarEquipamentoOffline(dadosEquip)
-
         If retorno.ErroComunicacao Then
-            RemoverEquipamentoOffline(idEquipamento)
             Return Nothing
         Else
+            AdicionarEquipamentoOffline(dadosEquip)
+
             ' The table is prepared before connecting, and it is the one read at the end of
             ' the method.
             MontarTabelaStatus(idEquipamento, TipoStatusReceber.StatusEquipamento)
@@ -496,9 +480,9 @@ Partial Public Class DigiconMcaNet
             'Encerrando a conexao
             Desconectar()
             RemoverEquipamentoOffline(idEquipamento)
-            If TemPendencia(idEquipamento, Pendencia.ReceberStatus) Then RemoverPendencia(idEquipamento, Pendencia.ReceberStatus)
-            If TemPendencia(idEquipamento, Pendencia.ReceberStatusEntradasDigitais) Then RemoverPendencia(idEquipamento, Pendencia.ReceberStatusEntradasDigitais)
-            If TemPendencia(idEquipamento, Pendencia.ReceberStatusSaidasDigitais) Then RemoverPendencia(idEquipamento, Pendencia.ReceberStatusSaidasDigitais)
+            RemoverPendencia(idEquipamento, Pendencia.ReceberStatus)
+            RemoverPendencia(idEquipamento, Pendencia.ReceberStatusEntradasDigitais)
+            RemoverPendencia(idEquipamento, Pendencia.ReceberStatusSaidasDigitais)
         End Try
 
         ' Only the StatusEquipamento table is returned. The input and output requests must
