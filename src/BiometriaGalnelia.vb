@@ -62,8 +62,8 @@ Public Class BiometriaGalnelia
     Private _timerRecarregarDigitais As System.Threading.Timer
     Private _ultQuantidadeDigitais As Integer
     Private _ultIdDigitais As Integer
-    Private _ultimosEstadosDsr As New Dictionary(Of Integer, Boolean)
-    Private _ultimosEstadosCts As New Dictionary(Of Integer, Boolean)
+    Private _ultimosEstadosDsr() As Boolean
+    Private _ultimosEstadosCts() As Boolean
     ''' <summary>
     ''' Set for each equipment by the serial rotation monitor and read by the release routines to
     ''' end their wait early.
@@ -365,16 +365,12 @@ Public Class BiometriaGalnelia
             Case 6
                 ' Reports True only on a change to asserted; a held line or a release reads False.
                 ' The last state is kept per equipment for each signal.
-                Dim ultimoDsr As Boolean
-                _ultimosEstadosDsr.TryGetValue(indiceEquipamento, ultimoDsr)
-                If ultimoDsr <> _portaSerial(indiceEquipamento).DsrHolding Then
+                If _ultimosEstadosDsr(indiceEquipamento) <> _portaSerial(indiceEquipamento).DsrHolding Then
                     _ultimosEstadosDsr(indiceEquipamento) = _portaSerial(indiceEquipamento).DsrHolding
                     Return _portaSerial(indiceEquipamento).DsrHolding
                 End If
             Case 8
-                Dim ultimoCts As Boolean
-                _ultimosEstadosCts.TryGetValue(indiceEquipamento, ultimoCts)
-                If ultimoCts <> _portaSerial(indiceEquipamento).CtsHolding Then
+                If _ultimosEstadosCts(indiceEquipamento) <> _portaSerial(indiceEquipamento).CtsHolding Then
                     _ultimosEstadosCts(indiceEquipamento) = _portaSerial(indiceEquipamento).CtsHolding
                     Return _portaSerial(indiceEquipamento).CtsHolding
                 End If
@@ -691,6 +687,8 @@ Public Class BiometriaGalnelia
         Array.Clear(_listaEstadoLPT, 0, _listaEstadoLPT.Length)
         ReDim _listaLeituraLPT(0 To _listaEquipsOnline.Count - 1)
         ReDim _listaGirou(0 To _listaEquipsOnline.Count - 1)
+        ReDim Preserve _ultimosEstadosDsr(0 To _listaEquipsOnline.Count - 1)
+        ReDim Preserve _ultimosEstadosCts(0 To _listaEquipsOnline.Count - 1)
 
         ReDim Preserve _listaEquipsConfigs(0 To _listaEquipsOnline.Count - 1)
         Array.Clear(_listaEquipsConfigs, 0, _listaEquipsConfigs.Length)
