@@ -1259,11 +1259,6 @@ falhaConfig:
                     Return ListaDigitaisRecebidas(i)
                 End If
             Next
-        Else
-            d = Nothing
-            d.Matricula = CStr(teste(1))
-            d.IndiceTemplate = CInt(teste(2))
-            Return d
         End If
 
         d = Nothing
