@@ -232,7 +232,7 @@ Public Class AgendaComunicacao
 
     End With
 
-    If afetados = 0 Then
+    If afetados > 0 Then
       Return True
     Else
       Return False
@@ -252,7 +252,7 @@ Public Class AgendaComunicacao
       afetados = .Atualiza
     End With
 
-    If afetados = 0 Then
+    If afetados > 0 Then
       Return True
     Else
       Return False
@@ -271,7 +271,7 @@ Public Class AgendaComunicacao
       afetados = .Atualiza
     End With
 
-    If afetados = 0 Then
+    If afetados > 0 Then
       Return True
     Else
       Return False

@@ -860,9 +860,9 @@ Public Class ContasReceber
             End If
 
             'salva no contas_excluidas
-            If SalvarEmContasExcluidas Then
+            If SalvarEmContasExcluidas AndAlso DTBoletos.Rows(0)("servico_id") IsNot DBNull.Value Then
                 ' The record stops RetornaContasGerar from recreating this due date; an existing
-                ' record with the same key is not duplicated.
+                ' record with the same key is not duplicated. A charge without a service has none.
                 If Not DB.TemRegistros("select pessoa_id from contas_excluidas where pessoa_id = " & CInt(DTBoletos.Rows(0)("pessoa_id").ToString) & " and servico_id = " & CInt(DTBoletos.Rows(0)("servico_id")).ToString & " and data = " & DB.DataSQL(CDate(DTBoletos.Rows(0)("vencimento"))), 0) Then
 
                     DB.Inicia_Insert("contas_excluidas")

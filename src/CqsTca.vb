@@ -288,6 +288,7 @@ Public Class CqsTca
         If Not InicializacaoRelogio(catraca, mensagem) Then
             retorno.MensagemErro = "Falha ao conectar com o equipamento"
             retorno.ErroComunicacao = True
+            Desconectar()
         End If
 
         Return retorno
@@ -392,7 +393,13 @@ Public Class CqsTca
                     ConfirmaRecebimento(_listaEquipamentosOnline(indiceEquipamento).Codigo, 1)
 
                     pacoteDadosAcesso = New DadosAcesso
-                    LerPacoteDadosAcesso(buffer, pacoteDadosAcesso)
+                    Try
+                        LerPacoteDadosAcesso(buffer, pacoteDadosAcesso)
+                    Catch ex As Exception
+                        ' A packet that does not parse is dropped, as one the check below rejects.
+                        GravaErro(_minhaSessao, ex)
+                        Continue Do
+                    End Try
 
                     If Not ConsistirDadosAcesso(pacoteDadosAcesso) Then Continue Do
 

@@ -307,7 +307,7 @@ Partial Public Class Henry7x
 
     ''' <summary>
     ''' This sends the pConfigBio settings to the biometric reader. It returns False on a connection
-    ''' or sync failure or on an exception.
+    ''' or sync failure, when the reader does not take the settings, or on an exception.
     ''' </summary>
     Public Function EnviaConfigBioS(DadosEquip As Equipamentos.stuEQUIPAMENTO, ByRef pConfigBio As ConfigBio) As Boolean
         stuEQUIP = DadosEquip
@@ -327,7 +327,7 @@ Partial Public Class Henry7x
                 Desconectar(False)
             End If
 
-            Return True
+            Return result
         Catch ex As Exception
             If ComunicandoServidor = False Then
                 Desconectar(False)

@@ -470,7 +470,7 @@ Partial Public Class HenryPrimmeAcesso : Implements IEquipamentoOffline
 
                 If RetornoDados.ErroComunicacao Then
                     RetornoDados.MensagemErro = RetornaMensagemErro(HenryPrimmeAcesso.ResultadosComunicacao.NaoConectado)
-                    Return RetornoDados
+                    Exit Try
                 End If
 
                 If numeroRegistrosPendentes <> "0" Then

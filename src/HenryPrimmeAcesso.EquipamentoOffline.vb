@@ -177,8 +177,8 @@ Partial Public Class HenryPrimmeAcesso
 
                         RaiseEvent Mensagem(_sessao.TraduzPalavra("Recebendo", False, False) & " " & (i + 1).ToString & " " & _sessao.TraduzPalavra("de", False, False) & " " & Lista.DefaultView.Count.ToString)
 
-                        ' TemDigital is computed only on an identifier's first row and keeps
-                        ' that value for its remaining rows.
+                        ' TemDigital is computed on an identifier's first row; its remaining
+                        ' rows download the same templates again and replace them by code.
                         If sLeituraEquip <> Lista.DefaultView(i)("n_identificador").ToString Then
 
                             sLeituraEquip = Lista.DefaultView(i)("n_identificador").ToString
@@ -202,6 +202,8 @@ Partial Public Class HenryPrimmeAcesso
 
                             End If
 
+                        Else
+                            TemDigital = False
                         End If
 
                         DadosLeitura = Nothing
@@ -294,6 +296,7 @@ Partial Public Class HenryPrimmeAcesso
                         Catch ex As Exception
                             Resultado.ErroComunicacao = True
                             Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.HouveErroDecodificar)
+                            Desconectar()
                             Return Resultado
                         End Try
 
@@ -306,6 +309,7 @@ Partial Public Class HenryPrimmeAcesso
                 Catch ex As Exception
                     Resultado.ErroComunicacao = True
                     Resultado.MensagemErro = Me.RetornaMensagemErro(ResultadosComunicacao.FalhaAoReceberDados) & " " & ex.Message
+                    Desconectar()
                     Return Resultado
                 End Try
 
@@ -337,6 +341,7 @@ Partial Public Class HenryPrimmeAcesso
         Dim sBlacklisted As New System.Text.StringBuilder
         Dim Consultas As New Consultas(_sessao)
         Dim LeituraEquip As String = ""
+        Dim Bloqueados As New List(Of String)
 
         Resultado = Nothing
         DadosLeitura = Nothing
@@ -462,9 +467,10 @@ Partial Public Class HenryPrimmeAcesso
                                                 sBlacklisted.Append("Entre outros...")
                                                 sBlacklisted.Append(vbNewLine)
                                             End If
-                                            ' Marks the identifier as handled so later rows with
-                                            ' the same identifier skip the registration step.
+                                            ' Marks the identifier as handled and blocked so later
+                                            ' rows with the same identifier are skipped too.
                                             LeituraEquip = CStr(.Item(i)("n_identificador"))
+                                            Bloqueados.Add(LeituraEquip)
                                             Continue For
                                         Else
                                             Resultado.ErroComunicacao = True
@@ -479,6 +485,8 @@ Partial Public Class HenryPrimmeAcesso
 
                                 RaiseEvent Mensagem(_sessao.TraduzPalavra("Enviando", False, False) & " " & (i + 1).ToString & " " & _sessao.TraduzPalavra("de", False, False) & " " & .Count.ToString)
 
+                            ElseIf Bloqueados.Contains(LeituraEquip) Then
+                                Continue For
                             End If
 
                             ' Templates with no type are sent along with Argos and WMD ones.
@@ -541,7 +549,7 @@ Partial Public Class HenryPrimmeAcesso
                             e.Dispose()
                             LeituraEquip = CStr(.Item(i)("n_identificador"))
 
-                            If _op_cancelada Then
+                            If _op_cancelada OrElse Resultado.ErroComunicacao Then
                                 Exit For
                             End If
 

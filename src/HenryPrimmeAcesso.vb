@@ -526,9 +526,9 @@ Partial Public Class HenryPrimmeAcesso
                     End If
 
                 Catch ex As Exception
-                    ' This path returns without calling Desconectar, unlike the other exits.
                     resposta.ErroComunicacao = True
                     resposta.MensagemErro = RetornaMensagemErro(ResultadosComunicacao.HouveErroDecodificar)
+                    Desconectar()
                     Return resposta
                 End Try
 

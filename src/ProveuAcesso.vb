@@ -635,19 +635,18 @@ Public Class ProveuAcesso
         ' On a failed connection the update is skipped and the code is reported at FIM.
         If sErro <> TipoErroFuncoes.RETORNO_OK Then GoTo FIM
 
-        ' Runs after connecting and before AtualizarEquipamento. The stored config takes the new
-        ' password as current and clears the new one, while the Configuracao.ini written above
-        ' already carries the new password.
-        If Not (sMConfig.SenhaNovaEquipamento = "") Then
-            'Limpar senha nova
-            LimparSenhaNova()
-        End If
-
         Try
             sErro = objPROVEU.ListaEquipamentos.Item(prvINDICE).AtualizarEquipamento(minhaSESSAO.CaminhoApp, False)
             ' No update pending is treated as success.
             If sErro = TipoErroFuncoes.SEM_ATUALIZACAO_EQUIPAMENTO Then
                 sErro = 0
+            End If
+
+            ' Once the terminal took the Configuracao.ini written above, which carries the new
+            ' password, the stored config takes the new password as current and clears the new one.
+            If sErro = 0 AndAlso Not (sMConfig.SenhaNovaEquipamento = "") Then
+                'Limpar senha nova
+                LimparSenhaNova()
             End If
 
         Catch ex As Exception
@@ -1753,9 +1752,11 @@ FIM:
 
             If indice = -1 Then Exit Sub
 
+            ' Read now, as FinalizaOnline may remove the entry before the thread runs.
+            Dim equipamentoID As Integer = listaOnline.Item(indice).stEquip.ID
             Dim thrDESCONECTOU As New Threading.Thread( _
                     Sub() _
-                        RaiseEvent MudouEstadoOnline(False, listaOnline.Item(indice).stEquip.ID))
+                        RaiseEvent MudouEstadoOnline(False, equipamentoID))
             thrDESCONECTOU.Start()
 
             listaOnline.Item(indice).Reconectar = True

@@ -36,7 +36,7 @@ Public Class SMSHumam
         End If
 
 
-        Const PROTOCOLO As String = "http://"
+        Const PROTOCOLO As String = "https://"
         Const URL_SMS As String = "api.zenvia360.com.br/GatewayIntegration/msgSms.do"
 
         If sms.NCelular.Length <= 9 Then 'Se o Nro só tiver o código da operadora com o Digito, então conta o nro tem que ser DDD + Nro TEL
@@ -55,7 +55,7 @@ Public Class SMSHumam
                              sms.NCelular & "&id=" & sms.ID &
                              "&schedule=" & sms.DataAgenda)
 
-        strCODIGORETOR = strRETORNO.Substring(0, 3)
+        strCODIGORETOR = Left(strRETORNO, 3)
 
         Select Case strCODIGORETOR
             Case "000"
@@ -75,7 +75,7 @@ Public Class SMSHumam
         Dim strSENHA As String = SessaoAtual.LerConfig("HumamSMSSenha")
 
         Dim strENDERECO As String = SessaoAtual.LerConfig("HumamSMSEndereco")
-        If strENDERECO = "" Then strENDERECO = "http://api.zenvia360.com.br/GatewayIntegration/msgSms.do"
+        If strENDERECO = "" Then strENDERECO = "https://api.zenvia360.com.br/GatewayIntegration/msgSms.do"
 
         strRETORNO = GetPage(strENDERECO,
                              "dispatch=listReceived" &

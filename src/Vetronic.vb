@@ -972,9 +972,9 @@ Public Class Vetronic
 
             resposta.ErroComunicacao = True
         Finally
-            ' Registros.txt is deleted in every case, so a later download never re-reads an
-            ' earlier file.
-            File.Delete(_sessao.CaminhoApp & "Vetronic\Registros.txt")
+            ' Registros.txt is deleted once its records are saved, so a later download never
+            ' re-reads them; after an error it stays to be read again.
+            If Not resposta.ErroComunicacao Then File.Delete(_sessao.CaminhoApp & "Vetronic\Registros.txt")
         End Try
 
         Return resposta
@@ -1014,8 +1014,9 @@ Public Class Vetronic
 
         EnviarMensagem(stringBuilderEnviar.ToString())
 
-        ' Waits with no time limit until the reply arrives.
-        While ChegouDadosTcp() = False
+        ' Waits up to 5 seconds for each reply; a reader that does not answer keeps its default.
+        Dim limite = Date.Now.AddSeconds(5)
+        While ChegouDadosTcp() = False AndAlso Date.Now < limite
             Threading.Thread.Sleep(50)
         End While
 
@@ -1043,7 +1044,8 @@ Public Class Vetronic
 
         EnviarMensagem(stringBuilderEnviar.ToString())
 
-        While ChegouDadosTcp() = False
+        limite = Date.Now.AddSeconds(5)
+        While ChegouDadosTcp() = False AndAlso Date.Now < limite
             Threading.Thread.Sleep(50)
         End While
 
@@ -1071,7 +1073,8 @@ Public Class Vetronic
 
         EnviarMensagem(stringBuilderEnviar.ToString())
 
-        While ChegouDadosTcp() = False
+        limite = Date.Now.AddSeconds(5)
+        While ChegouDadosTcp() = False AndAlso Date.Now < limite
             Threading.Thread.Sleep(50)
         End While
 

@@ -14,7 +14,7 @@ Public Class EquipamentoVetronic
     Public CodigoEquipamento As String = "2"
     Public Modelo As String = "3"
     ''' <summary>
-    ''' Reader type by parameter number (36, 46, 56: readers 1 to 3).
+    ''' Reader type by parameter number (36, 46, 56: readers 1 to 3); a read of one not listed gets no answer.
     ''' </summary>
     Public TiposLeitores As New Dictionary(Of String, String) From {{"36", "2"}, {"46", "7"}, {"56", "3"}}
     Public DataHora As String
@@ -105,7 +105,7 @@ Public Class EquipamentoVetronic
 
     Private Sub Online(campos As String(), fluxo As NetworkStream)
         If campos(0) <> CodigoComputador OrElse campos(1) <> CodigoEquipamento Then Return
-        If campos(3) = "7" Then
+        If campos(3) = "7" AndAlso TiposLeitores.ContainsKey(campos(4)) Then
             Threading.Interlocked.Increment(LeiturasParametros)
             Escrever(fluxo, String.Join(";", campos.Take(5)) & ";" & TiposLeitores(campos(4)) & ";" & vbCr)
         ElseIf campos(3) = "51" Then

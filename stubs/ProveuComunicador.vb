@@ -132,11 +132,12 @@ Namespace Global.Proveu.Comunicador
         End Function
 
         ''' <summary>
-        ''' Loads the terminal with the files found in Pasta (103 when there is none). The second
-        ''' argument is not used here.
+        ''' Loads the terminal with the files found in Pasta (103 when there is none, 34 while the
+        ''' fingerprint manager is open). The second argument is not used here.
         ''' </summary>
         Public Function AtualizarEquipamento(ByVal Pasta As String, ByVal Opcao As Boolean) As Integer
             If Terminal Is Nothing Then Return 36
+            If Terminal.GerenciadorAberto Then Return 34
             Dim mAchados = {"Configuracao.ini", "Usuarios.prv", "Digitais.bin"}.Where(Function(a) IO.File.Exists(Pasta & a)).ToList()
             If mAchados.Count = 0 Then Return 103
             For Each mArquivo In mAchados

@@ -8,6 +8,8 @@ Public MustInherit Class ServidorTcpLocal
     Implements IDisposable
 
     Public ReadOnly Porta As Integer
+    ''' <summary>The connections being talked with now.</summary>
+    Public Abertas As Integer
     Private _servidor As TcpListener
 
     ''' <summary>
@@ -43,7 +45,14 @@ Public MustInherit Class ServidorTcpLocal
         Try
             Do
                 Dim cliente = _servidor.AcceptTcpClient()
-                Dim conversa As New Threading.Thread(Sub() Conversar(cliente)) With {.IsBackground = True}
+                Threading.Interlocked.Increment(Abertas)
+                Dim conversa As New Threading.Thread(Sub()
+                                                         Try
+                                                             Conversar(cliente)
+                                                         Finally
+                                                             Threading.Interlocked.Decrement(Abertas)
+                                                         End Try
+                                                     End Sub) With {.IsBackground = True}
                 conversa.Start()
             Loop
         Catch ex As Exception

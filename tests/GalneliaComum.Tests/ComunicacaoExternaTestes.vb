@@ -68,6 +68,11 @@ Public Class ComunicacaoExternaTestes
             Assert.Equal("Erro de Autenticação", SMSHumam.EnviaSMS(s, sms))
             Assert.Empty(gateway.Enviadas)
         End Using
+        Using site As New SiteGalnelia()
+            ' An answer shorter than a code is reported as not saved.
+            s.SalvarConfig("HumamSMSEndereco", site.Endereco & "ws_so/GravaDC.aspx")
+            Assert.Equal("Mensagem não foi Salva: 1", SMSHumam.EnviaSMS(s, sms))
+        End Using
     End Sub
 
     <Fact>

@@ -64,6 +64,7 @@ Public Class CqsTcaTestes
         Dim acessos As New ConcurrentQueue(Of CqsTca.DadosAcesso)
         AddHandler cqs.RecebeuDadosOnline, Sub(d) acessos.Enqueue(d)
         controladora.Pacotes.Enqueue(Pacote("4"c, "1"c, "0000000000123415032410203030"))
+        controladora.Pacotes.Enqueue(Pacote("X"c, "1"c, "0000000000123415032410203030"))
         controladora.Pacotes.Enqueue(Pacote("1"c, "1"c, "00000000000ABC15032410203030"))
         controladora.Pacotes.Enqueue(Pacote("5"c, "E"c, "0000000000000715032410203000"))
         controladora.Pacotes.Enqueue(Pacote("7"c, "1"c, "0000000000000815032410203030"))
@@ -124,6 +125,7 @@ Public Class CqsTcaTestes
         Assert.Equal("Erro ao abrir porta de comunicação", cqs.EnviaDataHora(equipamento).MensagemErro)
         Dim desligada As New ControladoraTCA With {.Desligada = True}
         Assert.Equal("Falha ao conectar com o equipamento", cqs.EnviaDataHora(Equip(desligada)).MensagemErro)
+        Assert.True(Esperar(Function() desligada.Abertas = 0, 5))
         desligada.Parar()
 
         s.SalvarConfig(CONFIG_ServidorOnline_Ativo, "True")

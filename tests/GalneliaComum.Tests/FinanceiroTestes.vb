@@ -60,6 +60,8 @@ Public Class FinanceiroTestes
         Assert.Equal(0L, CLng(Valor(s, "select count(*) from contas_receber_pagtos")))
         Assert.Equal(0L, CLng(Valor(s, "select count(*) from cheques")))
         Assert.Equal(1L, CLng(Valor(s, "select count(*) from contas_excluidas where pessoa_id = 10 and servico_id = 1")))
+        Assert.Equal(ContasReceber.ResultadoExclusaoContaReceber.OK, cr.ExcluirContaReceber(Conta(s, Today, 0), True))
+        Assert.Equal(1L, CLng(Valor(s, "select count(*) from contas_excluidas")))
     End Sub
 
     <Fact>

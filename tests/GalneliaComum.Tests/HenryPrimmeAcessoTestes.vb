@@ -136,6 +136,12 @@ Public Class HenryPrimmeAcessoTestes
             Assert.Equal(3, driver.RetornaListaDadosOffline().Count)
             driver.ApagaListaDadosOffline()
             Assert.Empty(driver.RetornaListaDadosOffline())
+
+            ' The pending count fails: reported, and the connection is closed all the same.
+            sim.ComandoOcupado = "RQ"
+            sim.VezesOcupado = 1
+            Assert.True(driver.RecebeRegistrosOffline(equip).ErroComunicacao)
+            Assert.True(Esperar(Function() sim.Abertas = 0, 5))
         End Using
     End Sub
 
@@ -165,12 +171,21 @@ Public Class HenryPrimmeAcessoTestes
                 Assert.Equal({"10-0", "10-1"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("template_codigo"))))
                 Assert.All(dt.Rows.Cast(Of DataRow), Sub(r) Assert.Equal({1L, 11L}, {CLng(r("pessoa_id")), CLng(r("tipo_biometria"))}))
             End Using
+            ' Stored templates are replaced, not repeated, for each finger row of the identifier.
+            lista.IncluirLinha("10", "1", False, False, "10-1", ScannersDigitais.TiposBiometrias.PrimmeArgos)
+            Assert.False(driver.RecebeDigitais(equip, lista).ErroComunicacao)
+            Assert.Equal(2L, CLng(Valor(s, "select count(*) from pessoas_digitais")))
 
             Assert.False(driver.ApagarDigitais(equip, {"10-0", "10-1"}).ErroComunicacao)
             Assert.Empty(sim.Digitais)
             sim.Digitais("77") = New List(Of String) From {New String("x"c, 384)}
             Assert.False(driver.ApagarDigitaisTodas(equip).ErroComunicacao)
             Assert.Empty(sim.Digitais)
+
+            ' A reply that does not decode is reported, and the connection is closed all the same.
+            sim.Digitais("10") = New List(Of String) From {New String("x"c, 385)}
+            Assert.True(driver.RecebeDigitais(equip, lista).ErroComunicacao)
+            Assert.True(Esperar(Function() sim.Abertas = 0, 5))
         End Using
     End Sub
 
@@ -295,12 +310,26 @@ Public Class HenryPrimmeAcessoTestes
             Assert.Equal(2, sim.Comandos.Where(Function(c) c.StartsWith("ED+")).Count)
             Assert.Equal(2, sim.Digitais("10").Count)
 
-            ' 27 (limit): stops with the limit message.
+            ' 27 (limit): stops with the limit message, before an identifier that would fit.
             sim.Digitais.Clear()
             sim.LimiteDigitais = 1
-            Dim resposta = driver.EnviaDigitais(equip, ListaDigitais(s, "10"))
+            sim.Cartoes.Add("11[11")
+            Dim resposta = driver.EnviaDigitais(equip, ListaDigitais(s, "10", "11"))
             Assert.True(resposta.ErroComunicacao)
             Assert.Equal("O limite de biometrias foi atingido", resposta.MensagemErro)
+            Assert.Empty(sim.Digitais)
+
+            ' On Argos a blocked person the terminal lacks is reported, and none of her rows is sent.
+            sim.LimiteDigitais = Integer.MaxValue
+            sim.Cartoes.Clear()
+            Executa(s, "update pessoas set estado = " & CByte(TipoEstadoPessoa.Bloqueado))
+            Dim argos = Equipamento(s, sim, Function(c)
+                                                c.Modelo = HenryPrimmeAcesso.TiposModelo.ARGOS
+                                                Return c
+                                            End Function)
+            resposta = driver.EnviaDigitais(argos, ListaDigitais(s, "10", "10"))
+            Assert.True(resposta.ErroComunicacao)
+            Assert.Contains("Ana", resposta.MensagemErro)
             Assert.Empty(sim.Digitais)
         End Using
     End Sub

@@ -178,6 +178,14 @@ Public Class ProveuVirdiTecnibraTestes
         Assert.Null(proveu.ExecutaGerenciadorBiometrico(equip).MensagemErro)
         Assert.True(terminal.GerenciadorAberto)
         Assert.Equal("O Gerenciador biométrico já esta em execução", proveu.ExecutaGerenciadorBiometrico(equip).MensagemErro)
+
+        ' Busy with the manager, the terminal refuses the update: the new password stays pending.
+        config.SenhaEquipamento = "4321"
+        config.SenhaNovaEquipamento = "5555"
+        equip.Config = proveu.RetornaString(config)
+        Call New Equipamentos(s).SalvaConfig(5, equip.Config)
+        Assert.NotNull(proveu.EnviarPessoasConfiguracoes(equip, False, False).MensagemErro)
+        Assert.Equal("5555", proveu.RetornaConfig(CStr(Valor(s, "select config from equipamentos where id = 5"))).SenhaNovaEquipamento)
     End Sub
 
     <Fact>

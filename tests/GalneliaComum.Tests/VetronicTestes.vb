@@ -116,6 +116,11 @@ Public Class VetronicTestes
         AddHandler vetronic.Mensagem, Sub(texto) mensagens.Add(texto)
         Assert.False(vetronic.RecebeRegistrosOffline(equip).ErroComunicacao)
         Assert.Equal({"Não há registros a receber"}, mensagens)
+
+        ' A line that does not parse fails the download, and the file stays to be read again.
+        equipamento.Registros.Add("00000777;05/03/2024;08:09;x;y;E;0")
+        Assert.True(vetronic.RecebeRegistrosOffline(equip).ErroComunicacao)
+        Assert.True(File.Exists(s.CaminhoApp & "Vetronic/Registros.txt"))
         equipamento.Parar()
     End Sub
 
@@ -129,6 +134,14 @@ Public Class VetronicTestes
         Assert.False(vetronic.RecebeRegistrosOffline(equip).ErroComunicacao)
         Assert.Equal(TiposPerifericos.NaoInformado, vetronic.RetornaListaDadosOffline().Single().TipoPeriferico)
         Assert.Single(File.ReadAllLines(s.CaminhoApp & "Batidas.txt"))
+
+        ' A device that does not answer one reader-type read: the others are still taken.
+        Dim mudo As New EquipamentoVetronic
+        mudo.TiposLeitores.Remove("56")
+        vetronic = NovoVetronic(s, equip, mudo)
+        mudo.Registros.Add("00001234;05/03/2024;08:09;x;1;E;0")
+        Assert.False(vetronic.RecebeRegistrosOffline(equip).ErroComunicacao)
+        Assert.Equal(TiposPerifericos.Proximidade, vetronic.RetornaListaDadosOffline().Single().TipoPeriferico)
     End Sub
 
     <Fact>
