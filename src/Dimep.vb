@@ -79,7 +79,7 @@ Public Class Dimep
     Public Function EnviarDataHora() As Boolean
         Try
             ' The clock is sent to minute precision.
-            _comunicacaoBioPrint.DataHora(_dadosEquipamento.Codigo, Now.ToString("dd/MM/yyyy HH:mm"), New Date(1900, 1, 1), New Date(1900, 1, 1))
+            _comunicacaoBioPrint.DataHora(_dadosEquipamento.Codigo, Now.ToString("dd/MM/yyyy HH:mm", System.Globalization.CultureInfo.InvariantCulture), New Date(1900, 1, 1), New Date(1900, 1, 1))
 
             Return True
 

@@ -394,20 +394,20 @@ Public Class HenryCatmec3
 
         Dim strComando As New System.Text.StringBuilder
         dadosDataHora.DataHora = Now
-        strComando.Append(dadosDataHora.DataHora.ToString("dd/MM/yy HH:mm:ss"))
+        strComando.Append(dadosDataHora.DataHora.ToString("dd/MM/yy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
         strComando.Append("]")
         ' An unset Date equals Nothing, and the device then gets the fixed placeholder in
         ' place of a date.
         If dadosDataHora.VeraoInicio = Nothing Then
             strComando.Append("00/01/01")
         Else
-            strComando.Append(dadosDataHora.VeraoInicio.ToString("dd/MM/yy"))
+            strComando.Append(dadosDataHora.VeraoInicio.ToString("dd/MM/yy", System.Globalization.CultureInfo.InvariantCulture))
         End If
         strComando.Append("]")
         If dadosDataHora.VeraoFim = Nothing Then
             strComando.Append("00/01/01")
         Else
-            strComando.Append(dadosDataHora.VeraoFim.ToString("dd/MM/yy"))
+            strComando.Append(dadosDataHora.VeraoFim.ToString("dd/MM/yy", System.Globalization.CultureInfo.InvariantCulture))
         End If
 
         resultado = EnviarComandoPadrao(strComando.ToString, PC_CMD_ENVIAR_DATA_HORA, dadosResposta, PC_ERRO_VAZIO)

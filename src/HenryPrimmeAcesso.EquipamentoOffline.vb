@@ -444,6 +444,13 @@ Partial Public Class HenryPrimmeAcesso
 
                                     Next
 
+                                    ' A person or card the terminal refused stops the upload with
+                                    ' its error, before any template is sent for it.
+                                    If listaPessoas.Count > 0 AndAlso EnvioRespostaAoPing.ErroComunicacao Then
+                                        Resultado = EnvioRespostaAoPing
+                                        Exit For
+                                    End If
+
                                     ' No person was found in the database for this identifier.
                                     ' A blocked person is listed and skipped, and anyone else
                                     ' aborts the whole upload with an error.
@@ -709,16 +716,16 @@ Partial Public Class HenryPrimmeAcesso
         Dim sHora As New System.Text.StringBuilder
 
         sHora.Length = 0
-        ' Payload is "dd/MM/yy HH:mm:ss]dd/MM/yy]dd/MM/yy". In .NET custom formats "/" and ":"
-        ' take the current culture's separators.
-        sHora.Append(DadosData.DataHora.ToString("dd/MM/yy HH:mm:ss"))
+        ' Payload is "dd/MM/yy HH:mm:ss]dd/MM/yy]dd/MM/yy", with "/" and ":" whatever this
+        ' computer's culture.
+        sHora.Append(DadosData.DataHora.ToString("dd/MM/yy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
         sHora.Append("]")
 
         ' An unset daylight-saving date is sent as "00/01/01".
         If DadosData.VeraoInicio = Nothing Then
             sHora.Append("00/01/01")
         Else
-            sHora.Append(DadosData.VeraoInicio.ToString("dd/MM/yy"))
+            sHora.Append(DadosData.VeraoInicio.ToString("dd/MM/yy", System.Globalization.CultureInfo.InvariantCulture))
         End If
 
         sHora.Append("]")
@@ -726,7 +733,7 @@ Partial Public Class HenryPrimmeAcesso
         If DadosData.VeraoFim = Nothing Then
             sHora.Append("00/01/01")
         Else
-            sHora.Append(DadosData.VeraoFim.ToString("dd/MM/yy"))
+            sHora.Append(DadosData.VeraoFim.ToString("dd/MM/yy", System.Globalization.CultureInfo.InvariantCulture))
         End If
 
         DadosLeitura = Nothing

@@ -103,8 +103,9 @@ Public Class Vetronic
 
     ''' <summary>
     ''' Writes the stored configuration to a file for megaconfig2 to edit, then stores the first
-    ''' line read back in its place. Only a missing megaconfig2 is reported as an error; other
-    ''' failures are logged, and the returned response shows none.
+    ''' line read back in its place; when nothing is read back, the stored one stays. Only a
+    ''' missing megaconfig2 is reported as an error; other failures are logged, and the returned
+    ''' response shows none.
     ''' </summary>
     Public Function ConfigurarEquipamento(equipamentoId As Integer) As stuRESPOSTA_OFFLINE
         Dim resposta As New stuRESPOSTA_OFFLINE
@@ -116,7 +117,9 @@ Public Class Vetronic
 
             If resposta.ErroComunicacao = False Then
                 Dim configuracao = LerArquivoConfigs(equipamentoId)
-                SalvarConfiguracoesDoArquivoNoBanco(equipamentoId, configuracao)
+                If String.IsNullOrEmpty(configuracao) = False Then
+                    SalvarConfiguracoesDoArquivoNoBanco(equipamentoId, configuracao)
+                End If
             End If
         Catch ex As Exception
             GravaErro(_sessao, ex)
@@ -391,7 +394,7 @@ Public Class Vetronic
 
             Select Case comando
                 Case CMD_ENVIAR_DATA_HORA
-                    .Append(Date.Now.ToString("dd/MM/yy") + " " + DateTime.Now.ToString("HH:mm:ss"))
+                    .Append(Date.Now.ToString("dd/MM/yy", System.Globalization.CultureInfo.InvariantCulture) + " " + DateTime.Now.ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
                 Case CMD_ENVIAR_HORARIOS
                     .Append("""Horarios.txt"" ")
                 Case CMD_ENVIAR_PESSOAS

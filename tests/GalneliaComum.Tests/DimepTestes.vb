@@ -31,7 +31,10 @@ Public Class DimepTestes
         Assert.False(dimep.Conectar())
         dimep.InformarConfiguracoesEquip(equip)
         Assert.True(dimep.Conectar())
+        ' The clock goes in the device's format whatever this computer's culture.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Assert.True(dimep.EnviarDataHora())
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
         relogio.PassarCracha("77", TipoConsulta.Biometria, TipoRegistro.Saida)
         relogio.PassarCracha("78", TipoConsulta.Cartao_de_Proximidade, TipoRegistro.Entrada)
         Esperar(Function() acessos.Count = 2)

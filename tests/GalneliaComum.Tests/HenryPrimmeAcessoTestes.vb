@@ -79,7 +79,10 @@ Public Class HenryPrimmeAcessoTestes
             Assert.False(driver.RecebeMensagensPadrao(lido).ErroComunicacao)
             Assert.Equal(equip.Config, lido.Config)
 
+            ' The clock goes in the device's format whatever this computer's culture.
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
             Assert.False(driver.EnviaDataHora(equip).ErroComunicacao)
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
             Assert.StartsWith(Now.ToString("dd/MM/yy"), sim.DataHora)
             Assert.EndsWith("]00/01/01]00/01/01", sim.DataHora)
 
@@ -319,9 +322,15 @@ Public Class HenryPrimmeAcessoTestes
             Assert.Equal("O limite de biometrias foi atingido", resposta.MensagemErro)
             Assert.Empty(sim.Digitais)
 
-            ' On Argos a blocked person the terminal lacks is reported, and none of her rows is sent.
+            ' The terminal refuses the person: her error comes back, and no template is sent.
             sim.LimiteDigitais = Integer.MaxValue
             sim.Cartoes.Clear()
+            sim.ComandoOcupado = "EU"
+            sim.VezesOcupado = 1
+            Assert.True(driver.EnviaDigitais(equip, ListaDigitais(s, "10")).ErroComunicacao)
+            Assert.Empty(sim.Digitais)
+
+            ' On Argos a blocked person the terminal lacks is reported, and none of her rows is sent.
             Executa(s, "update pessoas set estado = " & CByte(TipoEstadoPessoa.Bloqueado))
             Dim argos = Equipamento(s, sim, Function(c)
                                                 c.Modelo = HenryPrimmeAcesso.TiposModelo.ARGOS

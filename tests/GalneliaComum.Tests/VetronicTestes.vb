@@ -31,6 +31,11 @@ Public Class VetronicTestes
         Assert.Equal(equip.Config.Replace(";1;0;", ";1;3;"), New Equipamentos(s).RetornaConfig(equip.ID))
         Assert.False(File.Exists(s.CaminhoApp & "Vetronic/Configuracao" & equip.ID & ".cfg"))
 
+        ' Nothing can be read back from the .cfg: the stored configuration stays.
+        Directory.CreateDirectory(s.CaminhoApp & "Vetronic/Configuracao" & equip.ID & ".cfg")
+        Assert.False(vetronic.ConfigurarEquipamento(equip.ID).ErroComunicacao)
+        Assert.Equal(equip.Config.Replace(";1;0;", ";1;3;"), New Equipamentos(s).RetornaConfig(equip.ID))
+
         File.Delete(s.CaminhoApp & "Vetronic/megaconfig2.exe")
         Assert.Equal("Arquivo MegaConfig2 não encontrado", vetronic.ConfigurarEquipamento(equip.ID).MensagemErro)
         equipamento.Parar()
@@ -85,7 +90,10 @@ Public Class VetronicTestes
         Dim equipamento As New EquipamentoVetronic
         Dim vetronic = NovoVetronic(s, equip, equipamento)
 
+        ' The clock goes in the device's format whatever this computer's culture.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Assert.False(vetronic.EnviaDataHora(equip).ErroComunicacao)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
         Assert.InRange((Now - Date.ParseExact(equipamento.DataHora, "dd/MM/yy HH:mm:ss", Nothing)).TotalSeconds, 0, 10)
 
         equipamento.CodigoEquipamento = "9"
